@@ -953,7 +953,7 @@ ERROR_HANDLER:
                             ' ΔSNR −3.75 moves the target from 15 to 13.13 and masker 1 from 14 to
                             ' 15.88. CalcDeltaSNR is called once per signal, and its inputs do not
                             ' change between these calls.
-                            .AppendToItem(.ItemIndex, "T AMPS", False, " ") = TStr(Math.Round(dAmp + (0.5 * CalcDeltaSNR(.ItemIndex)), 2))
+                            .AppendToItem(.ItemIndex, "T AMPS", False, " ", TStr(Math.Round(dAmp + (0.5 * CalcDeltaSNR(.ItemIndex)), 2)))
 
                             'masker 1
                             szAmpSens = Split(.Item(.ItemIndex, "M1 AMPS"), " ")
@@ -961,14 +961,14 @@ ERROR_HANDLER:
                             ' no masker level is appended and the column stays blank.
                             If Not Trim(szAmpSens(UBound(szAmpSens))) = "" Then
                                 dAmp = Val(szAmpSens(UBound(szAmpSens)))
-                                .AppendToItem(.ItemIndex, "M1 AMPS", False, " ") = TStr(Math.Round(dAmp - (0.5 * CalcDeltaSNR(.ItemIndex)), 2))
+                                .AppendToItem(.ItemIndex, "M1 AMPS", False, " ", TStr(Math.Round(dAmp - (0.5 * CalcDeltaSNR(.ItemIndex)), 2)))
                             End If
 
                             'masker 2
                             szAmpSens = Split(.Item(.ItemIndex, "M2 AMPS"), " ")
                             If Not Trim(szAmpSens(UBound(szAmpSens))) = "" Then
                                 dAmp = Val(szAmpSens(UBound(szAmpSens)))
-                                .AppendToItem(.ItemIndex, "M2 AMPS", False, " ") = TStr(Math.Round(dAmp - (0.5 * CalcDeltaSNR(.ItemIndex)), 2))
+                                .AppendToItem(.ItemIndex, "M2 AMPS", False, " ", TStr(Math.Round(dAmp - (0.5 * CalcDeltaSNR(.ItemIndex)), 2)))
                             End If
 
                         End If
@@ -1016,7 +1016,7 @@ ERROR_HANDLER:
 
                             If (crnd >= 10) Then Exit Do
                             crnd = crnd + 1
-                            .AppendToItem(.ItemIndex, "DESCRIPTION", False, " ") = "retry #" & TStr(crnd)
+                            .AppendToItem(.ItemIndex, "DESCRIPTION", False, " ", "retry #" & TStr(crnd))
 
                         Loop
 
@@ -1025,7 +1025,7 @@ ERROR_HANDLER:
                         ' skips the rest of this trial, and the run moves on to the next item.
                         If Len(szError) Then
                             szError = szError.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
-                            .AppendToItem(.ItemIndex, "Description", False, " ") = szError
+                            .AppendToItem(.ItemIndex, "Description", False, " ", szError)
                             frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & ": " & szError)
 
                             .ItemStatus(.ItemIndex, szError) = clsItemList.Status.FinishedError
@@ -1196,7 +1196,7 @@ ERROR_HANDLER:
                         ' One character per word group, with "x" for a disabled group. Scoring
                         ' below compares these characters by position.
                         szResponses = GetResponses()
-                        .AppendToItem(.ItemIndex, "RESPONSES", False, " ") = szResponses
+                        .AppendToItem(.ItemIndex, "RESPONSES", False, " ", szResponses)
 
                         'Check if the function has been canceled
                         If gblnCancel Then GoTo USER_CANCELED
@@ -1237,7 +1237,7 @@ ERROR_HANDLER:
                         ' This must follow the turnaround test, which reads the last CORRECT entry
                         ' as the previous trial. CalcDeltaSNR on the next trial then reads this
                         ' entry as the latest score.
-                        .AppendToItem(.ItemIndex, "CORRECT", False, " ") = TStr(dCorrect)
+                        .AppendToItem(.ItemIndex, "CORRECT", False, " ", TStr(dCorrect))
 
                         frmExp.DisableResponse()
                         Exp8EnableAllButtons(False, False, False, False)
@@ -1332,13 +1332,13 @@ ERROR_HANDLER:
 
                             If (crnd >= 10) Then Exit Do
                             crnd = crnd + 1
-                            .AppendToItem(.ItemIndex, "DESCRIPTION", False, " ") = "retry #" & TStr(crnd)
+                            .AppendToItem(.ItemIndex, "DESCRIPTION", False, " ", "retry #" & TStr(crnd))
 
                         Loop
 
                         If Len(szError) Then
                             szError = szError.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
-                            .AppendToItem(.ItemIndex, "Description", False, " ") = szError
+                            .AppendToItem(.ItemIndex, "Description", False, " ", szError)
                             frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & ": " & szError)
                             .ItemStatus(.ItemIndex, szError) = clsItemList.Status.FinishedError
 

@@ -908,7 +908,7 @@ STOP_STIM:
                                             lNewDeltaITD = System.Math.Round(k, 4)
                                     End Select
 
-                                    .AppendToItem(.ItemIndex, "Delta ITD") = TStr(lNewDeltaITD)
+                                    .AppendToItem(.ItemIndex, "Delta ITD", , , TStr(lNewDeltaITD))
                                     frmMain.SetStatus("Delta ITD: " & TStr(lNewDeltaITD))
                                 End If
 
@@ -960,7 +960,7 @@ STOP_STIM:
 
                                     End Select
 
-                                    .AppendToItem(.ItemIndex, "Delta F0") = TStr(lNewDeltaITD)
+                                    .AppendToItem(.ItemIndex, "Delta F0", , , TStr(lNewDeltaITD))
                                     frmMain.SetStatus("Delta F0: " & TStr(lNewDeltaITD))
 
                                 End If
@@ -1000,7 +1000,7 @@ STOP_STIM:
                             ' Funktion Next liefert eine gleichverteilte Zahl. Dies wird als Grenzwert benutzt.
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                             lOrder = If(lRNG.Next(0, 2) = 0, -1, 1)
-                            .AppendToItem(.ItemIndex, "Order") = TStr(lOrder)
+                            .AppendToItem(.ItemIndex, "Order", , , TStr(lOrder))
                         Case Else
                             ' Val of the Order cell, which holds the −1 or 1 written by 2·vLetzter
                             ' − 1 when the list was built.
@@ -1016,7 +1016,7 @@ STOP_STIM:
                     ' loop test, which moves on to the next item.
                     If Len(lRet) Then
                         lRet = lRet.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
-                        .AppendToItem(.ItemIndex, "Description") = lRet
+                        .AppendToItem(.ItemIndex, "Description", , , lRet)
                         frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & ": " & lRet)
                         'Item Status -> Finished with Error
                         .ItemStatus(.ItemIndex, lRet) = clsItemList.Status.FinishedError
@@ -1485,15 +1485,15 @@ STOP_STIM:
                     If lKey = 258 Then GoTo TMR_EXPERIMENT
                     lOrderOfPresentation = lKey
                     lOrderLeftIsCorrect = If(lKey = 0, -1, 1)
-                    .AppendToItem(.ItemIndex, "RESPONSES") = TStr(lOrderLeftIsCorrect)
+                    .AppendToItem(.ItemIndex, "RESPONSES", , , TStr(lOrderLeftIsCorrect))
 
                     ' A response is correct when its sign matches this trial's order. Key 0 maps
                     ' to −1 and key 1 to +1, so with lOrder −1, pressing key 0 records 1.
                     If lOrderLeftIsCorrect = lOrder Then
-                        .AppendToItem(.ItemIndex, "CORRECT") = "1"
+                        .AppendToItem(.ItemIndex, "CORRECT", , , "1")
                         frmExp.ShowNextScreen("richtig", System.Drawing.Color.DarkGreen)
                     Else
-                        .AppendToItem(.ItemIndex, "CORRECT") = "0"
+                        .AppendToItem(.ItemIndex, "CORRECT", , , "0")
                         frmExp.ShowNextScreen("nicht richtig", System.Drawing.Color.DarkRed)
                     End If
 
@@ -1513,7 +1513,7 @@ STOP_STIM:
                                     ' differ, e.g. "1 1 0". The logged value is lNewDeltaITD, the
                                     ' value computed at the top of this trial. On an item's first
                                     ' trial CORRECT has one entry, so nothing is logged.
-                                    .AppendToItem(.ItemIndex, "REVERSALVEC") = TStr(lNewDeltaITD)
+                                    .AppendToItem(.ItemIndex, "REVERSALVEC", , , TStr(lNewDeltaITD))
                                 End If
                             End If
                     End Select

@@ -1,0 +1,8 @@
+namespace ExpSuite
+{
+	static class Program
+	{
+		[System.STAThread]
+		static void Main() => FWintern.Main();
+	}
+}
