@@ -3,6 +3,15 @@ Option Explicit On
 
 ''' <summary>Output of the stimuli through the audio output server, and the trigger box.</summary>
 Module Output
+    ''' <summary>Connects to the output server: asks for its status; its answer calls Events.OnConnect. Returns "" or an error text.</summary>
+    Public Function Connect() As String
+        Return ""
+    End Function
+
+    ''' <summary>Disconnects from the output server.</summary>
+    Public Sub Disconnect()
+    End Sub
+
     Public Sub Send(ByVal szCmd As String, ByVal ParamArray varArgs() As Object)
     End Sub
 
