@@ -78,7 +78,12 @@ Module FWintern
     ''' <summary>Start of the program.</summary>
     Public Sub Main()
         Application.EnableVisualStyles()
-        Dim szErr As String = InitFramework()
+        Dim szErr As String
+        Try
+            szErr = InitFramework()
+        Catch ex As Exception
+            szErr = "Loading the experiment failed: " & ex.Message
+        End Try
         If Len(szErr) <> 0 Then MsgBox(szErr, MsgBoxStyle.Exclamation)
         Application.Run(frmMain)
     End Sub
@@ -90,21 +95,22 @@ Module FWintern
     ''' </summary>
     Public Function InitFramework() As String
         If gasmExperiment Is Nothing Then gasmExperiment = Reflection.Assembly.GetEntryAssembly()
-        ItemList = New clsItemList
-        DataDirectory = New clsDataDirectory
+        ' OnLoad may run again: the same item list (bound to frmMain) and data directories start empty.
+        If ItemList Is Nothing Then ItemList = New clsItemList Else ItemList.Reset()
+        If DataDirectory Is Nothing Then DataDirectory = New clsDataDirectory Else DataDirectory.Clear()
         ReDim gszExpTypeNames(MAX_EXPTYPES - 1)
         ReDim glExpAFC(MAX_EXPTYPES - 1)
         ReDim glExpIFC(MAX_EXPTYPES - 1)
         ReDim glExpMode(MAX_EXPTYPES - 1)
         ReDim gszExpRequestText(MAX_EXPTYPES - 1)
         ReDim gszExpResponseNames(MAX_EXPTYPES - 1)
-        INIOptions.LoadOptions()
+        Dim szErr As String = INIOptions.LoadOptions()
         CallExp("Events", "OnLoad")
         INISettings.SetDefaults()
         If Len(INIOptions.gszLastSettings) <> 0 AndAlso IO.File.Exists(INIOptions.gszLastSettings) Then
-            Return INISettings.LoadSettings(INIOptions.gszLastSettings)
+            szErr = Trim(szErr & " " & INISettings.LoadSettings(INIOptions.gszLastSettings))
         End If
-        Return ""
+        Return szErr
     End Function
 
     ''' <summary>

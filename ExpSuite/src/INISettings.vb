@@ -96,11 +96,11 @@ Module INISettings
         INISet(ini, "Experiment", "Repetition", TStr(glRepetition))
         INISet(ini, "Experiment", "Window", TStr(grectExp.Left) & "," & TStr(grectExp.Top) & "," & TStr(grectExp.Width) & "," & TStr(grectExp.Height))
         For lX As Integer = 0 To GetUbound(gconstExp)
-            If Len(gconstExp(lX).szName) <> 0 Then INISet(ini, "Constants", gconstExp(lX).szName, CStr(IIf(gconstExp(lX).varValue Is Nothing, "", gconstExp(lX).varValue)))
+            If Len(gconstExp(lX).szName) <> 0 Then INISet(ini, "Constants", gconstExp(lX).szName, TStr(gconstExp(lX).varValue))
         Next
         For lX As Integer = 0 To GetUbound(gvarExp)
             If Len(gvarExp(lX).szName) <> 0 Then
-                INISet(ini, "Variables", gvarExp(lX).szName, IIf(gvarExp(lX).varValue Is Nothing, "", Join(gvarExp(lX).varValue, ";")))
+                INISet(ini, "Variables", gvarExp(lX).szName, If(gvarExp(lX).varValue Is Nothing, "", Join(gvarExp(lX).varValue, ";")))
             End If
         Next
         INISet(ini, "Signal", "ChannelsL", TStr(GetUbound(gfreqParL) + 1))

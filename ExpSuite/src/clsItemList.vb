@@ -145,7 +145,10 @@ Public Class clsItemList
         End Set
     End Property
 
-    ''' <summary>Cell of row lRow and column szCol; "" for unknown columns. Writing an unknown column is ignored.</summary>
+    ''' <summary>
+    ''' Cell of row lRow and column szCol; "" for unknown columns. Writing a non-empty value to an unknown
+    ''' column adds that column (experiments keep working data in columns they do not declare).
+    ''' </summary>
     Public Property Item(ByVal lRow As Integer, ByVal szCol As String) As String
         Get
             Dim lCol As Integer = ColIndex(szCol)
@@ -153,9 +156,14 @@ Public Class clsItemList
             Return mRows(lRow)(lCol)
         End Get
         Set(ByVal value As String)
-            Dim lCol As Integer = ColIndex(szCol)
-            If lCol < 0 Or lRow < 0 Or lRow >= mRows.Count Then Return
             If value Is Nothing Then value = ""
+            If lRow < 0 Or lRow >= mRows.Count Then Return
+            Dim lCol As Integer = ColIndex(szCol)
+            If lCol < 0 Then
+                If Len(value) = 0 Then Return
+                AddCol(Trim(szCol), ItemListFlags.ifNone)
+                lCol = mCols.Count - 1
+            End If
             mRows(lRow)(lCol) = value
             RaiseEvent ItemChanged(lRow)
         End Set
@@ -286,7 +294,7 @@ Public Class clsItemList
     End Function
 
     ''' <summary>
-    ''' Loads a CSV file: cells go to the columns of the same name; unknown columns are reported.
+    ''' Loads a CSV file: cells go to the columns of the same name; columns not defined yet are added.
     ''' All loaded items are Fresh. Returns "" or an error text.
     ''' </summary>
     Public Function LoadCSV(ByVal szFile As String) As String
@@ -297,14 +305,15 @@ Public Class clsItemList
             Return "Load item list: " & ex.Message
         End Try
         If rows.Count = 0 Then Return "Load item list: the file is empty."
+        ClearRows()
         Dim lMap(rows(0).Count - 1) As Integer
-        Dim szUnknown As String = ""
         For lX As Integer = 0 To rows(0).Count - 1
             lMap(lX) = ColIndex(rows(0)(lX))
-            If lMap(lX) < 0 And Len(rows(0)(lX)) > 0 Then szUnknown &= " " & rows(0)(lX)
+            If lMap(lX) < 0 And Len(Trim(rows(0)(lX))) > 0 Then
+                AddCol(Trim(rows(0)(lX)), ItemListFlags.ifNone)
+                lMap(lX) = mCols.Count - 1
+            End If
         Next
-        If Len(szUnknown) > 0 Then Return "Load item list: unknown columns:" & szUnknown
-        ClearRows()
         ItemCount = rows.Count - 1
         For lRow As Integer = 1 To rows.Count - 1
             For lX As Integer = 0 To Math.Min(rows(lRow).Count, lMap.Length) - 1
