@@ -58,10 +58,10 @@ Public Class frmMain
         Dim mnuOutput As New ToolStripMenuItem("&Output")
         Dim mnuTools As New ToolStripMenuItem("&Tools")
         mnuMain.Items.AddRange(New ToolStripItem() {mnuFile, mnuExp, mnuOutput, mnuTools})
-        AddCommand(mnuFile, "Open Settings...", AddressOf OpenSettings, False)
-        AddCommand(mnuFile, "Save Settings...", AddressOf SaveSettings, False)
-        AddCommand(mnuFile, "Open Item List...", AddressOf OpenItemList, False)
-        AddCommand(mnuFile, "Save Item List...", AddressOf SaveItemList, False)
+        AddCommand(mnuFile, "Open Settings...", Function() OpenSaveSettings(False), False)
+        AddCommand(mnuFile, "Save Settings...", Function() OpenSaveSettings(True), False)
+        AddCommand(mnuFile, "Open Item List...", Function() OpenSaveItemList(False), False)
+        AddCommand(mnuFile, "Save Item List...", Function() OpenSaveItemList(True), False)
         AddCommand(mnuExp, "Create Item List", Function() CallExp("Events", "OnCreateItemList"))
         AddCommand(mnuExp, "Create All Stimuli", Function() CallExp("Events", "OnCreateAllStimuli"))
         AddCommand(mnuExp, "Stimulate Selected", AddressOf StimulateSelected)
@@ -201,36 +201,23 @@ Public Class frmMain
         End Using
     End Function
 
-    Private Function OpenSettings() As Object
-        Dim szFile As String = AskFile(False, "Settings (*.ini)|*.ini", INIOptions.gszLastSettings)
+    ''' <summary>Opens or saves the settings file and remembers it in the options as the last one.</summary>
+    Private Function OpenSaveSettings(ByVal blnSave As Boolean) As Object
+        Dim szFile As String = AskFile(blnSave, "Settings (*.ini)|*.ini", INIOptions.gszLastSettings)
         If Len(szFile) = 0 Then Return ""
-        Dim szErr As String = INISettings.LoadSettings(szFile)
+        Dim szErr As String = If(blnSave, INISettings.SaveSettings(szFile), INISettings.LoadSettings(szFile))
         If Len(szErr) <> 0 Then Return szErr
         INIOptions.gszLastSettings = szFile
         Return INIOptions.SaveOptions()
     End Function
 
-    Private Function SaveSettings() As Object
-        Dim szFile As String = AskFile(True, "Settings (*.ini)|*.ini", INIOptions.gszLastSettings)
+    Private Function OpenSaveItemList(ByVal blnSave As Boolean) As Object
+        Dim szFile As String = AskFile(blnSave, "Item lists (*.csv)|*.csv")
         If Len(szFile) = 0 Then Return ""
-        Dim szErr As String = INISettings.SaveSettings(szFile)
-        If Len(szErr) <> 0 Then Return szErr
-        INIOptions.gszLastSettings = szFile
-        Return INIOptions.SaveOptions()
-    End Function
-
-    Private Function OpenItemList() As Object
-        Dim szFile As String = AskFile(False, "Item lists (*.csv)|*.csv")
-        If Len(szFile) = 0 Then Return ""
+        If blnSave Then Return ItemList.SaveCSV(szFile)
         Dim szErr As String = ItemList.LoadCSV(szFile)
         ItemList.SetOptimalColWidth()
         Return szErr
-    End Function
-
-    Private Function SaveItemList() As Object
-        Dim szFile As String = AskFile(True, "Item lists (*.csv)|*.csv")
-        If Len(szFile) = 0 Then Return ""
-        Return ItemList.SaveCSV(szFile)
     End Function
 
     ''' <summary>Shows a status line.</summary>
@@ -353,7 +340,7 @@ Public Class frmMain
                 mszColumns = szColumns
                 grdItems.RowCount = 0
                 grdItems.Columns.Clear()
-                grdItems.Columns.Add(New DataGridViewTextBoxColumn With {.Name = "Status", .HeaderText = "Status", .ReadOnly = True, .SortMode = DataGridViewColumnSortMode.NotSortable})
+                grdItems.Columns.Add(New DataGridViewTextBoxColumn With {.Name = "Status", .HeaderText = "Status", .ReadOnly = True, .MinimumWidth = 70, .SortMode = DataGridViewColumnSortMode.NotSortable})
                 For lX As Integer = 0 To mItems.ColCount - 1
                     Dim col As clsItemList.ItemColumn = mItems.Column(lX)
                     If (col.lFlags And clsItemList.ItemListFlags.ifHidden) = 0 Then
