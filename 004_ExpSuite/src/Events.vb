@@ -75,6 +75,12 @@ Friend Module Events
             ' The Delta ITD column is hidden; during adaptive runs it collects the track as
             ' space-separated values.
             .AddCol("Delta ITD", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifDefaultChecked + clsItemList.ItemListFlags.ifHidden, "us", -1000.0, 1000.0)
+            .AddCol("Delta F0", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifDefaultChecked + clsItemList.ItemListFlags.ifHidden, "cent")
+            .AddCol("Start Value Delta ITD", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifDefaultChecked, "us")
+            .AddCol("Start Value Delta F0", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifDefaultChecked, "cent")
+            .AddCol("ReversalVec", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifHidden)
+            .AddCol("Thr", clsItemList.ItemListFlags.ifDouble)
+            .AddCol("Std", clsItemList.ItemListFlags.ifDouble)
             ' The −1 to 1 range covers the ±1 orders written by the item builder and by the
             ' per-trial random draws.
             .AddCol("Order", clsItemList.ItemListFlags.ifDouble + clsItemList.ItemListFlags.ifDefaultChecked, "-1;1", -1.0, 1.0)
@@ -820,14 +826,14 @@ STOP_STIM:
                         Select Case INISettings.glExpType
                             Case 2
                                 .Item(.ItemIndex, "Delta ITD") = .Item(.ItemIndex, "Start Value Delta ITD")
-                                .Item(.ItemIndex, "TURNAROUNDS (I)") = ""
+                                .Item(.ItemIndex, "ReversalVec") = ""
                                 .Item(.ItemIndex, "Thr") = ""
                                 .Item(.ItemIndex, "Std") = ""
                                 .Item(.ItemIndex, "Order") = ""
 
                             Case 3
                                 .Item(.ItemIndex, "Delta F0") = .Item(.ItemIndex, "Start Value Delta F0")
-                                .Item(.ItemIndex, "TURNAROUNDS (I)") = ""
+                                .Item(.ItemIndex, "ReversalVec") = ""
                                 .Item(.ItemIndex, "Thr") = ""
                                 .Item(.ItemIndex, "Std") = ""
                                 .Item(.ItemIndex, "Order") = ""
