@@ -1060,7 +1060,7 @@ STOP_STIM:
                         ' This check runs only before the first accepted start. While
                         ' IsModeEnabled returns 1, an error sound plays, the start screen asks for
                         ' the gamepad mode to be turned off, and the wait repeats.
-                        lWeiter = HUI.IsModeEnabled(lRet)
+                        lWeiter = HUI.IsModeEnabled("")
 
                         If Not lWeiter = 1 Then Exit Do
                         PlayWaveOnError()
