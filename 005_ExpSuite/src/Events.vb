@@ -74,6 +74,12 @@ Friend Module Events
             .AddCol("ReversalVec", CType(4099, clsItemList.ItemListFlags), "", 0, 0)
 
             .AddCol("TPhase", clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
+            .AddCol("T_Start_ITD", clsItemList.ItemListFlags.ifNumeric, "us", 0, 0)
+            .AddCol("T_ITD", CType(4099, clsItemList.ItemListFlags), "us", 0, 0)
+            .AddCol("MoveDir", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
+            .AddCol("LevDiff_Start", clsItemList.ItemListFlags.ifNumeric, "dB", 0, 0)
+            .AddCol("LevDiff", CType(4099, clsItemList.ItemListFlags), "dB", 0, 0)
+            .AddCol("OrdLev", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
             .AddCol("Description", clsItemList.ItemListFlags.ifString, "", 0, 0)
 
         End With
