@@ -24,4 +24,31 @@ Imports ExpSuite
             Assert.AreEqual(2 * {2, 2, 4}(lType), IO.Directory.GetFiles(STIM.WorkDir, "Item*_R.wav").Length)
         Next
     End Sub
+
+    <Test()> Public Sub StimulateSelectedPlaysTheItemsNewStimulusOnce()
+        NewList(0, 4, "0.05")
+        StartOutputServer()
+        INISettings.glPreStimBreak = 0
+        Dim szL As String = "", szR As String = "", lTO As Integer = 0
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Assert.AreEqual("", Events.OnStimulateSelected(0, lTO, szL, szR))
+        Assert.GreaterOrEqual(sw.ElapsedMilliseconds, 600)
+        Assert.AreEqual(600, lTO)
+        For Each sz As String In {"/DAC/SetVol/* 100", "/Play/Load/0 " & IO.Path.Combine(STIM.WorkDir, szL & ".wav"),
+                                  "/Play/Load/1 " & IO.Path.Combine(STIM.WorkDir, szR & ".wav"), "player 1: 600 ms",
+                                  "/Play/Start/*", "-> /Play/Finished", "/Play/Stop/*", "/DAC/SetVol/* 0"}
+            Assert.IsTrue(WaitForLog(sz), sz & " in:" & vbLf & OutputServerLog())
+        Next
+    End Sub
+
+    <Test()> Public Sub StimulateAllPlaysEveryItemInTurn()
+        NewList(2, 0, "300;600", 4, "0.05")
+        StartOutputServer()
+        INISettings.glPreStimBreak = 0
+        Assert.IsEmpty(CloseMsgBoxes(Sub() Call Events.OnStimulateAll()))
+        For Each sz As String In {"Item1_", "Item2_"}
+            Assert.IsTrue(WaitForLog("/Play/Load/0 " & IO.Path.Combine(STIM.WorkDir, sz)), OutputServerLog())
+        Next
+        Assert.AreEqual(2, Split(OutputServerLog(), "-> /Play/Finished").Length - 1)
+    End Sub
 End Class
