@@ -123,6 +123,7 @@ Public Class frmSettings
         tabDirectories.Controls.Add(grdDirs)
         grdDirs.Columns(2).Visible = False
         grdDirs.Columns(3).Visible = False
+        grdDirs.Columns(1).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
 
         mlst(0) = lstChannelsL : mlst(1) = lstChannelsR
         mtxt(0) = New TextBox() {txtAmpL, txtTHRL, txtMCLL, txtPhDurL, txtBandwidthL, txtCenterFreqL, txtSPLOffsetL}
