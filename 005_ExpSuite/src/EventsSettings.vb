@@ -22,21 +22,8 @@ Module EventsSettings
         SetTypeVariables(lNew)
     End Sub
 
-    ''' <summary>
-    ''' After OK: the item list gets the columns the applied type writes: the ITD type (1) "T_Start_ITD",
-    ''' "T_ITD" and "MoveDir", the level type (2) "LevDiff_Start", "LevDiff" and "OrdLev".
-    ''' </summary>
+    ''' <summary>After OK: nothing more to do; OnLoad declares the columns of every type.</summary>
     Public Sub OnSet()
-        Dim aszCol() As String = Nothing
-        Dim szUnit As String = ""
-        Select Case INISettings.glExpType
-            Case 1 : aszCol = {"T_Start_ITD", "T_ITD", "MoveDir"} : szUnit = "us"
-            Case 2 : aszCol = {"LevDiff_Start", "LevDiff", "OrdLev"} : szUnit = "dB"
-            Case Else : Exit Sub
-        End Select
-        If ItemList.ColIndex(aszCol(0)) < 0 Then ItemList.AddCol(aszCol(0), clsItemList.ItemListFlags.ifNumeric, szUnit)
-        If ItemList.ColIndex(aszCol(1)) < 0 Then ItemList.AddCol(aszCol(1), CType(4099, clsItemList.ItemListFlags), szUnit)
-        If ItemList.ColIndex(aszCol(2)) < 0 Then ItemList.AddCol(aszCol(2), CType(4115, clsItemList.ItemListFlags))
     End Sub
 
     ''' <summary>
