@@ -67,11 +67,13 @@ Partial Public Class StimulusResultTests
         Assert.AreEqual(4, Played())
     End Sub
 
-    <TestCase(0), TestCase(1), TestCase(2), TestCase(3)>
-    Public Sub StartExperimentRunsEachTypeUntilItsItemsFinish(ByVal lType As Integer)
+    <TestCase(0, 0), TestCase(1, 0), TestCase(2, 0), TestCase(3, 0), TestCase(2, 3)>
+    Public Sub StartExperimentRunsEachTypeUntilItsItemsFinish(ByVal lType As Integer, ByVal lOutput As Integer)
         MakeList(lType, "0", "500")
         gconstExp(8).varValue = "2"
         Server()
+        INISettings.gStimOutput = lOutput
+        bRestartCImode = lOutput <> 0
         Assert.AreEqual("", Run("101"))
         For lRow As Integer = 0 To ItemList.ItemCount - 1
             Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(lRow))
@@ -87,5 +89,8 @@ Partial Public Class StimulusResultTests
             Assert.AreEqual("561.2311", ItemList.Item(0, "Thr"))
         End If
         Assert.AreEqual(If(lType < 2, 4, 6), Played())
+        ' electric: MATLAB's pulses as .stm files, after one restart of the CI mode
+        Assert.AreEqual(lOutput <> 0, OutputServerLog().Contains(IO.Path.Combine(STIM.WorkDir, "Item1_R2.stm")))
+        Assert.IsFalse(bRestartCImode)
     End Sub
 End Class
