@@ -65,6 +65,59 @@ namespace ExpSuite.Tests
             for (int i = 0; i < 3; i++) Assert.AreEqual("200", FWintern.ItemList.get_Item(i, "Duration"));
         }
 
+        // Start Experiment as the main window runs it, from row lRow; a timer presses Space and the row's
+        // answer key (i, o, i) in turn, and Escape once row lEscAfter is finished (or after 15 s). True in bNext when
+        // "Nächster Ton..." showed.
+        string Run(int lRow, int lEscAfter, out bool bNext)
+        {
+            int lType = 0;
+            var flags = frmExp.EXPFLAGS.None;
+            Events.OnExpShow(ref lType, ref INISettings.grectExp, ref flags);
+            frmExp frm = ExpSuite.My.MyProject.Forms.frmExp;
+            bool bSpace = false, bShown = false;
+            var tmr = new Timer { Interval = 20 };
+            var sw = System.Diagnostics.Stopwatch.StartNew();
+            tmr.Tick += (s, e) =>
+            {
+                bShown |= frm.Controls.OfType<Label>().Any(l => l.Visible && l.Text == "Nächster Ton...");
+                bSpace = !bSpace;
+                if (sw.ElapsedMilliseconds > 15000 || lEscAfter >= 0 && FWintern.ItemList.get_ItemStatus(lEscAfter, "") == clsItemList.Status.FinishedOK)
+                    frm.ProcessKey(27);
+                else frm.ProcessKey(bSpace ? 32 : new[] { 73, 79, 73 }[FWintern.ItemList.ItemIndex]);
+            };
+            int[] lBreaks = { INISettings.glPreStimBreak, INISettings.glPreStimVisu, INISettings.glPostStimVisu, INISettings.glInterStimBreak };
+            INISettings.glPreStimBreak = INISettings.glPreStimVisu = INISettings.glPostStimVisu = INISettings.glInterStimBreak = 0;
+            tmr.Start();
+            try { return Events.OnStartExperiment(ref lRow); }
+            finally
+            {
+                tmr.Dispose();
+                frm.Hide();
+                bNext = bShown;
+                INISettings.glPreStimBreak = lBreaks[0]; INISettings.glPreStimVisu = lBreaks[1];
+                INISettings.glPostStimVisu = lBreaks[2]; INISettings.glInterStimBreak = lBreaks[3];
+            }
+        }
+
+        [Test]
+        public void StartExperimentAnswersEachItemUntilEscapeOrTheEnd()
+        {
+            clsItemList oItems = FWintern.ItemList;
+            Assert.AreEqual("", Run(0, 1, out bool bNext));
+            Assert.IsTrue(bNext);
+            Assert.AreEqual("a.wav|100|0|200|first", Row(0));
+            Assert.AreEqual("b.wav|200|1|200|", Row(1));
+            Assert.AreEqual("c.wav|100|||c, last", Row(2));
+            for (int i = 0; i < 3; i++)
+                Assert.AreEqual(i < 2 ? clsItemList.Status.FinishedOK : clsItemList.Status.Fresh, oItems.get_ItemStatus(i, ""));
+            Assert.That(oItems.get_Item(1, "ResponseTime"), Does.Match("^[0-9]+$"));
+            StringAssert.DoesNotContain("c.wav", OutputServerSupport.OutputServerLog());
+
+            Assert.AreEqual("", Run(2, -1, out bNext));
+            Assert.AreEqual("c.wav|100|0|200|c, last", Row(2));
+            Assert.AreEqual(clsItemList.Status.FinishedOK, oItems.get_ItemStatus(2, ""));
+        }
+
         [Test]
         public void TriggerOnWithoutItsPortEndsTheRunBeforeItStarts()
         {
