@@ -102,7 +102,9 @@ Module FWintern
         CallExp("Events", "OnLoad")
         INISettings.SetDefaults()
         If Len(INIOptions.gszLastSettings) <> 0 AndAlso IO.File.Exists(INIOptions.gszLastSettings) Then
-            Return INISettings.LoadSettings(INIOptions.gszLastSettings)
+            Dim szErr As String = INISettings.LoadSettings(INIOptions.gszLastSettings)
+            If Len(szErr) = 0 Then CallExp("EventsSettings", "OnSet")
+            Return szErr
         End If
         Return ""
     End Function
