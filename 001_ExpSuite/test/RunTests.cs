@@ -1,3 +1,5 @@
+using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -10,6 +12,7 @@ namespace ExpSuite.Tests
     public class RunTests
     {
         string mszDir;
+        ToolStripStatusLabel Status => ExpSuite.My.MyProject.Forms.frmMain.lblStatus;
 
         [SetUp]
         public void SetUp()
@@ -47,6 +50,7 @@ namespace ExpSuite.Tests
         {
             var texts = TestSupport.CloseMsgBoxes(() => Events.OnCreateAllStimuli());
             CollectionAssert.IsEmpty(texts);
+            Assert.AreEqual("All stimuli existing in corresponding subdirectory.", Status.Text);
             File.Delete(Path.Combine(mszDir, "wav", "b.wav"));
             File.Delete(Path.Combine(mszDir, "wav", "c.wav"));
             texts = TestSupport.CloseMsgBoxes(() => Events.OnCreateAllStimuli());
@@ -59,6 +63,7 @@ namespace ExpSuite.Tests
         {
             var texts = TestSupport.CloseMsgBoxes(() => Events.OnStimulateAll());
             CollectionAssert.IsEmpty(texts);
+            Assert.AreEqual("All items stimulated.", Status.Text);
             string szLog = OutputServerSupport.OutputServerLog();
             int[] lAt = new[] { "a", "b", "c" }.Select(sz => szLog.IndexOf("/Play/Load/0 " + mszDir + "\\wav\\" + sz + ".wav")).ToArray();
             Assert.That(lAt, Is.Ordered.And.All.GreaterThanOrEqualTo(0), szLog);
@@ -66,9 +71,9 @@ namespace ExpSuite.Tests
         }
 
         // Start Experiment as the main window runs it, from row lRow; a timer presses Space and the row's
-        // answer key (i, o, i) in turn, and Escape once row lEscAfter is finished (or after 15 s). True in bNext when
-        // "Nächster Ton..." showed.
-        string Run(int lRow, int lEscAfter, out bool bNext)
+        // answer key (i, o, i) in turn, and Escape once row lEscAfter is finished (or after 15 s).
+        // True in bNext when "Nächster Ton..." showed; szStatus gets the status lines.
+        string Run(int lRow, int lEscAfter, out bool bNext, List<string> szStatus)
         {
             int lType = 0;
             var flags = frmExp.EXPFLAGS.None;
@@ -77,6 +82,8 @@ namespace ExpSuite.Tests
             bool bSpace = false, bShown = false;
             var tmr = new Timer { Interval = 20 };
             var sw = System.Diagnostics.Stopwatch.StartNew();
+            EventHandler onStatus = (s, e) => szStatus.Add(Status.Text);
+            Status.TextChanged += onStatus;
             tmr.Tick += (s, e) =>
             {
                 bShown |= frm.Controls.OfType<Label>().Any(l => l.Visible && l.Text == "Nächster Ton...");
@@ -92,6 +99,7 @@ namespace ExpSuite.Tests
             finally
             {
                 tmr.Dispose();
+                Status.TextChanged -= onStatus;
                 frm.Hide();
                 bNext = bShown;
                 INISettings.glPreStimBreak = lBreaks[0]; INISettings.glPreStimVisu = lBreaks[1];
@@ -103,7 +111,8 @@ namespace ExpSuite.Tests
         public void StartExperimentAnswersEachItemUntilEscapeOrTheEnd()
         {
             clsItemList oItems = FWintern.ItemList;
-            Assert.AreEqual("", Run(0, 1, out bool bNext));
+            var szStatus = new List<string>();
+            Assert.AreEqual("", Run(0, 1, out bool bNext, szStatus));
             Assert.IsTrue(bNext);
             Assert.AreEqual("a.wav|100|0|200|first", Row(0));
             Assert.AreEqual("b.wav|200|1|200|", Row(1));
@@ -113,7 +122,9 @@ namespace ExpSuite.Tests
             Assert.That(oItems.get_Item(1, "ResponseTime"), Does.Match("^[0-9]+$"));
             StringAssert.DoesNotContain("c.wav", OutputServerSupport.OutputServerLog());
 
-            Assert.AreEqual("", Run(2, -1, out bNext));
+            CollectionAssert.DoesNotContain(szStatus, "Experiment finished.");
+            Assert.AreEqual("", Run(2, -1, out bNext, szStatus));
+            Assert.That(szStatus, Has.Some.Match(@"^Experiment duration: [0-9]+s \([0-9]+ms\)$"));
             Assert.AreEqual("c.wav|100|0|200|c, last", Row(2));
             Assert.AreEqual(clsItemList.Status.FinishedOK, oItems.get_ItemStatus(2, ""));
         }
@@ -137,9 +148,8 @@ namespace ExpSuite.Tests
             oItems.ItemCount = 5;
             oItems.set_Item(3, "ToneOnset", "200");
             oItems.set_Item(4, "ToneOnset", "100");
-            string[] szResp = { "0", "1", "1", "1", "1" };
+            string[] szResp = { "0", "1", "", "1", "1" };
             for (int i = 0; i < 5; i++) oItems.set_Item(i, "Response", szResp[i]);
-            oItems.set_Item(2, "Response", "");
             Assert.AreEqual("", Result.PlotResults());
             frmPlot frm = Application.OpenForms.OfType<frmPlot>().Single();
             frm.Close();
