@@ -281,7 +281,7 @@ SSExit:
                 End If
 
                 gstLeft.szStimFile = szFileName
-                gstLeft.freqPar = gfreqParL
+                gstLeft.freqPar = CopyArray(gfreqParL)
 
                 gstLeft.lElectrode = lEl
                 ' Times are converted to counts of sTimeBase. For example, a CPP of 500 with a
@@ -312,7 +312,7 @@ SSExit:
                 End If
 
                 gstRight.szStimFile = szFileName
-                gstRight.freqPar = gfreqParR
+                gstRight.freqPar = CopyArray(gfreqParR)
 
                 gstRight.lElectrode = lEl
                 gstRight.lPulsePeriod = CInt(lCPP / gstRight.sTimeBase)
