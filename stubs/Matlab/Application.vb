@@ -29,7 +29,7 @@ Public Class Application
             If Len(szRes) <> 0 Then szOut.Add(szRes)
             If szRes.StartsWith("Error") Then Exit For
         Next
-        Return Join(szOut.ToArray(), vbLf)
+        Return String.Join(vbLf, szOut)
     End Function
 
     ''' <summary>Value of variable szName: a Double when it is 1x1, else its Double(,) or String.</summary>
