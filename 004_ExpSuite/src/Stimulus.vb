@@ -147,7 +147,7 @@ Module Stimulus
         Dim szStrategy As String = Trim(ItemList.Item(lRow, "Stimulation Strategy"))
         If Len(szStrategy) = 0 Then Return "Stimulation Strategy required. Please insert a valid strategy."
         frmMain.SetStatus("Generating pulse sequences ... Please wait.")
-        szRet = Matlab("[out_L,out_R] = SELECTspeech_CIModePlayStimulus(stimPar," & TStr(INISettings.glSamplingRate) & "," & MStr(szStrategy) & "," & TStr(Val(ConstValue("Stimulus Level"))) & "," & TStr(Val(ConstValue("ILD Offset"))) & "," & MStr(ConstValue("AGC in use (CI only)")) & "," & MStr(ConstValue("SELECT Weights (CI only)")) & "," & MStr(IO.Path.Combine(STIM.WorkDir, szL)) & "," & MStr(IO.Path.Combine(STIM.WorkDir, szR)) & ");")
+        szRet = Matlab("[out_L,out_R] = SELECTspeech_CIModePlayStimulus(stimPar," & TStr(INISettings.glSamplingRate) & "," & MatlabString(szStrategy) & "," & TStr(Val(ConstValue("Stimulus Level"))) & "," & TStr(Val(ConstValue("ILD Offset"))) & "," & MatlabString(ConstValue("AGC in use (CI only)")) & "," & MatlabString(ConstValue("SELECT Weights (CI only)")) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szL)) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szR)) & ");")
         If InStr(LCase(szRet), "error") <> 0 Then Return "Matlab cannot proceed with function SELECTspeech_CIModePlayStimulus:" & vbCrLf & szRet
         szL = IO.Path.ChangeExtension(szL, ".stm")
         szR = IO.Path.ChangeExtension(szR, ".stm")
@@ -166,11 +166,6 @@ Module Stimulus
         szRet = AssembleStimulus(gblnShowStimulus)
         CloseStimulus()
         Return szRet
-    End Function
-
-    ''' <summary>A MATLAB string literal of szText.</summary>
-    Private Function MStr(ByVal szText As String) As String
-        Return "'" & Replace(szText, "'", "''") & "'"
     End Function
 
     ''' <summary>RMS of a signal.</summary>

@@ -76,7 +76,7 @@ Partial Public Class StimulusResultTests
         bRestartCImode = lOutput <> 0
         Assert.AreEqual("", Run("101"))
         For lRow As Integer = 0 To ItemList.ItemCount - 1
-            Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(lRow))
+            Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(lRow), ItemList.Item(lRow, "Description"))
         Next
         If lType < 2 Then
             ' one trial per item; Order -1 / +1 named the right answer
