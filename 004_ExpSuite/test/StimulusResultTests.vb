@@ -137,7 +137,10 @@ Imports ExpSuite
         IO.File.WriteAllText(szIni, "[Constants]" & vbLf & "MaxReversals=5" & vbLf)
         Assert.AreEqual("", INISettings.LoadSettings(szIni))
         Assert.AreEqual(5, glNta)
-        gconstExp(8).varValue = "3"
+        Dim frm As frmSettings = Global.ExpSuite.My.MyProject.Forms.frmSettings
+        frm.Show()
+        frm.grdConst.Rows.Cast(Of DataGridViewRow).First(Function(r) r.Tag = 8).Cells(1).Value = "3"
+        frm.cmdOK.PerformClick()
         Assert.AreEqual(3, glNta)
     End Sub
 
