@@ -74,6 +74,7 @@ Partial Public Class StimulusResultTests
         Server()
         INISettings.gStimOutput = lOutput
         bRestartCImode = lOutput <> 0
+        ItemList.Item(0, "ReversalVec") = "1 2"   ' left from an earlier run: a fresh item starts without it
         Assert.AreEqual("", Run("101"))
         For lRow As Integer = 0 To ItemList.ItemCount - 1
             Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(lRow), ItemList.Item(lRow, "Description"))
