@@ -93,6 +93,7 @@ Module Stimulus
                     .Item(lRow, szStart) = ""
                 End If
                 szErr = ReadWav(IO.Path.Combine(szDir, .Item(lRow, szSent)), dS)
+                If Len(szErr) = 0 And dS.Length = 0 Then szErr = "The sentence " & .Item(lRow, szSent) & " is empty."
                 If Len(szErr) Then Return szErr
                 If Len(.Item(lRow, szStart)) = 0 Then .Item(lRow, szStart) = TStr(mRnd.Next(Math.Max(0, dS.Length - lN) + 1))
                 Dim lStart As Integer = CInt(Val(.Item(lRow, szStart)))
@@ -181,7 +182,7 @@ Module Stimulus
     ''' Reads by linear interpolation at the positions dStart + i·dStep (i from 0): dStep below 1 stretches
     ''' (lower pitch), dStart delays. Samples outside the signal are 0.
     ''' </summary>
-    Friend Function Resample(ByVal d() As Double, ByVal dStep As Double, Optional ByVal dDelay As Double = 0) As Double()
+    Private Function Resample(ByVal d() As Double, ByVal dStep As Double, Optional ByVal dDelay As Double = 0) As Double()
         Dim dOut(CInt(Math.Floor((d.Length - 1) / dStep + Math.Max(0, dDelay)))) As Double
         For lX As Integer = 0 To dOut.Length - 1
             Dim dPos As Double = lX * dStep - dDelay
