@@ -80,6 +80,9 @@ Module Events
             .AddCol("T Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
             .AddCol("M1 Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
             .AddCol("M2 Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
+            .AddCol("T ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
+            .AddCol("M1 ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
+            .AddCol("M2 ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
             .AddCol("Target", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Target filename
             .AddCol("Masker 1", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Masker 1 filename
             .AddCol("Masker 2", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Masker 2 filename
@@ -100,6 +103,9 @@ Module Events
             .AddCol("T Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
             .AddCol("M1 Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
             .AddCol("M2 Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
+            .AddCol("T Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
+            .AddCol("M1 Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
+            .AddCol("M2 Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
             .AddCol("M2 Offsets", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "ms") 'Masker 2 Offset
             ' The turnaround count i that drives CalcFi and the stop rule.
             .AddCol("Turnarounds (i)", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized) 'calc from turnarounds
@@ -1204,10 +1210,10 @@ ERROR_HANDLER:
                         'Count correct
                         Dim dCorrect As Double
                         dCorrect = 0
-                        If Mid(szCorrectWords, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
+                        If Mid(szTarget, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
+                        If Mid(szTarget, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
+                        If Mid(szTarget, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
+                        If Mid(szTarget, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
 
                         frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & " correct: " & TStr(dCorrect) & "/" & TStr(iresing))
                         'Check if the function has been canceled
@@ -1284,15 +1290,15 @@ ERROR_HANDLER:
                             .ItemStatus(.ItemIndex, "") = clsItemList.Status.FinishedOK
                         End If
 
-                    ' Constant SNR: the same trial flow with fixed levels. TARGET, RESPONSE and
+                    ' Constant SNR: the same trial flow with fixed levels. TARGET, RESPONSES and
                     ' CORRECT are overwritten rather than appended, and each row is finished after
                     ' one trial.
                     Case 2, 3 'Constant SNR conditions
 
                         .Item(.ItemIndex, "MASKER 1") = ""
                         .Item(.ItemIndex, "MASKER 2") = ""
-                        .Item(.ItemIndex, "M2 OFFSET") = ""
-                        .Item(.ItemIndex, "RESPONSE") = ""
+                        .Item(.ItemIndex, "M2 OFFSETS") = ""
+                        .Item(.ItemIndex, "RESPONSES") = ""
                         .Item(.ItemIndex, "Correct") = ""
 
                         .Item(.ItemIndex, "RESPONSE CONDITION") = Trim(.Item(.ItemIndex, "RESPONSE CONDITION"))
@@ -1491,7 +1497,7 @@ ERROR_HANDLER:
                         'listen to user's interactions
                         Dim szResponses As String
                         szResponses = GetResponses()
-                        .Item(.ItemIndex, "RESPONSE") = szResponses
+                        .Item(.ItemIndex, "RESPONSES") = szResponses
 
                         'Check if the function has been canceled
                         If gblnCancel Then GoTo USER_CANCELED
@@ -1499,10 +1505,10 @@ ERROR_HANDLER:
                         'Count correct
                         Dim dCorrect As Double
                         dCorrect = 0
-                        If Mid(szCorrectWords, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
+                        If Mid(szTarget, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
+                        If Mid(szTarget, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
+                        If Mid(szTarget, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
+                        If Mid(szTarget, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
 
                         frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & " correct: " & TStr(dCorrect) & "/" & TStr(iresing))
                         'Check if the function has been canceled
