@@ -4,17 +4,8 @@ Option Explicit On
 Imports NUnit.Framework
 Imports ExpSuite
 
+''' <summary>003's jobs, each through its own Events as the main window calls them.</summary>
 <TestFixture()> Public Class JobTests
-    ''' <summary>A list of two items: masker male and quiet, all four words tested.</summary>
-    Private Sub SmallList()
-        INISettings.gvarExp(2).varValue = {"male", "quiet"}
-        INISettings.gvarExp(3).varValue = {"14"}
-        INISettings.gvarExp(4).varValue = {"-90"}
-        INISettings.gvarExp(5).varValue = {"16"}
-        INISettings.gvarExp(8).varValue = {"2 3 4 5"}
-        Assert.AreEqual(0, Events.OnCreateItemList())
-    End Sub
-
     <Test()> Public Sub CreateItemListCrossesTheVariables()
         Start(3)
         Assert.AreEqual(0, Events.OnCreateItemList())
@@ -29,9 +20,8 @@ Imports ExpSuite
     End Sub
 
     <Test()> Public Sub CreateAllStimuliWritesTheFilesOfEveryItem()
-        Start(0)
-        SmallList()
-        Assert.IsEmpty(CloseMsgBoxes(Sub() Events.OnCreateAllStimuli()))
+        NewList(0)
+        Assert.IsEmpty(CloseMsgBoxes(Sub() FWintern.CallExp("Events", "OnCreateAllStimuli")))
         For lX As Integer = 0 To 1
             StringAssert.IsMatch("^0\d{4}\.wav$", ItemList.Item(lX, "TARGET"))
             Assert.That(IO.File.Exists(IO.Path.Combine(STIM.WorkDir, "item" & TStr(lX + 1) & "_L.wav")))
@@ -39,5 +29,22 @@ Imports ExpSuite
         Next
         ItemList.Item(1, "HRTF SET") = "missing.sofa"
         StringAssert.Contains("missing.sofa", CloseMsgBoxes(Sub() Events.OnCreateAllStimuli())(0))
+    End Sub
+
+    <Test()> Public Sub StimulateSelectedPlaysTheItemsStimulus()
+        NewList(1)
+        Dim szL As String = "", szR As String = "", lTO As Integer = 0
+        Assert.AreEqual("", Events.OnStimulateSelected(0, lTO, szL, szR))
+        Assert.AreEqual(50, lTO, "the duration of the 50-ms sentence")
+        For Each sz As String In {"/Play/Load/0 " & IO.Path.Combine(STIM.WorkDir, "item1_L.wav"), "/Play/Load/1 " & IO.Path.Combine(STIM.WorkDir, "item1_R.wav"), "-> /Play/Finished", "/DAC/SetVol/* 0"}
+            Assert.IsTrue(WaitForLog(sz), sz & " in:" & vbLf & OutputServerLog())
+        Next
+    End Sub
+
+    <Test()> Public Sub StimulateAllPlaysEveryItemInTurn()
+        NewList(2)
+        Assert.IsEmpty(CloseMsgBoxes(Sub() Events.OnStimulateAll()))
+        Assert.IsTrue(WaitForLog("/Play/Load/0 " & IO.Path.Combine(STIM.WorkDir, "item2_L.wav")), OutputServerLog())
+        Assert.AreEqual(2, Split(OutputServerLog(), "-> /Play/Finished").Length - 1)
     End Sub
 End Class

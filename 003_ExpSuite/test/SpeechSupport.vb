@@ -23,6 +23,29 @@ Friend Module SpeechSupport
         INISettings.gvarExp(7).varValue = New String() {"test.sofa"}
     End Sub
 
+    ''' <summary>
+    ''' Starts type lType with a list of two items (maskers male and quiet, words szCondition tested), the
+    ''' output server stand-in, no pauses, maskers without offset and calibrated channels.
+    ''' </summary>
+    Friend Sub NewList(ByVal lType As Integer, Optional ByVal szCondition As String = "2 3 4 5")
+        Start(lType)
+        INISettings.gvarExp(2).varValue = {"male", "quiet"}
+        INISettings.gvarExp(3).varValue = {"14"}
+        INISettings.gvarExp(4).varValue = {"-90"}
+        INISettings.gvarExp(5).varValue = {"16"}
+        INISettings.gvarExp(8).varValue = {szCondition}
+        Assert.AreEqual(0, Events.OnCreateItemList())
+        INISettings.gconstExp(3).varValue = "0"
+        INISettings.gconstExp(5).varValue = "0"
+        INISettings.gfreqParL = {New FreqParameter}
+        INISettings.gfreqParR = {New FreqParameter}
+        StartOutputServer()
+        INISettings.glPreStimBreak = 0
+        INISettings.glPreStimVisu = 0
+        INISettings.glPostStimVisu = 0
+        INISettings.glInterStimBreak = 0
+    End Sub
+
     ''' <summary>A 50-ms noise at a quarter of full scale, 48 kHz.</summary>
     Friend Function Noise() As Double()
         Dim rnd As New Random(1)
