@@ -80,9 +80,6 @@ Module Events
             .AddCol("T Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
             .AddCol("M1 Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
             .AddCol("M2 Azi", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAngle Or clsItemList.ItemListFlags.ifVectorized, , -360, 360) 'Azimuths
-            .AddCol("T ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
-            .AddCol("M1 ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
-            .AddCol("M2 ITD", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us") 'ITDs of the ITD types
             .AddCol("Target", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Target filename
             .AddCol("Masker 1", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Masker 1 filename
             .AddCol("Masker 2", clsItemList.ItemListFlags.ifVectorized, "*.wav") 'Masker 2 filename
@@ -103,9 +100,6 @@ Module Events
             .AddCol("T Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
             .AddCol("M1 Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
             .AddCol("M2 Start Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Start amplitude
-            .AddCol("T Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
-            .AddCol("M1 Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
-            .AddCol("M2 Amp", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifAmp, "dB", -120, 120) 'Levels of the constant types
             .AddCol("M2 Offsets", clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "ms") 'Masker 2 Offset
             ' The turnaround count i that drives CalcFi and the stop rule.
             .AddCol("Turnarounds (i)", clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized) 'calc from turnarounds
@@ -1290,7 +1284,7 @@ ERROR_HANDLER:
                             .ItemStatus(.ItemIndex, "") = clsItemList.Status.FinishedOK
                         End If
 
-                    ' Constant SNR: the same trial flow with fixed levels. TARGET, RESPONSES and
+                    ' Constant SNR: the same trial flow with fixed levels. TARGET, RESPONSE and
                     ' CORRECT are overwritten rather than appended, and each row is finished after
                     ' one trial.
                     Case 2, 3 'Constant SNR conditions
@@ -1298,7 +1292,7 @@ ERROR_HANDLER:
                         .Item(.ItemIndex, "MASKER 1") = ""
                         .Item(.ItemIndex, "MASKER 2") = ""
                         .Item(.ItemIndex, "M2 OFFSETS") = ""
-                        .Item(.ItemIndex, "RESPONSES") = ""
+                        .Item(.ItemIndex, "RESPONSE") = ""
                         .Item(.ItemIndex, "Correct") = ""
 
                         .Item(.ItemIndex, "RESPONSE CONDITION") = Trim(.Item(.ItemIndex, "RESPONSE CONDITION"))
@@ -1497,7 +1491,7 @@ ERROR_HANDLER:
                         'listen to user's interactions
                         Dim szResponses As String
                         szResponses = GetResponses()
-                        .Item(.ItemIndex, "RESPONSES") = szResponses
+                        .Item(.ItemIndex, "RESPONSE") = szResponses
 
                         'Check if the function has been canceled
                         If gblnCancel Then GoTo USER_CANCELED

@@ -52,7 +52,7 @@ Imports ExpSuite
                 Else
                     Assert.AreEqual("4", ItemList.Item(lRow, "CORRECT"))
                 End If
-                Assert.AreEqual(Mid(szTarget, 2, 4), Split(ItemList.Item(lRow, "RESPONSES"), " ")(0))
+                Assert.AreEqual(Mid(szTarget, 2, 4), Split(ItemList.Item(lRow, {"RESPONSES", "RESPONSE"}(lType \ 2)), " ")(0))
             Next
         Next
     End Sub
@@ -61,7 +61,7 @@ Imports ExpSuite
         NewList(2, "3 5")
         Assert.AreEqual("", Run("1"))
         Dim szTarget As String = ItemList.Item(0, "TARGET")
-        StringAssert.IsMatch("^x" & Mid(szTarget, 3, 1) & "x[^" & Mid(szTarget, 5, 1) & "]$", ItemList.Item(0, "RESPONSES"))
+        StringAssert.IsMatch("^x" & Mid(szTarget, 3, 1) & "x[^" & Mid(szTarget, 5, 1) & "]$", ItemList.Item(0, "RESPONSE"))
         Assert.AreEqual("1", ItemList.Item(0, "CORRECT"))
     End Sub
 End Class

@@ -12,11 +12,12 @@ Imports ExpSuite
 Friend Module SpeechSupport
     Private mszData As String
 
-    ''' <summary>Starts the program with experiment type lType; its data directories point at the test's files.</summary>
+    ''' <summary>Starts the program with experiment type lType (applied as Settings' OK does); its data directories point at the test's files.</summary>
     Friend Sub Start(ByVal lType As Integer)
         StartProgram(GetType(ExpSuite.FWintern).Assembly)
         If mszData Is Nothing Then mszData = MakeData()
         INISettings.glExpType = lType
+        EventsSettings.OnSet()
         DataDirectory.Path(DataDirectory.IndexOf("Sound Files Target")) = IO.Path.Combine(mszData, "target")
         DataDirectory.Path(DataDirectory.IndexOf("Sound Files Masker")) = mszData
         DataDirectory.Path(DataDirectory.IndexOf("HRTF Files")) = mszData
