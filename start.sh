@@ -10,7 +10,7 @@ case "$1" in
   *) echo "usage: $0 001|003|004|005" >&2; exit 2 ;;
 esac
 dotnet build ExpSuite.slnx -v q -nologo >/dev/null
-cp stubs/Matlab/bin/Debug/Matlab.dll "$DIR/"
+cp stubs/Matlab/bin/Debug/MatlabStub.dll "$DIR/"
 export MONO_IOMAP=all
 if ! pgrep -f OutputServer.exe >/dev/null; then
   mono stubs/OutputServer/bin/Debug/OutputServer.exe >/tmp/OutputServer.log 2>&1 &
