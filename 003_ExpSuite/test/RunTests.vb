@@ -57,6 +57,17 @@ Imports ExpSuite
         Next
     End Sub
 
+    <Test()> Public Sub StartExperimentPlaysElectricStimuliMadeByMatlab()
+        NewList(0, , STIM.GENMODE.genElectricalRIB)
+        INISettings.gconstExp(1).varValue = "0.3"
+        Events.OnConnect()
+        Assert.AreEqual("", Run("404"))
+        Assert.AreEqual({clsItemList.Status.FinishedOK, clsItemList.Status.FinishedOK}, {ItemList.ItemStatus(0), ItemList.ItemStatus(1)})
+        Assert.IsTrue(WaitForLog("/Play/Load/1 " & IO.Path.Combine(STIM.WorkDir, "item2_R.stm")), OutputServerLog())
+        StringAssert.StartsWith("ExpSuite electric stimulus", IO.File.ReadAllText(IO.Path.Combine(STIM.WorkDir, "item2_R.stm")))
+        Assert.AreEqual(6, Split(OutputServerLog(), "-> /Play/Finished").Length - 1)
+    End Sub
+
     <Test()> Public Sub OnlyTheRightWordsOfTheTestedGroupsCount()
         NewList(2, "3 5")
         Assert.AreEqual("", Run("1"))

@@ -17,6 +17,7 @@ Friend Module SpeechSupport
         StartProgram(GetType(ExpSuite.FWintern).Assembly)
         If mszData Is Nothing Then mszData = MakeData()
         INISettings.glExpType = lType
+        INISettings.gStimOutput = STIM.GENMODE.genAcoustical
         EventsSettings.OnSet()
         DataDirectory.Path(DataDirectory.IndexOf("Sound Files Target")) = IO.Path.Combine(mszData, "target")
         DataDirectory.Path(DataDirectory.IndexOf("Sound Files Masker")) = mszData
@@ -25,11 +26,13 @@ Friend Module SpeechSupport
     End Sub
 
     ''' <summary>
-    ''' Starts type lType with a list of two items (maskers male and quiet, words szCondition tested), the
-    ''' output server stand-in, no pauses, maskers without offset and calibrated channels.
+    ''' Starts type lType with a list of two items (maskers male and quiet, words szCondition tested, output
+    ''' device lOutput with the strategy "Clinical"), the output server stand-in, no pauses, maskers without offset and calibrated channels.
     ''' </summary>
-    Friend Sub NewList(ByVal lType As Integer, Optional ByVal szCondition As String = "2 3 4 5")
+    Friend Sub NewList(ByVal lType As Integer, Optional ByVal szCondition As String = "2 3 4 5", Optional ByVal lOutput As STIM.GENMODE = STIM.GENMODE.genAcoustical)
         Start(lType)
+        INISettings.gStimOutput = lOutput
+        INISettings.gvarExp(9).varValue = {"Clinical"}
         INISettings.gvarExp(2).varValue = {"male", "quiet"}
         INISettings.gvarExp(3).varValue = {"14"}
         INISettings.gvarExp(4).varValue = {"-90"}
