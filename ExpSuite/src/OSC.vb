@@ -94,6 +94,22 @@ Module OSC
         Return udp
     End Function
 
+    ''' <summary>Length of a stimulus file in ms: from a WAV header, or from the "Duration=" line of an .stm file (0 without one); -1 when unreadable.</summary>
+    Public Function StimulusLength(ByVal szFile As String) As Double
+        If IO.Path.GetExtension(szFile).ToLowerInvariant() = ".stm" Then
+            If Not IO.File.Exists(szFile) Then Return -1
+            For Each szLine As String In IO.File.ReadLines(szFile)
+                Dim asz() As String = szLine.Split("="c)
+                If asz.Length = 2 AndAlso asz(0).Trim().ToLowerInvariant() = "duration" Then Return Val(asz(1))
+            Next
+            Return 0
+        End If
+        Dim lRate As Integer
+        Dim lFrames As Long = WaveFrames(szFile, lRate)
+        If lFrames < 0 Then Return -1
+        Return lFrames * 1000.0 / lRate
+    End Function
+
     ''' <summary>
     ''' Reads the header of the WAV file szFile: returns its number of sample frames and sets lRate to its
     ''' sampling rate; -1 when the file cannot be read as WAV.

@@ -91,15 +91,16 @@ Module Output
     End Function
 
     ''' <summary>
-    ''' Duration of the WAV file szFile in ms, read from its header; -1 when it is not readable.
-    ''' lSignalDuration gets its length in samples.
+    ''' Duration of the stimulus file szFile in ms, read from its WAV or .stm header; -1 when it is not readable.
+    ''' lSignalDuration gets the length of a WAV file in samples.
     ''' </summary>
     Public Function GetStimulusDuration(ByVal szFile As String, Optional ByRef lSignalDuration As Integer = 0) As Integer
         Dim lRate As Integer
         Dim lFrames As Long = OSC.WaveFrames(szFile, lRate)
-        If lFrames < 0 Then Return -1
-        lSignalDuration = CInt(lFrames)
-        Return CInt(Math.Round(lFrames * 1000.0 / lRate))
+        If lFrames >= 0 Then lSignalDuration = CInt(lFrames)
+        Dim dLength As Double = OSC.StimulusLength(szFile)
+        If dLength < 0 Then Return -1
+        Return CInt(Math.Round(dLength))
     End Function
 
     ''' <summary>

@@ -16,6 +16,7 @@ Option Explicit On
 '''   FadeIn=lFadeIn
 '''   FadeOut=lFadeOut
 '''   PulseNr=lPulseNr
+'''   Duration=ms                           (the larger of PulseNr and the columns of stimVec, times TimeBase in us)
 '''   Channels=n                            (entries of freqPar, then one line per entry:)
 '''   Channel0=sAmp sTHR sMCL sPhDur sBandwidth sCenterFreq sSPLOffset
 '''   Pulses=rows columns                   (size of stimVec, then one line per row of stimVec,
@@ -109,6 +110,7 @@ Module STIM
             sb.AppendLine("FadeIn=" & TStr(.lFadeIn))
             sb.AppendLine("FadeOut=" & TStr(.lFadeOut))
             sb.AppendLine("PulseNr=" & TStr(.lPulseNr))
+            sb.AppendLine("Duration=" & TStr(Math.Max(.lPulseNr, lCols) * .sTimeBase / 1000))
             sb.AppendLine("Channels=" & TStr(GetUbound(.freqPar) + 1))
             For lX As Integer = 0 To GetUbound(.freqPar)
                 With .freqPar(lX)

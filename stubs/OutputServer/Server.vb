@@ -85,7 +85,7 @@ Module Server
                     mStream(szN) = String.Join(" ", varArgs.Select(Function(v) Txt(v)))
                 Case "/Play/Load"
                     mFile(szN) = CStr(varArgs(0))
-                    mLength(szN) = FileLength(mFile(szN))
+                    mLength(szN) = OSC.StimulusLength(mFile(szN))
                     Log("   player " & szN & ": " & IIf(mLength(szN) < 0, "cannot read the file", Txt(mLength(szN)) & " ms"))
                 Case "/Play/Start"
                     mepPlay = ep
@@ -102,22 +102,6 @@ Module Server
             Log("   error: " & ex.Message)
         End Try
     End Sub
-
-    ''' <summary>Length of a stimulus file in ms: from the WAV header, or from the "Duration=" line of an .stm header (0 without one); -1 when unreadable.</summary>
-    Private Function FileLength(ByVal szFile As String) As Double
-        If IO.Path.GetExtension(szFile).ToLowerInvariant() = ".stm" Then
-            If Not IO.File.Exists(szFile) Then Return -1
-            For Each szLine As String In IO.File.ReadLines(szFile)
-                Dim asz() As String = szLine.Split("="c)
-                If asz.Length = 2 AndAlso asz(0).Trim().ToLowerInvariant() = "duration" Then Return Val(asz(1))
-            Next
-            Return 0
-        End If
-        Dim lRate As Integer
-        Dim lFrames As Long = OSC.WaveFrames(szFile, lRate)
-        If lFrames < 0 Then Return -1
-        Return lFrames * 1000.0 / lRate
-    End Function
 
     Private Sub Answer(ByVal udp As UdpClient, ByVal ep As IPEndPoint, ByVal szAddress As String, ByVal ParamArray varArgs() As Object)
         Log("-> " & szAddress & String.Concat(varArgs.Select(Function(v) " " & Txt(v))))
