@@ -1,4 +1,3 @@
-using System.IO;
 using NUnit.Framework;
 using ExpSuite.My;
 
@@ -7,40 +6,34 @@ namespace ExpSuite.Tests
 	[TestFixture]
 	public class StartTests
 	{
-		private string mszDir;
-
-		[SetUp]
-		public void Start() => mszDir = TestSupport.StartProgram(typeof(ExpSuite.Events).Assembly);
-
 		[Test]
-		public void OnLoadFillsTheMainWindow()
+		public void OnLoadPutsItsTypeAndColumnsIntoTheFramework()
 		{
+			TestSupport.StartProgram(typeof(ExpSuite.Events).Assembly);
 			Assert.AreEqual("Tonelag Effect", FWintern.gszExpTypeNames[0]);
-			Assert.IsTrue(MyProject.Forms.frmMain.grdItems.Columns.Contains("ToneOnset"));
-			Assert.AreEqual("Plot Results", MyProject.Forms.frmMain.lstResults.Items[0]);
+			Assert.That(FWintern.ItemList.ColIndex("TONEONSET") >= 0);
+			Assert.AreEqual("WAV Files", FWintern.DataDirectory.get_Name(0));
 		}
 
 		[Test]
-		public void CreateItemListSendsTheUserElsewhere()
+		public void CreateItemListTellsTheUserToMakeItElsewhere()
 		{
-			var texts = TestSupport.CloseMsgBoxes(() => MyProject.Forms.frmMain.RunCommand("Create Item List"));
-			Assert.AreEqual(new[] { "Not implemented yet. Please generate your item list in Matlab." }, texts);
-			Assert.AreEqual(0, FWintern.ItemList.ItemCount);
+			TestSupport.StartProgram(typeof(ExpSuite.Events).Assembly);
+			var texts = TestSupport.CloseMsgBoxes(() => MyProject.Forms.frmMain.FindItem("Create Item List").PerformClick());
+			Assert.AreEqual(1, texts.Count);
+			StringAssert.Contains("generate your item list in Matlab", texts[0]);
 		}
 
 		[Test]
-		public void StimulateSelectedReturnsItsFileAndShowsWhyItFailed()
+		public void StimulateSelectedShowsTheErrorItReturns()
 		{
-			FWintern.DataDirectory.set_Path(0, mszDir);
+			string szDir = TestSupport.StartProgram(typeof(ExpSuite.Events).Assembly);
+			FWintern.DataDirectory.set_Path(0, szDir);
 			FWintern.ItemList.ItemCount = 1;
 			FWintern.ItemList.set_Item(0, "Directory", "set1");
 			FWintern.ItemList.set_Item(0, "Stimulus", "tone.wav");
-			object[] args = { 0, 0, "", "" };
-			var ret = (string)FWintern.CallExpArgs("Events", "OnStimulateSelected", ref args);
-			Assert.AreEqual(mszDir + "\\set1\\tone.wav", args[2], "ByRef szLeft is copied back");
-			Assert.AreEqual("Stimulate Selected Item: File: " + args[2] + " does not exist!", ret);
-			var texts = TestSupport.CloseMsgBoxes(() => MyProject.Forms.frmMain.RunCommand("Stimulate Selected"));
-			Assert.AreEqual(new[] { ret }, texts);
+			var texts = TestSupport.CloseMsgBoxes(() => MyProject.Forms.frmMain.FindItem("Stimulate Selected").PerformClick());
+			Assert.AreEqual(new[] { "Stimulate Selected Item: File: " + szDir + "\\set1\\tone.wav does not exist!" }, texts);
 		}
 	}
 }

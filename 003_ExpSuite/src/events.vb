@@ -1204,10 +1204,10 @@ ERROR_HANDLER:
                         'Count correct
                         Dim dCorrect As Double
                         dCorrect = 0
-                        If Mid(szCorrectWords, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
+                        If Mid(szTarget, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
+                        If Mid(szTarget, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
+                        If Mid(szTarget, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
+                        If Mid(szTarget, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
 
                         frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & " correct: " & TStr(dCorrect) & "/" & TStr(iresing))
                         'Check if the function has been canceled
@@ -1291,7 +1291,7 @@ ERROR_HANDLER:
 
                         .Item(.ItemIndex, "MASKER 1") = ""
                         .Item(.ItemIndex, "MASKER 2") = ""
-                        .Item(.ItemIndex, "M2 OFFSET") = ""
+                        .Item(.ItemIndex, "M2 OFFSETS") = ""
                         .Item(.ItemIndex, "RESPONSE") = ""
                         .Item(.ItemIndex, "Correct") = ""
 
@@ -1499,10 +1499,10 @@ ERROR_HANDLER:
                         'Count correct
                         Dim dCorrect As Double
                         dCorrect = 0
-                        If Mid(szCorrectWords, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
-                        If Mid(szCorrectWords, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
+                        If Mid(szTarget, 2, 1) = Mid(szResponses, 1, 1) Then dCorrect += 1
+                        If Mid(szTarget, 3, 1) = Mid(szResponses, 2, 1) Then dCorrect += 1
+                        If Mid(szTarget, 4, 1) = Mid(szResponses, 3, 1) Then dCorrect += 1
+                        If Mid(szTarget, 5, 1) = Mid(szResponses, 4, 1) Then dCorrect += 1
 
                         frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & " correct: " & TStr(dCorrect) & "/" & TStr(iresing))
                         'Check if the function has been canceled

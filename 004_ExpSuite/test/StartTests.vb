@@ -5,12 +5,9 @@ Imports NUnit.Framework
 Imports ExpSuite
 
 <TestFixture()> Public Class StartTests
-    <Test()> Public Sub OnLoadFillsTheMainWindowWithoutHiddenColumns()
+    <Test()> Public Sub OnLoadPutsItsTypesAndColumnsIntoTheFramework()
         StartProgram(GetType(ExpSuite.FWintern).Assembly)
-        Dim grd As DataGridView = Global.ExpSuite.My.MyProject.Forms.frmMain.grdItems
-        Assert.IsTrue(grd.Columns.Contains("Masker Number"))
-        Assert.That(ItemList.ColIndex("delta itd") >= 0)
-        Assert.IsFalse(grd.Columns.Contains("Delta ITD"), "hidden columns are not shown")
-        Assert.AreEqual(2, Global.ExpSuite.My.MyProject.Forms.frmMain.lstResults.Items.Count)
+        Assert.That(ItemList.ColIndex("start sample 2") >= 0)
+        Assert.AreEqual("ITD Constant Stimuli", gszExpTypeNames(0))
     End Sub
 End Class

@@ -108,7 +108,9 @@ Module FWintern
         CallExp("Events", "OnLoad")
         INISettings.SetDefaults()
         If Len(INIOptions.gszLastSettings) <> 0 AndAlso IO.File.Exists(INIOptions.gszLastSettings) Then
-            szErr = Trim(szErr & " " & INISettings.LoadSettings(INIOptions.gszLastSettings))
+            Dim szLoad As String = INISettings.LoadSettings(INIOptions.gszLastSettings)
+            If Len(szLoad) = 0 Then CallExp("EventsSettings", "OnSet")
+            szErr = Trim(szErr & " " & szLoad)
         End If
         Return szErr
     End Function

@@ -29,10 +29,8 @@ Public Class frmPlot
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint, True)
     End Sub
 
-    ''' <summary>Adds a series; without x values the points are numbered 1, 2, ...</summary>
+    ''' <summary>Adds a series.</summary>
     Public Sub AddSeries(ByVal szName As String, ByVal adX() As Double, ByVal adY() As Double, Optional ByVal blnMarkersOnly As Boolean = False)
-        If adY Is Nothing Then adY = New Double() {}
-        If adX Is Nothing Then adX = Enumerable.Range(1, adY.Length).Select(Function(l) CDbl(l)).ToArray()
         Series.Add(New PlotSeries With {.szName = szName, .adX = adX, .adY = adY, .blnMarkersOnly = blnMarkersOnly})
         Invalidate()
     End Sub
@@ -82,7 +80,7 @@ Public Class frmPlot
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         Dim xs As New List(Of Double), ys As New List(Of Double)
         For Each s As PlotSeries In Series
-            For lX As Integer = 0 To Math.Min(s.adX.Length, s.adY.Length) - 1
+            For lX As Integer = 0 To Math.Min(GetUbound(s.adX), GetUbound(s.adY))
                 If Not Double.IsNaN(s.adX(lX)) And Not Double.IsNaN(s.adY(lX)) Then xs.Add(s.adX(lX)) : ys.Add(s.adY(lX))
             Next
         Next
@@ -128,7 +126,7 @@ Public Class frmPlot
         For lS As Integer = 0 To Series.Count - 1
             Dim s As PlotSeries = Series(lS)
             Dim clr As Color = mColors(lS Mod mColors.Length)
-            Dim lN As Integer = Math.Min(s.adX.Length, s.adY.Length)
+            Dim lN As Integer = Math.Min(GetUbound(s.adX), GetUbound(s.adY)) + 1
             Using pen As New Pen(clr, 1.5F), br As New SolidBrush(clr)
                 For lX As Integer = 0 To lN - 1
                     If Double.IsNaN(s.adX(lX)) Or Double.IsNaN(s.adY(lX)) Then Continue For
