@@ -12,27 +12,17 @@ Imports ExpSuite
     ''' first szScript(n) groups with the target's word, the others with another word.
     ''' </summary>
     Private Function Run(ByVal szScript As String) As String
-        Events.OnExpShow(INISettings.glExpType, INISettings.grectExp)
-        Dim frm As frmExp = Global.ExpSuite.My.MyProject.Forms.frmExp
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 20}
-        AddHandler tmr.Tick, Sub()
-                                 If frm._cmdResponse_8.Visible Then frm._cmdResponse_8.PerformClick() : Return
-                                 Dim szTarget As String = Split(ItemList.Item(ItemList.ItemIndex, "TARGET"), " ").Last()
-                                 Dim lRight As Integer = Val(szScript(Len(Replace(ItemList.Item(ItemList.ItemIndex, "CORRECT"), " ", ""))))
-                                 For lGroup As Integer = 0 To 3
-                                     Dim acmd() As Button = "abcdefghij".Select(Function(c) CType(GetType(frmExp).GetProperty("_cmdResponse_8" & c & lGroup, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), Button)).ToArray()
-                                     If Not acmd(0).Enabled Then Continue For
-                                     acmd.First(Function(cmd) (cmd.Tag = Mid(szTarget, lGroup + 2, 1)) = (lRight > 0)).PerformClick()
-                                     lRight -= 1
-                                 Next
-                             End Sub
-        tmr.Start()
-        Try
-            Return Events.OnStartExperiment(0)
-        Finally
-            tmr.Dispose()
-            frm.Hide()
-        End Try
+        Return RunExperiment(Sub(frm)
+                     If frm._cmdResponse_8.Visible Then frm._cmdResponse_8.PerformClick() : Return
+                     Dim szTarget As String = Split(ItemList.Item(ItemList.ItemIndex, "TARGET"), " ").Last()
+                     Dim lRight As Integer = Val(szScript(Len(Replace(ItemList.Item(ItemList.ItemIndex, "CORRECT"), " ", ""))))
+                     For lGroup As Integer = 0 To 3
+                         Dim acmd() As Button = "abcdefghij".Select(Function(c) CType(GetType(frmExp).GetProperty("_cmdResponse_8" & c & lGroup, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), Button)).ToArray()
+                         If Not acmd(0).Enabled Then Continue For
+                         acmd.First(Function(cmd) (cmd.Tag = Mid(szTarget, lGroup + 2, 1)) = (lRight > 0)).PerformClick()
+                         lRight -= 1
+                     Next
+                     End Sub)
     End Function
 
     <Test()> Public Sub StartExperimentRunsEachTypeUntilItsItemsFinish()

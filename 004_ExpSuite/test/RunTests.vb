@@ -21,26 +21,16 @@ Partial Public Class StimulusResultTests
     ''' </summary>
     Private Function Run(ByVal szScript As String) As String
         Dim lType As Integer = INISettings.glExpType
-        Events.OnExpShow(lType, INISettings.grectExp)
-        Dim frm As frmExp = Global.ExpSuite.My.MyProject.Forms.frmExp
         Dim blnSpace As Boolean
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 20}
-        AddHandler tmr.Tick, Sub()
-                                 blnSpace = Not blnSpace
-                                 If blnSpace Then frm.ProcessKey(32) : Return
-                                 Dim lRow As Integer = ItemList.ItemIndex
-                                 Dim lN As Integer = Len(Replace(ItemList.Item(lRow, "Correct"), " ", ""))
-                                 Dim lRight As Integer = If(Split(ItemList.Item(lRow, "Order"), " ").Last() = "1", 1, 0)
-                                 If lN < szScript.Length AndAlso szScript(lN) = "0"c Then lRight = 1 - lRight
-                                 frm.ProcessKey(If(lN >= 8, 27, If(lType Mod 2 = 0, {37, 39}, {38, 40})(lRight)))
-                             End Sub
-        tmr.Start()
-        Try
-            Return Events.OnStartExperiment(0)
-        Finally
-            tmr.Dispose()
-            frm.Hide()
-        End Try
+        Return RunExperiment(Sub(frm)
+                     blnSpace = Not blnSpace
+                     If blnSpace Then frm.ProcessKey(32) : Return
+                     Dim lRow As Integer = ItemList.ItemIndex
+                     Dim lN As Integer = Len(Replace(ItemList.Item(lRow, "Correct"), " ", ""))
+                     Dim lRight As Integer = If(Split(ItemList.Item(lRow, "Order"), " ").Last() = "1", 1, 0)
+                     If lN < szScript.Length AndAlso szScript(lN) = "0"c Then lRight = 1 - lRight
+                     frm.ProcessKey(If(lN >= 8, 27, If(lType Mod 2 = 0, {37, 39}, {38, 40})(lRight)))
+                     End Sub)
     End Function
 
     Private Function Played() As Integer

@@ -17,27 +17,17 @@ Imports ExpSuite
         INISettings.glPreStimVisu = 0
         INISettings.glPostStimVisu = 0
         INISettings.glInterStimBreak = 0
-        Events.OnExpShow(lType, INISettings.grectExp)
-        Dim frm As frmExp = Global.ExpSuite.My.MyProject.Forms.frmExp
         Dim blnSpace As Boolean
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 20}
-        AddHandler tmr.Tick, Sub()
-                                 blnSpace = Not blnSpace
-                                 If blnSpace Then frm.ProcessKey(32) : Return
-                                 Dim lRow As Integer = ItemList.ItemIndex
-                                 Dim lRight As Integer = {If(Last(lRow, "T_vec1") < Last(lRow, "T_vec2"), 0, 1),
-                                                          If(Last(lRow, "MoveDir") < 0, 0, 1), If(Last(lRow, "OrdLev") = 2, 1, 0)}(lType)
-                                 Dim lN As Integer = Split(Trim(ItemList.Item(lRow, "Correct")), " ").Length - If(ItemList.Item(lRow, "Correct") = "", 1, 0)
-                                 If lN < szScript.Length AndAlso szScript(lN) = "0"c Then lRight = 1 - lRight
-                                 frm.ProcessKey(If(lType = 1, {37, 39}, {104, 98})(lRight))
-                             End Sub
-        tmr.Start()
-        Try
-            Return Events.OnStartExperiment(0)
-        Finally
-            tmr.Dispose()
-            frm.Hide()
-        End Try
+        Return RunExperiment(Sub(frm)
+                     blnSpace = Not blnSpace
+                     If blnSpace Then frm.ProcessKey(32) : Return
+                     Dim lRow As Integer = ItemList.ItemIndex
+                     Dim lRight As Integer = {If(Last(lRow, "T_vec1") < Last(lRow, "T_vec2"), 0, 1),
+                                              If(Last(lRow, "MoveDir") < 0, 0, 1), If(Last(lRow, "OrdLev") = 2, 1, 0)}(lType)
+                     Dim lN As Integer = Split(Trim(ItemList.Item(lRow, "Correct")), " ").Length - If(ItemList.Item(lRow, "Correct") = "", 1, 0)
+                     If lN < szScript.Length AndAlso szScript(lN) = "0"c Then lRight = 1 - lRight
+                     frm.ProcessKey(If(lType = 1, {37, 39}, {104, 98})(lRight))
+                     End Sub)
     End Function
 
     Private Function Last(ByVal lRow As Integer, ByVal szCol As String) As Double

@@ -49,4 +49,24 @@ Public Module TestSupport
         End Try
         Return texts
     End Function
+
+    ''' <summary>
+    ''' Runs the experiment of the current type from the first item as Start Experiment does (Events.OnExpShow,
+    ''' then Events.OnStartExperiment) while a timer lets subject answer in the subject's window every 20 ms.
+    ''' Returns what OnStartExperiment returns.
+    ''' </summary>
+    Public Function RunExperiment(ByVal subject As Action(Of frmExp)) As String
+        Dim varArgs() As Object = {INISettings.glExpType, INISettings.grectExp}
+        CallExpArgs("Events", "OnExpShow", varArgs)
+        Dim frm As frmExp = Global.ExpSuite.My.MyProject.Forms.frmExp
+        Dim tmr As New Windows.Forms.Timer With {.Interval = 20}
+        AddHandler tmr.Tick, Sub() subject(frm)
+        tmr.Start()
+        Try
+            Return CStr(CallExp("Events", "OnStartExperiment", 0))
+        Finally
+            tmr.Dispose()
+            frm.Hide()
+        End Try
+    End Function
 End Module
