@@ -262,15 +262,18 @@ Public Class frmMain
 
     Private Sub RebuildColumns() Handles mItems.ListChanged
         If mItems Is Nothing Then Return
-        grdItems.Rows.Clear()
-        grdItems.Columns.Clear()
-        For lX As Integer = 0 To mItems.ColCount - 1
-            Dim col As clsItemList.ItemColumn = mItems.Column(lX)
-            Dim lCol As Integer = grdItems.Columns.Add("c" & lX, col.szName & IIf(Len(col.szUnit) <> 0 And Not col.szUnit.Contains("*"), " [" & col.szUnit & "]", ""))
-            grdItems.Columns(lCol).Visible = (col.lFlags And clsItemList.ItemListFlags.ifHidden) = 0
-            grdItems.Columns(lCol).SortMode = DataGridViewColumnSortMode.NotSortable
-        Next
+        If grdItems.Columns.Count <> mItems.ColCount Then
+            grdItems.Rows.Clear()
+            grdItems.Columns.Clear()
+            For lX As Integer = 0 To mItems.ColCount - 1
+                Dim col As clsItemList.ItemColumn = mItems.Column(lX)
+                Dim lCol As Integer = grdItems.Columns.Add("c" & lX, col.szName & IIf(Len(col.szUnit) <> 0 And Not col.szUnit.Contains("*"), " [" & col.szUnit & "]", ""))
+                grdItems.Columns(lCol).Visible = (col.lFlags And clsItemList.ItemListFlags.ifHidden) = 0
+                grdItems.Columns(lCol).SortMode = DataGridViewColumnSortMode.NotSortable
+            Next
+        End If
         If grdItems.Columns.Count > 0 Then grdItems.RowCount = mItems.ItemCount
+        grdItems.Invalidate()
         SelectIndex()
     End Sub
 
