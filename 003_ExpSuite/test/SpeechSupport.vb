@@ -60,7 +60,7 @@ Friend Module SpeechSupport
         Dim szDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ExpSuiteTest", "speech" & Guid.NewGuid().ToString("N"))
         For Each szFile As String In {"target/01092.wav", "target/03456.wav", "target/notes.wav", "male/a.wav", "male/b.wav", "female/a.wav", "female/b.wav", "male_high_f0/a.wav", "male_high_f0/b.wav", "noise/a.wav", "noise/b.wav"}
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(szDir, szFile)))
-            Stimulus.WriteWav(IO.Path.Combine(szDir, szFile), Noise(), 48000)
+            STIM.WriteWav(IO.Path.Combine(szDir, szFile), Noise(), 48000)
         Next
         IO.File.WriteAllText(IO.Path.Combine(szDir, "t.cdl"), "netcdf t { dimensions: I=1; C=3; R=2; E=1; N=4; M=2;" &
             "variables: double ListenerPosition(I,C); ListenerPosition:Type=""cartesian""; ListenerPosition:Units=""metre"";" &

@@ -62,7 +62,7 @@ Module Stimulus
             If aszFiles.Length = 0 Then Return "No WAV files in the ""Sound Files"" directory: " & szDir
             Array.Sort(aszFiles)
             If Len(.Item(lRow, "Word 1")) = 0 Then .Item(lRow, "Word 1") = IO.Path.GetFileName(aszFiles(mRnd.Next(aszFiles.Length)))
-            szErr = ReadWav(IO.Path.Combine(szDir, .Item(lRow, "Word 1")), dT)
+            szErr = ReadSound(IO.Path.Combine(szDir, .Item(lRow, "Word 1")), dT)
             If Len(szErr) Then Return szErr
             dT = BandPass(dT, Val(.Item(lRow, "Filter Target Low")), Val(.Item(lRow, "Filter Target High")))
             Dim dLevel As Double = 10 ^ (-Val(ConstValue("Maximum Crest Factor (CI only)")) / 20)
@@ -92,7 +92,7 @@ Module Stimulus
                     .Item(lRow, szSent) = IO.Path.GetFileName(aszFiles(mRnd.Next(aszFiles.Length)))
                     .Item(lRow, szStart) = ""
                 End If
-                szErr = ReadWav(IO.Path.Combine(szDir, .Item(lRow, szSent)), dS)
+                szErr = ReadSound(IO.Path.Combine(szDir, .Item(lRow, szSent)), dS)
                 If Len(szErr) = 0 And dS.Length = 0 Then szErr = "The sentence " & .Item(lRow, szSent) & " is empty."
                 If Len(szErr) Then Return szErr
                 If Len(.Item(lRow, szStart)) = 0 Then .Item(lRow, szStart) = TStr(mRnd.Next(Math.Max(0, dS.Length - lN) + 1))
@@ -211,56 +211,11 @@ Module Stimulus
         Return d
     End Function
 
-    ''' <summary>
-    ''' Reads the first channel of a 16-bit PCM WAV file into d (-1..1), resampled to INISettings.glSamplingRate.
-    ''' Returns "" or an error text.
-    ''' </summary>
-    Friend Function ReadWav(ByVal szFile As String, ByRef d() As Double) As String
-        Try
-            Using br As New IO.BinaryReader(IO.File.OpenRead(szFile))
-                If Text.Encoding.ASCII.GetString(br.ReadBytes(4)) <> "RIFF" Then Return "Not a WAV file: " & szFile
-                br.ReadInt32()
-                If Text.Encoding.ASCII.GetString(br.ReadBytes(4)) <> "WAVE" Then Return "Not a WAV file: " & szFile
-                Dim lCh As Integer = 0, lFs As Integer = 0
-                Do
-                    Dim szId As String = Text.Encoding.ASCII.GetString(br.ReadBytes(4))
-                    Dim lLen As Integer = br.ReadInt32()
-                    If szId = "fmt " Then
-                        Dim abFmt() As Byte = br.ReadBytes(lLen + (lLen And 1))
-                        lCh = BitConverter.ToInt16(abFmt, 2) : lFs = BitConverter.ToInt32(abFmt, 4)
-                        If BitConverter.ToInt16(abFmt, 0) <> 1 Or BitConverter.ToInt16(abFmt, 14) <> 16 Then Return "Not a 16-bit PCM WAV file: " & szFile
-                    ElseIf szId = "data" And lCh > 0 Then
-                        ReDim d(lLen \ (2 * lCh) - 1)
-                        For lX As Integer = 0 To d.Length - 1
-                            d(lX) = br.ReadInt16() / 32768.0
-                            br.ReadBytes(2 * (lCh - 1))
-                        Next
-                        If lFs <> INISettings.glSamplingRate Then d = Resample(d, lFs / INISettings.glSamplingRate)
-                        Return ""
-                    Else
-                        br.ReadBytes(lLen + (lLen And 1))
-                    End If
-                Loop
-            End Using
-        Catch ex As Exception
-            Return "Cannot read " & szFile & ": " & ex.Message
-        End Try
-    End Function
-
-    ''' <summary>Writes d (-1..1) as a mono 16-bit PCM WAV file at lFs Hz. Returns "" or an error text.</summary>
-    Friend Function WriteWav(ByVal szFile As String, ByVal d() As Double, ByVal lFs As Integer) As String
-        Try
-            Using bw As New IO.BinaryWriter(IO.File.Create(szFile))
-                bw.Write("RIFF".ToCharArray) : bw.Write(36 + 2 * d.Length) : bw.Write("WAVEfmt ".ToCharArray)
-                bw.Write(16) : bw.Write(1S) : bw.Write(1S) : bw.Write(lFs) : bw.Write(2 * lFs) : bw.Write(2S) : bw.Write(16S)
-                bw.Write("data".ToCharArray) : bw.Write(2 * d.Length)
-                For Each dX As Double In d
-                    bw.Write(CShort(Math.Max(-32768, Math.Min(32767, Math.Round(dX * 32767)))))
-                Next
-            End Using
-        Catch ex As Exception
-            Return "Cannot write " & szFile & ": " & ex.Message
-        End Try
-        Return ""
+    ''' <summary>Reads the first channel of a 16-bit PCM WAV file into d (-1..1), resampled to INISettings.glSamplingRate. Returns "" or an error text.</summary>
+    Friend Function ReadSound(ByVal szFile As String, ByRef d() As Double) As String
+        Dim lFs As Integer, szErr As String = ""
+        d = STIM.ReadWav(szFile, lFs, szErr)
+        If Len(szErr) = 0 AndAlso lFs <> INISettings.glSamplingRate Then d = Resample(d, lFs / INISettings.glSamplingRate)
+        Return szErr
     End Function
 End Module

@@ -22,7 +22,7 @@ Imports ExpSuite
 
     ''' <summary>Writes a 0.25 s sound file of samples f(i) into the "Sound Files" directory.</summary>
     Friend Sub Sound(ByVal szName As String, ByVal f As Func(Of Integer, Double))
-        Stimulus.WriteWav(IO.Path.Combine(mszSounds, szName), Enumerable.Range(0, 12000).Select(f).ToArray(), 48000)
+        STIM.WriteWav(IO.Path.Combine(mszSounds, szName), Enumerable.Range(0, 12000).Select(f).ToArray(), 48000)
     End Sub
 
     ''' <summary>Item list of lType for one strategy, masker number and masking, and the given Delta / start values.</summary>
@@ -37,7 +37,7 @@ Imports ExpSuite
 
     Private Function Wav(ByVal szName As String) As Double()
         Dim d() As Double = Nothing
-        Assert.AreEqual("", Stimulus.ReadWav(IO.Path.Combine(STIM.WorkDir, szName), d))
+        Assert.AreEqual("", Stimulus.ReadSound(IO.Path.Combine(STIM.WorkDir, szName), d))
         Return d
     End Function
 

@@ -92,8 +92,9 @@ Module Stimulus
         Dim szName As String = "Item" & TStr(lRow + 1) & "_" & TStr(lOrd) & "_" & TStr(lOrd2)
         szLeft = szName & "_L"
         szRight = szName & "_R"
-        Dim szErr As String = WriteWav(szLeft, adL, CInt(dFs))
-        If Len(szErr) = 0 Then szErr = WriteWav(szRight, adR, CInt(dFs))
+        Dim szErr As String = STIM.WriteWav(IO.Path.Combine(STIM.WorkDir, szLeft & ".wav"), adL, CInt(dFs))
+        If Len(szErr) = 0 Then szErr = STIM.WriteWav(IO.Path.Combine(STIM.WorkDir, szRight & ".wav"), adR, CInt(dFs))
+        If Len(szErr) <> 0 Then szErr = "CreateStimulus: " & szErr
         Return szErr
     End Function
 
@@ -166,26 +167,4 @@ Module Stimulus
                     Val(ItemList.Item(lRow, "MPhaseJitter")) * Math.PI * rndStim.NextDouble, dITD)
         Next
     End Sub
-
-    ''' <summary>Writes ad (full scale ±1, clipped) as a mono 16-bit PCM WAV file szName.wav into STIM.WorkDir. Returns "" or an error text.</summary>
-    Private Function WriteWav(ByVal szName As String, ByVal ad() As Double, ByVal lFs As Integer) As String
-        Try
-            IO.Directory.CreateDirectory(STIM.WorkDir)
-            Using bw As New IO.BinaryWriter(IO.File.Create(IO.Path.Combine(STIM.WorkDir, szName & ".wav")))
-                bw.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
-                bw.Write(36 + 2 * ad.Length)
-                bw.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
-                bw.Write(16) : bw.Write(CShort(1)) : bw.Write(CShort(1))
-                bw.Write(lFs) : bw.Write(2 * lFs) : bw.Write(CShort(2)) : bw.Write(CShort(16))
-                bw.Write(Text.Encoding.ASCII.GetBytes("data"))
-                bw.Write(2 * ad.Length)
-                For Each d As Double In ad
-                    bw.Write(CShort(Math.Round(32767 * Math.Max(-1, Math.Min(1, d)))))
-                Next
-            End Using
-        Catch ex As Exception
-            Return "CreateStimulus: " & ex.Message
-        End Try
-        Return ""
-    End Function
 End Module

@@ -174,4 +174,75 @@ Module STIM
         If Len(szOut) Then frmMain.SetStatus(szOut)
         Return ""
     End Function
+
+    ''' <summary>
+    ''' Reads a 16-bit PCM WAV file: the samples of its first channel (full scale = 1) and its
+    ''' sampling rate. szError gets "" or an error text.
+    ''' </summary>
+    Public Function ReadWav(ByVal szFile As String, ByRef lRate As Integer, ByRef szError As String) As Double()
+        Dim adSig(-1) As Double
+        Dim lChannels, lBits, lSize As Integer
+        Dim szChunk As String
+        szError = ""
+        Try
+            Using br As New IO.BinaryReader(IO.File.OpenRead(szFile))
+                If Text.Encoding.ASCII.GetString(br.ReadBytes(4)) <> "RIFF" Then Throw New IO.InvalidDataException("not a WAV file")
+                br.ReadInt32()
+                If Text.Encoding.ASCII.GetString(br.ReadBytes(4)) <> "WAVE" Then Throw New IO.InvalidDataException("not a WAV file")
+                Do
+                    szChunk = Text.Encoding.ASCII.GetString(br.ReadBytes(4))
+                    lSize = br.ReadInt32()
+                    If szChunk = "fmt " Then
+                        If br.ReadInt16() <> 1 Then Throw New IO.InvalidDataException("not PCM")
+                        lChannels = br.ReadInt16()
+                        lRate = br.ReadInt32()
+                        br.ReadBytes(6)
+                        lBits = br.ReadInt16()
+                        If lBits <> 16 Then Throw New IO.InvalidDataException("not 16-bit")
+                        br.ReadBytes(lSize - 16 + (lSize And 1))
+                    ElseIf szChunk = "data" Then
+                        If lChannels = 0 Then Throw New IO.InvalidDataException("no format chunk before the data")
+                        ReDim adSig(lSize \ (2 * lChannels) - 1)
+                        For lX As Integer = 0 To adSig.Length - 1
+                            adSig(lX) = br.ReadInt16() / 32768.0
+                            br.ReadBytes(2 * (lChannels - 1))
+                        Next
+                        Exit Do
+                    Else
+                        br.ReadBytes(lSize + (lSize And 1))
+                    End If
+                Loop
+            End Using
+        Catch ex As Exception
+            szError = szFile & ": " & ex.Message
+        End Try
+        Return adSig
+    End Function
+
+    ''' <summary>Writes adSig (full scale = 1, clipped beyond) as a mono 16-bit PCM WAV file. Returns "" or an error text.</summary>
+    Public Function WriteWav(ByVal szFile As String, ByVal adSig() As Double, ByVal lRate As Integer) As String
+        Try
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(szFile)))
+            Using bw As New IO.BinaryWriter(IO.File.Create(szFile))
+                bw.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+                bw.Write(36 + 2 * adSig.Length)
+                bw.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+                bw.Write(16)
+                bw.Write(CShort(1))
+                bw.Write(CShort(1))
+                bw.Write(lRate)
+                bw.Write(2 * lRate)
+                bw.Write(CShort(2))
+                bw.Write(CShort(16))
+                bw.Write(Text.Encoding.ASCII.GetBytes("data"))
+                bw.Write(2 * adSig.Length)
+                For Each dX As Double In adSig
+                    bw.Write(CShort(Math.Max(-32768, Math.Min(32767, Math.Round(dX * 32768)))))
+                Next
+            End Using
+        Catch ex As Exception
+            Return szFile & ": " & ex.Message
+        End Try
+        Return ""
+    End Function
 End Module

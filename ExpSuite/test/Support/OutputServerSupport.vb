@@ -82,13 +82,7 @@ Public Module OutputServerSupport
 
     ''' <summary>Writes a mono 16-bit PCM WAV file of lMs ms of silence at 8000 Hz.</summary>
     Public Sub WriteTestWav(ByVal szFile As String, ByVal lMs As Integer)
-        Dim lBytes As Integer = lMs * 8 * 2
-        Using bw As New IO.BinaryWriter(IO.File.Create(szFile))
-            bw.Write("RIFF".ToCharArray()) : bw.Write(36 + lBytes) : bw.Write("WAVEfmt ".ToCharArray())
-            bw.Write(16) : bw.Write(CShort(1)) : bw.Write(CShort(1)) : bw.Write(8000) : bw.Write(16000)
-            bw.Write(CShort(2)) : bw.Write(CShort(16))
-            bw.Write("data".ToCharArray()) : bw.Write(lBytes) : bw.Write(New Byte(lBytes - 1) {})
-        End Using
+        STIM.WriteWav(szFile, New Double(lMs * 8 - 1) {}, 8000)
     End Sub
 
     ''' <summary>stubs/OutputServer/bin/Debug/OutputServer.exe in the first folder above the test assembly that has it.</summary>
