@@ -12,17 +12,10 @@ Module Result
         Dim asz() As String = Split(Trim(ItemList.Item(lRow, "ReversalVec")), " ")
         If Len(asz(0)) = 0 Then Return "Item " & TStr(lRow + 1) & " has no reversals."
         Dim lN As Integer = Math.Min(asz.Length, Math.Max(1, CInt(Val(ConstValue("ReversalsCounted")))))
-        Dim adLog(lN - 1) As Double
-        For lX As Integer = 0 To lN - 1
-            Dim dX As Double = Val(asz(asz.Length - lN + lX))
-            If dX <= 0 Then Return "Item " & TStr(lRow + 1) & ": the reversals must be positive."
-            adLog(lX) = Math.Log(dX)
-        Next
-        Dim dMean As Double = adLog.Average()
-        Dim dVar As Double = 0
-        If lN > 1 Then dVar = adLog.Sum(Function(dX) (dX - dMean) ^ 2) / (lN - 1)
-        ItemList.Item(lRow, "Thr") = TStr(Math.Round(Math.Exp(dMean), 4))
-        ItemList.Item(lRow, "Std") = TStr(Math.Round(Math.Exp(Math.Sqrt(dVar)), 4))
+        Dim dThr, dStd As Double
+        If Not GeoMeanStd(asz.Skip(asz.Length - lN).Select(Function(sz) Val(sz)).ToArray(), dThr, dStd) Then Return "Item " & TStr(lRow + 1) & ": the reversals must be positive."
+        ItemList.Item(lRow, "Thr") = TStr(Math.Round(dThr, 4))
+        ItemList.Item(lRow, "Std") = TStr(Math.Round(dStd, 4))
         Return ""
     End Function
 

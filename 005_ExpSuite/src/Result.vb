@@ -21,16 +21,10 @@ Module Result
         ItemList.Item(lRow, "Thr") = ""
         ItemList.Item(lRow, "Std") = ""
         If lN < 1 Then Exit Sub
-        Dim adLog(lN - 1) As Double
-        For lX As Integer = 0 To lN - 1
-            Dim d As Double = Val(asz(asz.Length - lN + lX))
-            If d <= 0 Then Exit Sub
-            adLog(lX) = Math.Log(d)
-        Next
-        Dim dMean As Double = adLog.Average()
-        Dim dVar As Double = If(lN > 1, adLog.Sum(Function(d) (d - dMean) ^ 2) / (lN - 1), 0)
-        ItemList.Item(lRow, "Thr") = TStr(Math.Round(Math.Exp(dMean), 5))
-        ItemList.Item(lRow, "Std") = TStr(Math.Round(Math.Exp(Math.Sqrt(dVar)), 5))
+        Dim dThr, dStd As Double
+        If Not GeoMeanStd(asz.Skip(asz.Length - lN).Select(Function(sz) Val(sz)).ToArray(), dThr, dStd) Then Exit Sub
+        ItemList.Item(lRow, "Thr") = TStr(Math.Round(dThr, 5))
+        ItemList.Item(lRow, "Std") = TStr(Math.Round(dStd, 5))
     End Sub
 
     ''' <summary>"Re-Calc THR &amp; Std": recalculates Thr and Std of every finished item (finished OK, or with MaxReversals reversals).</summary>

@@ -36,4 +36,18 @@ Module Proc
         If varArray Is Nothing OrElse Not IsArray(varArray) Then Return Nothing
         Return DirectCast(DirectCast(varArray, Array).Clone(), Array)
     End Function
+
+    ''' <summary>
+    ''' Geometric mean and geometric standard deviation (exp of the sample standard deviation of the logarithms)
+    ''' of adValues. Returns False, leaving both alone, when a value is not positive.
+    ''' </summary>
+    Public Function GeoMeanStd(ByVal adValues() As Double, ByRef dMean As Double, ByRef dStd As Double) As Boolean
+        If adValues.Any(Function(dX) dX <= 0) Then Return False
+        Dim adLog() As Double = adValues.Select(Function(dX) Math.Log(dX)).ToArray()
+        Dim dLogMean As Double = adLog.Average()
+        Dim dVar As Double = If(adLog.Length > 1, adLog.Sum(Function(dX) (dX - dLogMean) ^ 2) / (adLog.Length - 1), 0)
+        dMean = Math.Exp(dLogMean)
+        dStd = Math.Exp(Math.Sqrt(dVar))
+        Return True
+    End Function
 End Module
