@@ -84,6 +84,24 @@ Module INISettings
         Return fp
     End Function
 
+    ''' <summary>Writes the signal channels afp of side szSide ("L" or "R") into the [Signal] section.</summary>
+    Private Sub ChannelsToINI(ByVal ini As Dictionary(Of String, Dictionary(Of String, String)), ByVal szSide As String, ByVal afp() As FreqParameter)
+        INISet(ini, "Signal", "Channels" & szSide, TStr(GetUbound(afp) + 1))
+        For lX As Integer = 0 To GetUbound(afp)
+            INISet(ini, "Signal", szSide & TStr(lX), FreqParToText(afp(lX)))
+        Next
+    End Sub
+
+    ''' <summary>Reads the signal channels of side szSide ("L" or "R") into afp; afp stays as it is when the file has none.</summary>
+    Private Sub ChannelsFromINI(ByVal ini As Dictionary(Of String, Dictionary(Of String, String)), ByVal szSide As String, ByRef afp() As FreqParameter)
+        Dim lN As Integer = CInt(Val(INIGet(ini, "Signal", "Channels" & szSide, "0")))
+        If lN <= 0 Then Return
+        ReDim afp(lN - 1)
+        For lX As Integer = 0 To lN - 1
+            afp(lX) = TextToFreqPar(INIGet(ini, "Signal", szSide & TStr(lX), ""))
+        Next
+    End Sub
+
     ''' <summary>Saves the settings to szFile. Returns "" or an error text.</summary>
     Public Function SaveSettings(ByVal szFile As String) As String
         Dim ini As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
@@ -103,14 +121,8 @@ Module INISettings
                 INISet(ini, "Variables", gvarExp(lX).szName, If(gvarExp(lX).varValue Is Nothing, "", Join(gvarExp(lX).varValue, ";")))
             End If
         Next
-        INISet(ini, "Signal", "ChannelsL", TStr(GetUbound(gfreqParL) + 1))
-        For lX As Integer = 0 To GetUbound(gfreqParL)
-            INISet(ini, "Signal", "L" & TStr(lX), FreqParToText(gfreqParL(lX)))
-        Next
-        INISet(ini, "Signal", "ChannelsR", TStr(GetUbound(gfreqParR) + 1))
-        For lX As Integer = 0 To GetUbound(gfreqParR)
-            INISet(ini, "Signal", "R" & TStr(lX), FreqParToText(gfreqParR(lX)))
-        Next
+        ChannelsToINI(ini, "L", gfreqParL)
+        ChannelsToINI(ini, "R", gfreqParR)
         INISet(ini, "Signal", "OffsetL", TStr(glOffsetL))
         INISet(ini, "Signal", "OffsetR", TStr(glOffsetR))
         INISet(ini, "Audio", "Output", TStr(CInt(gStimOutput)))
@@ -156,20 +168,8 @@ Module INISettings
                 If szV IsNot Nothing Then gvarExp(lX).varValue = IIf(Len(szV) = 0, Nothing, Split(szV, ";"))
             End If
         Next
-        Dim lN As Integer = CInt(Val(INIGet(ini, "Signal", "ChannelsL", "0")))
-        If lN > 0 Then
-            ReDim gfreqParL(lN - 1)
-            For lX As Integer = 0 To lN - 1
-                gfreqParL(lX) = TextToFreqPar(INIGet(ini, "Signal", "L" & TStr(lX), ""))
-            Next
-        End If
-        lN = CInt(Val(INIGet(ini, "Signal", "ChannelsR", "0")))
-        If lN > 0 Then
-            ReDim gfreqParR(lN - 1)
-            For lX As Integer = 0 To lN - 1
-                gfreqParR(lX) = TextToFreqPar(INIGet(ini, "Signal", "R" & TStr(lX), ""))
-            Next
-        End If
+        ChannelsFromINI(ini, "L", gfreqParL)
+        ChannelsFromINI(ini, "R", gfreqParR)
         glOffsetL = CInt(Val(INIGet(ini, "Signal", "OffsetL", TStr(glOffsetL))))
         glOffsetR = CInt(Val(INIGet(ini, "Signal", "OffsetR", TStr(glOffsetR))))
         gStimOutput = CType(CInt(Val(INIGet(ini, "Audio", "Output", TStr(CInt(gStimOutput))))), STIM.GENMODE)
