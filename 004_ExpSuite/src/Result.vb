@@ -11,7 +11,7 @@ Module Result
     Public Function CalcThrStdForItem(ByVal lRow As Integer) As String
         Dim asz() As String = Split(Trim(ItemList.Item(lRow, "ReversalVec")), " ")
         If Len(asz(0)) = 0 Then Return "Item " & TStr(lRow + 1) & " has no reversals."
-        Dim lN As Integer = Math.Min(asz.Length, Math.Max(1, CInt(Val(ConstValue("ReversalsCounted")))))
+        Dim lN As Integer = Math.Min(asz.Length, Math.Max(1, CInt(Val(ConstantValue("ReversalsCounted")))))
         Dim dThr, dStd As Double
         If Not GeoMeanStd(asz.Skip(asz.Length - lN).Select(Function(sz) Val(sz)).ToArray(), dThr, dStd) Then Return "Item " & TStr(lRow + 1) & ": the reversals must be positive."
         ItemList.Item(lRow, "Thr") = TStr(Math.Round(dThr, 4))

@@ -19,17 +19,9 @@ Module Stimulus
     ''' <summary>Number of reversals that ends an adaptive item: the value of the "MaxReversals" constant.</summary>
     Public ReadOnly Property glNta As Integer
         Get
-            Return CInt(Val(ConstValue("MaxReversals")))
+            Return CInt(Val(ConstantValue("MaxReversals")))
         End Get
     End Property
-
-    ''' <summary>Value of the constant named szName (case-insensitive), "" when there is none.</summary>
-    Friend Function ConstValue(ByVal szName As String) As String
-        For lX As Integer = 0 To GetUbound(gconstExp)
-            If String.Compare(gconstExp(lX).szName, szName, True) = 0 Then Return CStr(IIf(gconstExp(lX).varValue Is Nothing, "", gconstExp(lX).varValue))
-        Next
-        Return ""
-    End Function
 
     ''' <summary>Last space-separated value of the cell, else the value of szStartCol.</summary>
     Private Function LastValue(ByVal lRow As Integer, ByVal szCol As String, ByVal szStartCol As String) As Double
@@ -65,7 +57,7 @@ Module Stimulus
             szErr = ReadSound(IO.Path.Combine(szDir, .Item(lRow, "Word 1")), dT)
             If Len(szErr) Then Return szErr
             dT = BandPass(dT, Val(.Item(lRow, "Filter Target Low")), Val(.Item(lRow, "Filter Target High")))
-            Dim dLevel As Double = 10 ^ (-Val(ConstValue("Maximum Crest Factor (CI only)")) / 20)
+            Dim dLevel As Double = 10 ^ (-Val(ConstantValue("Maximum Crest Factor (CI only)")) / 20)
             Dim dRef As Double = Rms(dT)
             If dRef = 0 Then Return "The word " & .Item(lRow, "Word 1") & " is silent."
             dRef = dLevel / dRef
@@ -85,7 +77,7 @@ Module Stimulus
             '---- maskers, the same in both intervals and ears
             Dim dM(lN - 1) As Double
             Dim lMaskers As Integer = CInt(IIf(Val(.Item(lRow, "Masking")) <> 0, Val(.Item(lRow, "Masker Number")), 0))
-            Dim blnRedraw As Boolean = INISettings.glExpType >= 2 And Val(ConstValue("Adaptive Procedures: Randomize Maskers per Trial")) <> 0
+            Dim blnRedraw As Boolean = INISettings.glExpType >= 2 And Val(ConstantValue("Adaptive Procedures: Randomize Maskers per Trial")) <> 0
             For lM As Integer = 1 To lMaskers
                 Dim szSent As String = "Sentence " & TStr(lM), szStart As String = "Start Sample " & TStr(lM)
                 If blnRedraw Or Len(.Item(lRow, szSent)) = 0 Then
@@ -103,14 +95,14 @@ Module Stimulus
                     dSeg(lX) = dS((lStart + lX) Mod dS.Length)
                 Next
                 Dim dGain As Double = Rms(dSeg)
-                If dGain > 0 Then dGain = dLevel * 10 ^ (-Val(ConstValue("Target-Masker-Ratio (TMR)")) / 20) / dGain
+                If dGain > 0 Then dGain = dLevel * 10 ^ (-Val(ConstantValue("Target-Masker-Ratio (TMR)")) / 20) / dGain
                 For lX As Integer = 0 To lN - 1
                     dM(lX) += dGain * dSeg(lX)
                 Next
             Next
 
             '---- mix and write: L1, R1, L2, R2
-            Dim dILD As Double = CDbl(IIf(blnCI, 0, Val(ConstValue("ILD Offset"))))
+            Dim dILD As Double = CDbl(IIf(blnCI, 0, Val(ConstantValue("ILD Offset"))))
             Dim aszNames() As String = {"L1", "R1", "L2", "R2"}
             Dim adT()() As Double = {dT, dT, dT2L, dT2R}
             IO.Directory.CreateDirectory(STIM.WorkDir)
@@ -148,7 +140,7 @@ Module Stimulus
         Dim szStrategy As String = Trim(ItemList.Item(lRow, "Stimulation Strategy"))
         If Len(szStrategy) = 0 Then Return "Stimulation Strategy required. Please insert a valid strategy."
         frmMain.SetStatus("Generating pulse sequences ... Please wait.")
-        szRet = Matlab("[out_L,out_R] = SELECTspeech_CIModePlayStimulus(stimPar," & TStr(INISettings.glSamplingRate) & "," & MatlabString(szStrategy) & "," & TStr(Val(ConstValue("Stimulus Level"))) & "," & TStr(Val(ConstValue("ILD Offset"))) & "," & MatlabString(ConstValue("AGC in use (CI only)")) & "," & MatlabString(ConstValue("SELECT Weights (CI only)")) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szL)) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szR)) & ");")
+        szRet = Matlab("[out_L,out_R] = SELECTspeech_CIModePlayStimulus(stimPar," & TStr(INISettings.glSamplingRate) & "," & MatlabString(szStrategy) & "," & TStr(Val(ConstantValue("Stimulus Level"))) & "," & TStr(Val(ConstantValue("ILD Offset"))) & "," & MatlabString(ConstantValue("AGC in use (CI only)")) & "," & MatlabString(ConstantValue("SELECT Weights (CI only)")) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szL)) & "," & MatlabString(IO.Path.Combine(STIM.WorkDir, szR)) & ");")
         If InStr(LCase(szRet), "error") <> 0 Then Return "Matlab cannot proceed with function SELECTspeech_CIModePlayStimulus:" & vbCrLf & szRet
         szL = IO.Path.ChangeExtension(szL, ".stm")
         szR = IO.Path.ChangeExtension(szR, ".stm")

@@ -60,6 +60,14 @@ Module INISettings
         End With
     End Sub
 
+    ''' <summary>Value of the first experiment constant whose name starts with szName (case-insensitive), "" when there is none.</summary>
+    Public Function ConstantValue(ByVal szName As String) As String
+        For lX As Integer = 0 To GetUbound(gconstExp)
+            If Len(gconstExp(lX).szName) <> 0 AndAlso gconstExp(lX).szName.StartsWith(szName, StringComparison.OrdinalIgnoreCase) Then Return CStr(If(gconstExp(lX).varValue, ""))
+        Next
+        Return ""
+    End Function
+
     ''' <summary>Gives constants and variables without a value their defaults.</summary>
     Public Sub SetDefaults()
         For lX As Integer = 0 To GetUbound(gconstExp)

@@ -75,12 +75,4 @@ Module MatlabAccess
         Next
         Return szRet
     End Function
-
-    ''' <summary>Value of the first experiment constant whose name starts with szName ("" when there is none).</summary>
-    Private Function ConstantValue(ByVal szName As String) As String
-        For lX As Integer = 0 To GetUbound(gconstExp)
-            If Len(gconstExp(lX).szName) <> 0 AndAlso gconstExp(lX).szName.StartsWith(szName) Then Return CStr(gconstExp(lX).varValue)
-        Next
-        Return ""
-    End Function
 End Module
