@@ -122,7 +122,7 @@ Module Stimulus
         lWindow = CInt(Val(INISettings.gconstExp(0).varValue))
         With ItemList
             For lX = 0 To 2
-                szFile = LastEntry(.Item(lRow, aszCol(lX)))
+                szFile = .LastEntry(lRow, aszCol(lX))
                 If Len(szFile) = 0 Then
                     If lX = 0 Then szError = "Item " & TStr(lRow + 1) & ": no target sentence." : Exit Sub
                     Continue For
@@ -135,23 +135,22 @@ Module Stimulus
                 If lRateX <> lRate Then szError = szFile & ": sampling rate " & TStr(lRateX) & " Hz, not " & TStr(lRate) & " Hz like the target." : Exit Sub
 
                 If INISettings.glExpType < 2 Then
-                    dLevel = Val(LastEntry(.Item(lRow, aszSig(lX) & " AMPS")))
-                    If Len(LastEntry(.Item(lRow, aszSig(lX) & " AMPS"))) = 0 Then dLevel = Val(.Item(lRow, aszSig(lX) & " START AMP"))
+                    dLevel = Val(.LastEntry(lRow, aszSig(lX) & " AMPS", aszSig(lX) & " START AMP"))
                 Else
                     dLevel = Val(.Item(lRow, aszSig(lX) & " AMP"))
                 End If
-                If lX = 2 Then dOffset = Val(LastEntry(.Item(lRow, "M2 OFFSETS"))) Else dOffset = Val(INISettings.gconstExp(2 + lX).varValue)
+                If lX = 2 Then dOffset = Val(.LastEntry(lRow, "M2 OFFSETS")) Else dOffset = Val(INISettings.gconstExp(2 + lX).varValue)
                 lStart = CInt(Math.Round(dOffset * lRate / 1000))
 
                 If blnHRTF Then
-                    szError = GetHRTF(IO.Path.Combine(DataDirectory.Path(DataDirectory.IndexOf("HRTF Files")), Trim(.Item(lRow, "HRTF SET"))), lRate, Val(LastEntry(.Item(lRow, aszSig(lX) & " AZI"))), asLeft, asRight, sDelayL, sDelayR)
+                    szError = GetHRTF(IO.Path.Combine(DataDirectory.Path(DataDirectory.IndexOf("HRTF Files")), Trim(.Item(lRow, "HRTF SET"))), lRate, Val(.LastEntry(lRow, aszSig(lX) & " AZI")), asLeft, asRight, sDelayL, sDelayR)
                     If Len(szError) Then Exit Sub
                 Else
                     ' ITD in us: positive delays the right ear
                     asLeft = New Single() {1}
                     asRight = New Single() {1}
-                    sDelayL = CSng(Math.Max(0, -Val(LastEntry(.Item(lRow, aszSig(lX) & " ITD")))) / 1000000.0)
-                    sDelayR = CSng(Math.Max(0, Val(LastEntry(.Item(lRow, aszSig(lX) & " ITD")))) / 1000000.0)
+                    sDelayL = CSng(Math.Max(0, -Val(.LastEntry(lRow, aszSig(lX) & " ITD"))) / 1000000.0)
+                    sDelayR = CSng(Math.Max(0, Val(.LastEntry(lRow, aszSig(lX) & " ITD"))) / 1000000.0)
                 End If
                 AddConvolved(adLeft, adSig, 10 ^ (dLevel / 20), lStart + CInt(Math.Round(sDelayL * lRate)), asLeft, lWindow)
                 AddConvolved(adRight, adSig, 10 ^ (dLevel / 20), lStart + CInt(Math.Round(sDelayR * lRate)), asRight, lWindow)
@@ -179,12 +178,6 @@ Module Stimulus
         szError = WriteWav(IO.Path.Combine(STIM.WorkDir, szOut0), adLeft, lRate)
         If Len(szError) = 0 Then szError = WriteWav(IO.Path.Combine(STIM.WorkDir, szOut1), adRight, lRate)
     End Sub
-
-    ''' <summary>The last space-separated entry of a cell, "" for an empty cell.</summary>
-    Private Function LastEntry(ByVal szCell As String) As String
-        Dim asz() As String = Split(Trim(szCell), " ")
-        Return asz(UBound(asz))
-    End Function
 
     ''' <summary>
     ''' Adds adSig × dGain, delayed by lStart samples and convolved with asFilter, to adOut (which grows

@@ -23,13 +23,6 @@ Module Stimulus
         End Get
     End Property
 
-    ''' <summary>Last space-separated value of the cell, else the value of szStartCol.</summary>
-    Private Function LastValue(ByVal lRow As Integer, ByVal szCol As String, ByVal szStartCol As String) As Double
-        Dim asz() As String = Split(Trim(ItemList.Item(lRow, szCol)), " ")
-        If Len(asz(UBound(asz))) = 0 Then Return Val(ItemList.Item(lRow, szStartCol))
-        Return Val(asz(UBound(asz)))
-    End Function
-
     ''' <summary>
     ''' Writes the item's two intervals: pair 1 (szL1, szR1) is the reference, pair 2 (szL2, szR2) has the
     ''' target word lateralised to the right by the Delta ITD (us, left ear delayed) or lowered by the Delta F0
@@ -66,10 +59,10 @@ Module Stimulus
             '---- the target of both intervals, per ear
             Dim dT2L() As Double, dT2R() As Double
             If INISettings.glExpType Mod 2 = 0 Then
-                dT2L = Resample(dT, 1, LastValue(lRow, "Delta ITD", "Start Value Delta ITD") * lFs / 1000000.0)
+                dT2L = Resample(dT, 1, Val(ItemList.LastEntry(lRow, "Delta ITD", "Start Value Delta ITD")) * lFs / 1000000.0)
                 dT2R = dT
             Else
-                dT2L = Resample(dT, 2 ^ (-LastValue(lRow, "Delta F0", "Start Value Delta F0") / 1200))
+                dT2L = Resample(dT, 2 ^ (-Val(ItemList.LastEntry(lRow, "Delta F0", "Start Value Delta F0")) / 1200))
                 dT2R = dT2L
             End If
             Dim lN As Integer = Math.Max(dT.Length, Math.Max(dT2L.Length, dT2R.Length))

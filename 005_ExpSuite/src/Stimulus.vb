@@ -45,12 +45,12 @@ Module Stimulus
         If dQ <= 0 Then Return "CreateStimulus: Q must be positive."
         Select Case lType
             Case 0
-                dDiff = Tracked(lRow, "T_diff", "T_diff_Start")
+                dDiff = Val(ItemList.LastEntry(lRow, "T_diff", "T_diff_Start"))
             Case 1
-                dITD = Tracked(lRow, "T_ITD", "T_Start_ITD") * 0.000001
+                dITD = Val(ItemList.LastEntry(lRow, "T_ITD", "T_Start_ITD")) * 0.000001
             Case 2
-                dDiff = Tracked(lRow, "T_diff", "T_diff")
-                dLevDiff = Tracked(lRow, "LevDiff", "LevDiff_Start")
+                dDiff = Val(ItemList.LastEntry(lRow, "T_diff", "T_diff"))
+                dLevDiff = Val(ItemList.LastEntry(lRow, "LevDiff", "LevDiff_Start"))
         End Select
 
         ' Interval: the target (bursts with gaps) centred in the masker; the trial: two intervals and a pause.
@@ -101,14 +101,6 @@ Module Stimulus
     ''' <summary>Value of experiment constant lIndex.</summary>
     Private Function Const_(ByVal lIndex As Integer) As Double
         Return Val(INISettings.gconstExp(lIndex).varValue)
-    End Function
-
-    ''' <summary>Last entry of column szCol of row lRow, else the value of column szStart.</summary>
-    Private Function Tracked(ByVal lRow As Integer, ByVal szCol As String, ByVal szStart As String) As Double
-        Dim sz As String = Trim(ItemList.Item(lRow, szCol))
-        If sz = "" Then sz = Trim(ItemList.Item(lRow, szStart))
-        Dim asz() As String = Split(sz, " ")
-        Return Val(asz(UBound(asz)))
     End Function
 
     ''' <summary>Standard normal random number (Box-Muller).</summary>

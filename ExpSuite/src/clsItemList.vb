@@ -186,6 +186,17 @@ Public Class clsItemList
         End If
     End Sub
 
+    ''' <summary>
+    ''' The last space-separated entry of the cell of row lRow and column szCol; when that cell is empty, the
+    ''' last entry of column szStartCol (e.g. the start value of a track); "" when both are empty.
+    ''' </summary>
+    Public Function LastEntry(ByVal lRow As Integer, ByVal szCol As String, Optional ByVal szStartCol As String = "") As String
+        Dim szCell As String = Trim(Item(lRow, szCol))
+        If Len(szCell) = 0 And Len(szStartCol) <> 0 Then szCell = Trim(Item(lRow, szStartCol))
+        Dim asz() As String = Split(szCell, " ")
+        Return asz(UBound(asz))
+    End Function
+
     ''' <summary>Status of row lRow; szMessage is the message kept with it (e.g. the error text).</summary>
     Public Property ItemStatus(ByVal lRow As Integer, Optional ByVal szMessage As String = "") As Status
         Get
