@@ -307,8 +307,7 @@ Public Class frmMain
         If mblnSyncing Or lRow < 0 Or lRow >= grdItems.RowCount Then Return
         mblnSyncing = True
         Try
-            Dim lCol As Integer = grdItems.Columns.GetFirstColumn(DataGridViewElementStates.Visible)?.Index
-            grdItems.CurrentCell = grdItems.Rows(lRow).Cells(Math.Max(0, lCol))
+            grdItems.CurrentCell = grdItems.Rows(lRow).Cells(grdItems.Columns.Cast(Of DataGridViewColumn).First(Function(col) col.Visible).Index)
         Catch ex As InvalidOperationException
         Finally
             mblnSyncing = False
@@ -316,7 +315,7 @@ Public Class frmMain
     End Sub
 
     Private Sub grdItems_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles grdItems.SelectionChanged
-        If mblnSyncing Or mItems Is Nothing Then Return
+        If mItems Is Nothing Then Return
         Dim lFirst As Integer = Integer.MaxValue, lLast As Integer = -1
         For Each row As DataGridViewRow In grdItems.SelectedRows
             lFirst = Math.Min(lFirst, row.Index)
@@ -326,7 +325,7 @@ Public Class frmMain
         If lLast < 0 Then Return
         mItems.SelectedItemFirst = lFirst
         mItems.SelectedItemLast = lLast
-        If Not mblnBusy Then
+        If Not (mblnBusy Or mblnSyncing) Then
             mblnSyncing = True
             mItems.ItemIndex = lFirst
             mblnSyncing = False

@@ -22,6 +22,10 @@ Namespace Global.ExpSuite
             szLeft = "L" & lRow
             Return ""
         End Function
+
+        Public Sub OnStimulateAll()
+            ItemList.ItemIndex = ItemList.ItemCount - 1
+        End Sub
     End Module
 End Namespace
 
@@ -40,6 +44,25 @@ End Namespace
         Assert.AreEqual(30, varArgs(1))
         Assert.AreEqual("L3", varArgs(2))
         Assert.IsNull(CallExp("Events", "OnNothing"))
+    End Sub
+
+    <Test()> Public Sub TheHighlightedRowFollowsTheCurrentItemAndAClickMakesARowCurrent()
+        StartProgram(GetType(FrameworkTests).Assembly)
+        ItemList.AddCol("Level", clsItemList.ItemListFlags.ifString)
+        ItemList.ItemCount = 4
+        Dim frm As frmMain = Global.ExpSuite.My.MyProject.Forms.frmMain
+        frm.Show()
+        Try
+            frm.grdItems.CurrentCell = frm.grdItems.Rows(1).Cells(0)
+            Assert.AreEqual(1, ItemList.ItemIndex)
+            frm.FindItem("Stimulate All").PerformClick()
+            Assert.AreEqual(3, ItemList.ItemIndex)
+            Assert.AreEqual(3, frm.grdItems.CurrentCell.RowIndex)
+            Assert.AreEqual({3}, frm.grdItems.SelectedRows.Cast(Of DataGridViewRow).Select(Function(r) r.Index).ToArray())
+            Assert.AreEqual({3, 3}, {ItemList.SelectedItemFirst, ItemList.SelectedItemLast})
+        Finally
+            frm.Hide()
+        End Try
     End Sub
 
     <Test()> Public Sub SettingsFileRoundTripAndLoadAtStart()
