@@ -115,6 +115,11 @@ Public Class frmMain
         End If
         mblnBusy = True
         gblnCancel = False
+        ' Under Mono the drop-down of a clicked menu item keeps the mouse while the command runs; released,
+        ' one click on the toolbar's Cancel counts.
+        For Each mnu As ToolStripMenuItem In mnuMain.Items
+            mnu.DropDown.Capture = False
+        Next
         Try
             action()
         Catch ex As Exception
@@ -124,6 +129,11 @@ Public Class frmMain
             UpdateTitle()
             grdItems.Invalidate()
         End Try
+    End Sub
+
+    ''' <summary>Ctrl+Pause, the shortcut of Experiment > Cancel, cancels the running command (Mono does not run that shortcut).</summary>
+    Private Sub frmMain_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
+        If e.KeyData = (Keys.Control Or Keys.Pause) Then gblnCancel = True
     End Sub
 
     ''' <summary>Shows a non-empty error text to the user.</summary>

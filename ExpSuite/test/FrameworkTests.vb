@@ -23,6 +23,14 @@ Namespace Global.ExpSuite
             Return ""
         End Function
 
+        Public gblnSnapshotCanceled As Boolean
+
+        Public Sub OnSnapshot()
+            Dim lTimer As Long
+            WaitHP(lTimer, 0)
+            gblnSnapshotCanceled = WaitHP(lTimer, 5000)
+        End Sub
+
         Public Sub OnStimulateAll()
             ItemList.ItemIndex = ItemList.ItemCount - 1
         End Sub
@@ -61,6 +69,30 @@ End Namespace
             Assert.AreEqual({3}, frm.grdItems.SelectedRows.Cast(Of DataGridViewRow).Select(Function(r) r.Index).ToArray())
             Assert.AreEqual({3, 3}, {ItemList.SelectedItemFirst, ItemList.SelectedItemLast})
         Finally
+            frm.Hide()
+        End Try
+    End Sub
+
+    <Test()> Public Sub CtrlPauseCancelsACommandStartedFromTheMenuWhoseDropDownLetsTheMouseGo()
+        StartProgram(GetType(FrameworkTests).Assembly)
+        Dim frm As frmMain = Global.ExpSuite.My.MyProject.Forms.frmMain
+        Dim itm As ToolStripMenuItem = frm.FindItem("Snapshot")
+        Dim blnCaptured As Boolean = True
+        Dim tmr As New Timer With {.Interval = 100}
+        AddHandler tmr.Tick, Sub()
+                                 tmr.Stop()
+                                 blnCaptured = itm.Owner.Capture
+                                 GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(frm, {New KeyEventArgs(Keys.Control Or Keys.Pause)})
+                             End Sub
+        frm.Show()
+        Try
+            itm.Owner.Capture = True ' as after a click on the item
+            tmr.Start()
+            itm.PerformClick()
+            Assert.IsTrue(Global.ExpSuite.Events.gblnSnapshotCanceled)
+            Assert.IsFalse(blnCaptured)
+        Finally
+            tmr.Dispose()
             frm.Hide()
         End Try
     End Sub
