@@ -144,8 +144,10 @@ Module Stimulus
         Return szRet
     End Function
 
-    ''' <summary>Writes the .stm file of st from the MATLAB variable szVar. Returns "" or an error text.</summary>
+    ''' <summary>Writes the .stm file of st from the MATLAB variable szVar, as long as its WAV file. Returns "" or an error text.</summary>
     Private Function EarStimulus(ByRef st As STIM.StimulusParameter, ByVal szVar As String) As String
+        ' The pulse sequence lasts as long as its sound, the WAV file of the same name.
+        st.lPulseNr = CInt(1000 * Output.GetStimulusDuration(IO.Path.Combine(STIM.WorkDir, IO.Path.ChangeExtension(st.szStimFile, ".wav"))) / st.sTimeBase)
         Dim szRet As String = NewStimulus(st)
         If Len(szRet) Then Return szRet
         Matlab("stimVec=" & szVar & ";")

@@ -57,7 +57,7 @@ Partial Public Class StimulusResultTests
         Assert.AreEqual(4, Played())
     End Sub
 
-    <TestCase(0, 0), TestCase(1, 0), TestCase(2, 0), TestCase(3, 0), TestCase(2, 3)>
+    <TestCase(0, 0), TestCase(1, 0), TestCase(2, 0), TestCase(3, 0), TestCase(2, 3), TestCase(2, 6)>
     Public Sub StartExperimentRunsEachTypeUntilItsItemsFinish(ByVal lType As Integer, ByVal lOutput As Integer)
         MakeList(lType, "0", "500")
         gconstExp(8).varValue = "2"

@@ -121,6 +121,17 @@ Imports ExpSuite
         Assert.AreEqual(10 - 6.02, 20 * Math.Log10(fAmp(200) / fAmp(1000)), 0.2)
     End Sub
 
+    <Test()> Public Sub VocoderStimuliLastAsLongAsTheirSounds()
+        MakeList(0, "0", "500")
+        INISettings.gStimOutput = STIM.GENMODE.genVocoder
+        bRestartCImode = True   ' as after Connect
+        Dim sz(3) As String, dAmp As Double
+        Assert.AreEqual("", Stimulus.CreateStimulus(0, sz(0), sz(1), sz(2), sz(3), dAmp, ""))
+        Assert.AreEqual("Item1_L2.stm", sz(2))
+        Assert.AreEqual(250, Output.GetStimulusDuration(IO.Path.Combine(STIM.WorkDir, sz(0))))
+        Assert.AreEqual(Output.GetStimulusDuration(IO.Path.Combine(STIM.WorkDir, "Item1_L2.wav")), Output.GetStimulusDuration(IO.Path.Combine(STIM.WorkDir, sz(2))))
+    End Sub
+
     <Test()> Public Sub CreateAllStimuliWritesEveryItemAndReportsMissingSounds()
         MakeList(2, "0", "500")
         Events.OnCreateAllStimuli()
