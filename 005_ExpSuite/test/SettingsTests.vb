@@ -28,6 +28,16 @@ Imports ExpSuite
         Assert.AreEqual("200", ThroughDialog(1, "T_Start_ITD", "200", "T_Start_ITD"))
     End Sub
 
+    <Test()> Public Sub LoadedItdSettingsKeepTheirStartValue()
+        ThroughDialog(1, "T_Start_ITD", "300", "T_Start_ITD")
+        Dim szFile As String = IO.Path.Combine(STIM.WorkDir, "itd.ini")
+        Assert.AreEqual("", INISettings.SaveSettings(szFile))
+        ThroughDialog(0, "T_diff_Start", "0.1", "T_diff_Start")
+        Assert.AreEqual("", INISettings.LoadSettings(szFile))
+        Assert.IsEmpty(CloseMsgBoxes(Sub() Events.OnCreateItemList()))
+        Assert.AreEqual("300", ItemList.Item(0, "T_Start_ITD"))
+    End Sub
+
     <Test()> Public Sub LevelTypeLetsLevDiffStartBeSet()
         Assert.AreEqual("3", ThroughDialog(2, "LevDiff_Start", "3", "LevDiff_Start"))
     End Sub

@@ -152,7 +152,10 @@ Module INISettings
         Catch ex As Exception
             Return "Load settings: " & ex.Message
         End Try
+        Dim lOldType As Integer = glExpType
         glExpType = CInt(Val(INIGet(ini, "Experiment", "Type", TStr(glExpType))))
+        ' The experiment names its variables as the loaded type reads them before their values are read.
+        CallExp("EventsSettings", "OnExpTypeChange", lOldType, glExpType)
         glPreStimBreak = CInt(Val(INIGet(ini, "Experiment", "PreStimBreak", TStr(glPreStimBreak))))
         glPreStimVisu = CInt(Val(INIGet(ini, "Experiment", "PreStimVisu", TStr(glPreStimVisu))))
         glPostStimVisu = CInt(Val(INIGet(ini, "Experiment", "PostStimVisu", TStr(glPostStimVisu))))
