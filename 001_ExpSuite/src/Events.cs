@@ -319,7 +319,8 @@ namespace ExpSuite
 				MyProject.Forms.frmExp.SetProgress(0, ref sProgress);
 				MyProject.Forms.frmMain.SetProgressbar(0);
 
-				if (INISettings.gblnUseTriggerChannel)
+				// The start code is constant 5 where one is defined; Tonelag defines none and sends no start code.
+				if (INISettings.gblnUseTriggerChannel && INISettings.gconstExp.Length > 5)
 				{
 					lTrigger = checked((int)Math.Round(Conversion.Val(INISettings.gconstExp[5].varValue)));
 					if (lTrigger > 0 & lTrigger < 256)
