@@ -1103,6 +1103,7 @@ ERROR_HANDLER:
                                 szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
 
                         End Select
+                        If gblnCancel Then GoTo USER_CANCELED
                         If Len(szError) Then GoTo ERROR_HANDLER
 
 
@@ -1410,6 +1411,7 @@ ERROR_HANDLER:
 
                         End Select
 
+                        If gblnCancel Then GoTo USER_CANCELED
                         If Len(szError) Then GoTo ERROR_HANDLER
 
 
@@ -2067,6 +2069,7 @@ ERROR_HANDLER:
 
             If UBound(varArgs) <> 2 Then
                 MsgBox("MIDI In: 3 parameters expected.")
+                Exit Sub
             End If
 
             sNote = CType(varArgs(1), Integer)
