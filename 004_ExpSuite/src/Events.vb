@@ -693,9 +693,9 @@ Friend Module Events
                 If Len(lErr) = 0 Then
 
                     System.Windows.Forms.Application.DoEvents()
-                    ' The Order cell goes through Val. Only −1 and 1 are played; any other value
-                    ' comes back as "invalid order".
-                    lErr = PlayStimulus(lRow, lSource, lTarget, lLeft, lRight, sAmp, lTO, CInt(Val(.Item(.ItemIndex, "ORDER")))).ToString
+                    ' The Order cell's last entry (adaptive items add one per trial) goes through
+                    ' Val. Only −1 and 1 are played; any other value comes back as "invalid order".
+                    lErr = PlayStimulus(lRow, lSource, lTarget, lLeft, lRight, sAmp, lTO, CInt(Val(.LastEntry(.ItemIndex, "ORDER")))).ToString
 
                     System.Windows.Forms.Application.DoEvents()
                     If gblnCancel Then
@@ -1199,9 +1199,9 @@ STOP_STIM:
 
                             Output.Send("/DAC/SetVol/" & TStr(INIOptions.glPlayerHPRight - 1), 100.0 + Val(gconstExp(1).varValue) - gFreqParR(0).sSPLOffset)
 
-                            ' Adds a 100 wait before the first stimulation only. The flag is
-                            ' module-wide, is shared with PlayStimulus, and this module only ever
-                            ' sets it to True.
+                            ' Adds a 100 wait before the first stimulation after a connect. The
+                            ' flag is module-wide, is shared with PlayStimulus, and OnConnect
+                            ' clears it.
                             If Not mbNotFirstItemAfterConnect Then
                                 WaitHP(sWaitTime, 0)
                                 If WaitHP(sWaitTime, 100) Then GoTo TMR_EXPERIMENT
@@ -1556,6 +1556,9 @@ STOP_STIM:
                                 ' Threshold and standard deviation are computed only at the moment
                                 ' the adaptive item finishes OK.
                                 Result.CalcThrStdForItem(.ItemIndex)
+                            ElseIf UBound(Split(.Item(.ItemIndex, "Correct"), " ")) >= Val(gconstExp(5).varValue) - 1 Then
+                                .ItemStatus(.ItemIndex) = clsItemList.Status.FinishedError
+                                .AppendToItem(.ItemIndex, "Description", , , "Maximum number of trials reached (" & TStr(Val(gconstExp(5).varValue)) & ").")
                             End If
                     End Select
                     If gblnCancel Then
@@ -2017,6 +2020,7 @@ STOP_EXPERIMENT:
         gblnConnectRight = True
         bRestartSofa = True
         bReloadStim = True
+        mbNotFirstItemAfterConnect = False
 
         ' genVocoder is grouped with the electric modes here. A mode not listed leaves
         ' bRestartCImode as it was.
@@ -2050,7 +2054,7 @@ STOP_EXPERIMENT:
         ' Only commands whose device part is MIDI are handled, and arguments 1 and 2 are read as
         ' integers.
         If szDevice = "MIDI" Then
-            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.")
+            If varArgs.Length <> 3 Then MsgBox("MIDI In: 3 parameters expected.") : Exit Sub
 
             lValue1 = CInt(varArgs(1))
             lValue2 = CInt(varArgs(2))

@@ -65,7 +65,8 @@ Partial Public Class StimulusResultTests
         INISettings.gStimOutput = lOutput
         bRestartCImode = lOutput <> 0
         ItemList.Item(0, "ReversalVec") = "1 2"   ' left from an earlier run: a fresh item starts without it
-        Assert.AreEqual("", Run("101"))
+        If lType < 2 Then ItemList.Item(1, "Index") = "1"   ' OK at the duplicate warning runs the list
+        Assert.AreEqual(If(lType < 2, 1, 0), CloseMsgBoxes(Sub() Assert.AreEqual("", Run("101"))).Count)
         For lRow As Integer = 0 To ItemList.ItemCount - 1
             Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(lRow), ItemList.Item(lRow, "Description"))
         Next
