@@ -2007,6 +2007,7 @@ ERROR_HANDLER:
 		gblnConnectLeft = True
         gblnConnectRight = True
         bRestartSofa = True
+        mbFirstItemAfterConnect = True
 
         Select Case INISettings.gStimOutput
             Case STIM.GENMODE.genAcoustical
