@@ -209,8 +209,8 @@ Friend Module Events
             .varDefault = "1"
         End With
         With INISettings.gconstExp(13)
-            ' For the ITD type, OnStartExperiment also uses this value as the ceiling. An item
-            ' ends with an error once the tracked ITD is strictly greater than it.
+            ' For the ITD type, OnStartExperiment uses the top of this range as the ceiling. An
+            ' item ends with an error once the tracked ITD is strictly greater than it.
             .szName = "ITDval"
             .szDescription = "ITD of masker."
             .szUnit = "us"
@@ -1205,6 +1205,7 @@ Err:
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                             ReversalCount = CInt(0)
+                            s_Diff = -1
                             gblnWaitAfterBreak = True
                         Else
                             frmExp.ShowStimScreen(256, 0)
@@ -1228,6 +1229,7 @@ Err:
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                 ReversalCount = CInt(0)
+                                s_Diff = -1
                                 gblnWaitAfterBreak = True
 
                             Else
@@ -1506,6 +1508,7 @@ Err:
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                             ReversalCount = CInt(0)
+                            ITD_jnd_initial = -1
                             gblnWaitAfterBreak = True
                         Else
                             frmExp.ShowStimScreen(256, 0)
@@ -1527,6 +1530,7 @@ Err:
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                 ReversalCount = CInt(0)
+                                ITD_jnd_initial = -1
                                 gblnWaitAfterBreak = True
                             Else
                                 '8) Get duration of created stimulus
@@ -1645,12 +1649,12 @@ Err:
                                         End If
                                     End If
 
-                                    ' The ceiling is constant 13, read on every answer. The
-                                    ' comparison is strict, so a value equal to the ceiling
+                                    ' The ceiling is the top of constant 13's range (1000 us).
+                                    ' The comparison is strict, so a value equal to the ceiling
                                     ' continues.
-                                    If ITD_jnd_initial > Val(INISettings.gconstExp(13).varValue) Then
-                                        frmMain.SetStatus("T_ITD exceeds value of " & INISettings.gconstExp(13).varValue & ".")
-                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "T_ITD exceeds value of " & INISettings.gconstExp(13).varValue & ".")
+                                    If ITD_jnd_initial > INISettings.gconstExp(13).dMax Then
+                                        frmMain.SetStatus("T_ITD exceeds value of " & TStr(INISettings.gconstExp(13).dMax) & ".")
+                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "T_ITD exceeds value of " & TStr(INISettings.gconstExp(13).dMax) & ".")
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
                                         gblnWaitAfterBreak = True
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
@@ -1821,6 +1825,7 @@ Err:
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                             ReversalCount = CInt(0)
+                            LevDiff = -999999
                             gblnWaitAfterBreak = True
                         Else
                             frmExp.ShowStimScreen(256, 0)
@@ -1845,6 +1850,7 @@ Err:
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                 ReversalCount = CInt(0)
+                                LevDiff = -999999
                                 gblnWaitAfterBreak = True
                             Else
                                 '8) Get duration of created stimulus

@@ -39,7 +39,6 @@ Imports ExpSuite
             NewList(lType, 0, "300;600", 4, "0.01", 8, {"0.05", "100", "0.05"}(lType))
             INISettings.gconstExp(3).varValue = "2"
             INISettings.gconstExp(4).varValue = "2"
-            INISettings.gconstExp(13).varValue = "1000"
             INISettings.gconstExp(19).varValue = "0"
             Assert.AreEqual("", Run(lType, "101"), "type " & lType)
             For lRow As Integer = 0 To 1
@@ -64,5 +63,18 @@ Imports ExpSuite
         Assert.AreEqual(clsItemList.Status.FinishedOK, ItemList.ItemStatus(0))
         Assert.AreEqual("0.08909", ItemList.Item(0, "Thr"))
         Assert.AreEqual("1.17748", ItemList.Item(0, "Std"))
+    End Sub
+
+    <Test()> Public Sub AnItemLeftInProcessingResumesItsOwnValueAfterAnItemThatFailed()
+        NewList(0, 4, "0.01;0.02", 8, "0.05")
+        INISettings.gconstExp(3).varValue = "1"
+        INISettings.gconstExp(19).varValue = "0"
+        ItemList.Item(0, "Center") = ""
+        ItemList.Item(1, "T_diff") = "0.05 0.1"
+        ItemList.Item(1, "Correct") = "0"
+        ItemList.ItemStatus(1) = clsItemList.Status.Processing
+        Assert.AreEqual("", Run(0, "1"))
+        Assert.AreEqual(clsItemList.Status.FinishedError, ItemList.ItemStatus(0))
+        Assert.AreEqual("0.05 0.1 0.1", ItemList.Item(1, "T_diff"))
     End Sub
 End Class
