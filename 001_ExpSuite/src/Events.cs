@@ -3,12 +3,9 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Diagnostics;
 using System.Drawing;
-using System.Runtime.CompilerServices;
-using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using System.IO.Ports;
 using ExpSuite.My;
-using OSC = ExpSuite.OSC;
 
 namespace ExpSuite
 {
@@ -44,22 +41,19 @@ namespace ExpSuite
 			oItems.AddCol("Duration", clsItemList.ItemListFlags.ifInteger);
 			oItems.AddCol("Trigger", clsItemList.ItemListFlags.ifInteger);
 			oItems.AddCol("Description", clsItemList.ItemListFlags.ifString);
-			oItems = null;
 
 			//Defines Experiment Constants (can be changed by Exp Editor etc.)
 
 			INISettings.gconstExp = new FWintern.ExpConstant[1];
-			int i = 0;
-			INISettings.gconstExp[i].szName = "not used";
-			INISettings.gconstExp[i].szDescription = "not used";
-			INISettings.gconstExp[i].Flags = FWintern.VariableFlags.vfHidden;
+			INISettings.gconstExp[0].szName = "not used";
+			INISettings.gconstExp[0].szDescription = "not used";
+			INISettings.gconstExp[0].Flags = FWintern.VariableFlags.vfHidden;
 
 			//Defines Experiment Variables (can be changed at experiment runtime i.e.)
 			INISettings.gvarExp = new FWintern.ExpVariable[1];
-			int j = 0;
-			INISettings.gvarExp[j].szName = "not used";
-			INISettings.gvarExp[j].szDescription = "not used";
-			INISettings.gvarExp[j].Flags = FWintern.VariableFlags.vfDisabled;
+			INISettings.gvarExp[0].szName = "not used";
+			INISettings.gvarExp[0].szDescription = "not used";
+			INISettings.gvarExp[0].Flags = FWintern.VariableFlags.vfDisabled;
             
 
 			//Set defaults for signal processing parameters
@@ -75,7 +69,7 @@ namespace ExpSuite
 		/////////////////////////////////
 		//// EXPERIMENTS
 		/////////////////////////////////
-		public static void OnExpShow(ref int lType, ref Proc.RECT rectPos, [Optional, DefaultParameterValue(frmExp.EXPFLAGS.None)] ref frmExp.EXPFLAGS lFlags)
+		public static void OnExpShow(ref int lType, ref Proc.RECT rectPos, ref frmExp.EXPFLAGS lFlags)
 		{
 			string sRespNames;
 			string[] sButtonNames;
@@ -112,9 +106,9 @@ namespace ExpSuite
 			{
 				case 0:
 				case 1:
-					lKeys[0] = 73; //i
-					lKeys[1] = 79; //o
-					MyProject.Forms.frmExp.SetResponseKeys(lKeys, 32, 32);
+					lKeys[0] = (int)Keys.I;
+					lKeys[1] = (int)Keys.O;
+					MyProject.Forms.frmExp.SetResponseKeys(lKeys, (int)Keys.Space, (int)Keys.Space);
 					break;
 				default:
 					break;
@@ -130,25 +124,19 @@ namespace ExpSuite
 
 		public static int OnCreateItemList()
 		{
-			int functionReturnValue = 0;
             Interaction.MsgBox("Not implemented yet. Please generate your item list in Matlab.", MsgBoxStyle.Information, "Tonelag");
 
-			return functionReturnValue;
+			return 0;
 		}
 
 		public static string OnStimulateSelected(ref int lRow, ref int lTO, ref string szLeft, ref string szRight)
 		{
 			long lWaitTimer = 0;
-			string functionReturnValue = null;
 			string sError = null;
 
-			string ch;
-			object[] f;
 			// Mute every DAC channel before a new file is loaded, so nothing plays at the previous
 			// item's level while the channel volumes are being set.
-			f = new object[] { 0 };
-			ch = "/DAC/SetVol/*";
-			Output.Send(ch, f);
+			Output.Send("/DAC/SetVol/*", 0);
                    
 			clsItemList oItems = FWintern.ItemList;
 
@@ -172,14 +160,10 @@ namespace ExpSuite
 					sError = "Please define Amplitude for left channel in Settings / Signal tab.";
 					break;
 				}
-				string cmd;
-				object[] arguments;
 				// The volume sent to the DAC is the dB FS amplitude shifted by 100, so the default
 				// of -18 dB FS goes out as 82. The same offset is used for the right channel and
 				// in OnStartExperiment.
-				arguments = new object[] { INISettings.gfreqParL[0].sAmp + 100d };
-				cmd = "/DAC/SetVol/0";
-				Output.Send(cmd, arguments);
+				Output.Send("/DAC/SetVol/0", INISettings.gfreqParL[0].sAmp + 100d);
 				MyProject.Forms.frmMain.SetStatus("Amp: L: " + Proc.TStr(INISettings.gfreqParL[0].sAmp) + " dB FS");
 
 				if (INISettings.gfreqParR == null)
@@ -187,11 +171,7 @@ namespace ExpSuite
 					sError = "Please define Amplitude for right channel in Settings / Signal tab.";
 					break;
 				}
-				string cmd1;
-				object[] arguments1;
-				arguments1 = new object[] { INISettings.gfreqParR[0].sAmp + 100d };
-				cmd1 = "/DAC/SetVol/1";
-				Output.Send(cmd1, arguments1);
+				Output.Send("/DAC/SetVol/1", INISettings.gfreqParR[0].sAmp + 100d);
 				MyProject.Forms.frmMain.SetStatus("Amp: R: " + Proc.TStr(INISettings.gfreqParR[0].sAmp) + " dB FS");
 
 				//Add duration
@@ -203,11 +183,11 @@ namespace ExpSuite
 				lSend = 0;
 				// The timeout is the stimulus duration plus a 2000 ms margin, so a 1500 ms file
 				// waits at most 3500 ms in WaitForReady.
-				lTO = checked(Output.GetStimulusDuration(szLeft, ref lSend) + 2000);
+				lTO = Output.GetStimulusDuration(szLeft, ref lSend) + 2000;
 
 				Application.DoEvents();
 				FWintern.WaitHP(ref lWaitTimer, 0); //reset timer
-				sError = Conversions.ToString(FWintern.WaitHP(ref lWaitTimer, 35));
+				FWintern.WaitHP(ref lWaitTimer, 35);
 				Application.DoEvents();
 				sError = Output.LoadStimulationFile(szLeft, szRight, 0, 0);
 				if (Strings.Len(sError) != 0) break;
@@ -222,7 +202,7 @@ namespace ExpSuite
 				lTrigger = checked((int)Math.Round(Conversion.Val(oItems.get_Item(lRow, "TRIGGER"))));
 				// Only codes 1 to 255 are sent, because they must fit in one byte. 0 and
 				// out-of-range values send no trigger.
-				if (lTrigger > 0 & lTrigger < 256) {
+				if (lTrigger > 0 && lTrigger < 256) {
 					Output.SendToTriggerbox(lTrigger);
 				}
 
@@ -238,26 +218,17 @@ namespace ExpSuite
 					MyProject.Forms.frmMain.SetStatus("Stimulation canceled");
 					break;
 				}
-
-				oItems = null;
 			} while (false);
 
 			// This runs on success, on error and on cancel alike, leaving playback stopped and all
 			// DAC channels at volume 0.
-			string cmd2;
-			cmd2 = "/Play/Stop/*";
-			Output.Send(cmd2, new object[0]);
-			string ch1;
-			object[] f1;
-			f1 = new object[] { 0 };
-			ch1 = "/DAC/SetVol/*";
-			Output.Send(ch1, f1);
+			Output.Send("/Play/Stop/*");
+			Output.Send("/DAC/SetVol/*", 0);
 
 			if (Strings.Len(sError) == 0) return "";
 
 			MyProject.Forms.frmMain.SetStatus("Stimulate Selected Item: " + sError);
-			functionReturnValue = "Stimulate Selected Item: " + sError;
-			return functionReturnValue;
+			return "Stimulate Selected Item: " + sError;
 		}
 
         
@@ -293,11 +264,9 @@ namespace ExpSuite
 						// port fail here, before any stimulus is played.
 						oCOM.Write("\0");
 					}
-					catch (Exception ex)
+					catch (Exception)
 					{
-						ProjectData.SetProjectError(ex);
 						sError = "Cannot connect to trigger port: " + sCOM + "\r\n\r\nPlease fix the COM port in Options, or disable the trigger channel in Settings -> Audio.";
-						ProjectData.ClearProjectError();
 						return "Experiment Error: " + sError;
 					}
 					bWrite = new byte[1];
@@ -323,7 +292,7 @@ namespace ExpSuite
 				if (INISettings.gblnUseTriggerChannel && INISettings.gconstExp.Length > 5)
 				{
 					lTrigger = checked((int)Math.Round(Conversion.Val(INISettings.gconstExp[5].varValue)));
-					if (lTrigger > 0 & lTrigger < 256)
+					if (lTrigger > 0 && lTrigger < 256)
 					{
 						oStopwatch = new Stopwatch();
 						oStopwatch.Start();
@@ -331,7 +300,7 @@ namespace ExpSuite
 						// returns to its idle value.
 						bWrite[0] = Convert.ToByte(lTrigger);
 						oCOM.Write(bWrite, 0, 1);
-						MyProject.Forms.frmMain.SetStatus("Opened COM port (Trigger Box) after " + Proc.TStr(Math.Round(Conversion.Val(oStopwatch.Elapsed.TotalMilliseconds))) + "ms");
+						MyProject.Forms.frmMain.SetStatus("Opened COM port (Trigger Box) after " + Proc.TStr(Math.Round(oStopwatch.Elapsed.TotalMilliseconds)) + "ms");
 						bWrite[0] = Convert.ToByte(0);
 						oCOM.Write(bWrite, 0, 1);
 					}
@@ -344,9 +313,9 @@ namespace ExpSuite
 				MyProject.Forms.frmExp.EnableResponse(false);
 				lResponse = -1;
 
-				// 256 is the start (space) response and 258 means abort. Any other response is
-				// ignored until one of these arrives or the run is cancelled.
-				while (!(lResponse == 256 | lResponse == 258 | FWintern.gblnCancel)) //wait for space-key response
+				// Any response other than start (space) and abort is ignored until one of these
+				// arrives or the run is cancelled.
+				while (!(lResponse == (int)frmExp.MButton.Istart || lResponse == (int)frmExp.MButton.Icancel || FWintern.gblnCancel)) //wait for space-key response
 				{
 					dtResponse = DateTime.MinValue;
 					MyProject.Forms.frmExp.GetResponse(ref lResponse, ref dtResponse);
@@ -355,7 +324,7 @@ namespace ExpSuite
 
 				MyProject.Forms.frmExp.DisableResponse();
 				// Aborting at the start screen ends the run without an error message.
-				if (FWintern.gblnCancel | lResponse == 258) return "";
+				if (FWintern.gblnCancel || lResponse == (int)frmExp.MButton.Icancel) return "";
 
 				if (INISettings.gfreqParL == null)
 				{
@@ -363,11 +332,7 @@ namespace ExpSuite
 					return "Experiment Error: " + sError;
 				}
 
-				string cmd;
-				object[] arguments;
-				arguments = new object[] { INISettings.gfreqParL[0].sAmp + 100d };
-				cmd = "/DAC/SetVol/0";
-				Output.Send(cmd, arguments);
+				Output.Send("/DAC/SetVol/0", INISettings.gfreqParL[0].sAmp + 100d);
 				MyProject.Forms.frmMain.SetStatus("Amp: L: " + Proc.TStr(INISettings.gfreqParL[0].sAmp) + " dB FS");
 
 				if (INISettings.gfreqParR == null)
@@ -376,18 +341,14 @@ namespace ExpSuite
 					return "Experiment Error: " + sError;
 				}
 
-				string cmd1;
-				object[] arguments1;
-				arguments1 = new object[] { INISettings.gfreqParR[0].sAmp + 100d };
-				cmd1 = "/DAC/SetVol/1";
-				Output.Send(cmd1, arguments1);
+				Output.Send("/DAC/SetVol/1", INISettings.gfreqParR[0].sAmp + 100d);
 				MyProject.Forms.frmMain.SetStatus("Amp: R: " + Proc.TStr(INISettings.gfreqParR[0].sAmp) + " dB FS");
 
 				// From here on, status updates are kept to a minimum so that UI work does not add
 				// latency to stimulus timing.
 				MyProject.Forms.frmMain.SetStatus("Experiment started... (avoiding latency-threating status updates from now)");
 
-				MyProject.Forms.frmExp.ShowStimScreen(256, 0);
+				MyProject.Forms.frmExp.ShowStimScreen((int)frmExp.MButton.Istart, 0);
 
 				MyProject.Forms.frmMain.SetOutputStatus(0, 1);
 				MyProject.Forms.frmMain.SetOutputStatus(1, 1);
@@ -403,15 +364,15 @@ namespace ExpSuite
 							Application.DoEvents();
 							dtResponse = DateTime.MinValue;
 							MyProject.Forms.frmExp.GetResponse(ref lResponse, ref dtResponse);
-						} while (!(lResponse == 257 | lResponse == 258 | FWintern.gblnCancel));
+						} while (!(lResponse == (int)frmExp.MButton.Inext || lResponse == (int)frmExp.MButton.Icancel || FWintern.gblnCancel));
 						MyProject.Forms.frmExp.DisableResponse();
 
 						if (FWintern.gblnCancel) return "";
-						if (lResponse == 258) return "";
+						if (lResponse == (int)frmExp.MButton.Icancel) return "";
 					}
 
 					if (FWintern.gblnCancel) return "";
-					if (lResponse == 258) return "";
+					if (lResponse == (int)frmExp.MButton.Icancel) return "";
 
 					// Old answers are cleared first, so an item that is aborted before a response
 					// is given keeps no stale values.
@@ -450,7 +411,7 @@ namespace ExpSuite
 						return "";
 					}
 
-					MyProject.Forms.frmExp.ShowStimScreen(-1, 0);
+					MyProject.Forms.frmExp.ShowStimScreen((int)frmExp.MButton.Iblank, 0);
 
 					lResponse = -1;
 
@@ -458,11 +419,11 @@ namespace ExpSuite
 					if (INISettings.gblnUseTriggerChannel)
 					{
 						lTrigger = checked((int)Math.Round(Conversion.Val(oItems.get_Item(oItems.ItemIndex, "TRIGGER"))));
-						if (lTrigger > 0 & lTrigger < 256)
+						if (lTrigger > 0 && lTrigger < 256)
 						{
 							bWrite[0] = Convert.ToByte(lTrigger);
 							oCOM.Write(bWrite, 0, 1);
-							MyProject.Forms.frmMain.SetStatus("Item " + Proc.TStr(checked(oItems.ItemIndex + 1)) + " - send to Trigger box: " + Proc.TStr(lTrigger));
+							MyProject.Forms.frmMain.SetStatus("Item " + Proc.TStr(oItems.ItemIndex + 1) + " - send to Trigger box: " + Proc.TStr(lTrigger));
 							bWrite[0] = Convert.ToByte(0);
 							oCOM.Write(bWrite, 0, 1);
 						}
@@ -503,7 +464,7 @@ namespace ExpSuite
 					MyProject.Forms.frmMain.SetOutputStatus(0, 0);
 					MyProject.Forms.frmMain.SetOutputStatus(1, 0);
 
-					MyProject.Forms.frmExp.ShowStimScreen(256, 0);
+					MyProject.Forms.frmExp.ShowStimScreen((int)frmExp.MButton.Istart, 0);
 
 					// Reaction time is measured from when the response screen appears after the
 					// post-stimulus pause, not from stimulus onset.
@@ -517,12 +478,12 @@ namespace ExpSuite
 						Application.DoEvents();
 						dtResponse = DateTime.MinValue;
 						MyProject.Forms.frmExp.GetResponse(ref lResponse, ref dtResponse);
-					} while (!(lResponse == 0 | lResponse == 1 | lResponse == 258 | FWintern.gblnCancel));
+					} while (!(lResponse == 0 || lResponse == 1 || lResponse == (int)frmExp.MButton.Icancel || FWintern.gblnCancel));
 
 					MyProject.Forms.frmExp.DisableResponse();
-					if (FWintern.gblnCancel | lResponse == 258) return ""; //stop immediately if program is shut down
+					if (FWintern.gblnCancel || lResponse == (int)frmExp.MButton.Icancel) return ""; //stop immediately if program is shut down
 
-					if (lResponse == 0 | lResponse == 1)
+					if (lResponse == 0 || lResponse == 1)
 					{
 						// The time is stored as whole milliseconds, for example 734.6 ms is saved
 						// as 735.
@@ -550,12 +511,11 @@ namespace ExpSuite
 
 					MyProject.Forms.frmExp.EnableResponse(false);
 					MyProject.Forms.frmExp.ShowNextScreen("Nächster Ton...", Color.Black, false);
-				} while (!(oItems.NextItem(-1) == true)); //End complete Item loop
+				} while (!oItems.NextItem(-1)); //End complete Item loop
 
-				MyProject.Forms.frmMain.SetStatus("Experiment duration: " + Proc.TStr(Math.Round(Conversion.Val(oStopwatchTotal.Elapsed.TotalSeconds))) + "s (" + Strings.Format(Proc.TStr(Math.Round(Conversion.Val(oStopwatchTotal.Elapsed.TotalMilliseconds)))) + "ms)");
+				MyProject.Forms.frmMain.SetStatus("Experiment duration: " + Proc.TStr(Math.Round(oStopwatchTotal.Elapsed.TotalSeconds)) + "s (" + Proc.TStr(Math.Round(oStopwatchTotal.Elapsed.TotalMilliseconds)) + "ms)");
 				oItems.SetOptimalColWidth();
 				MyProject.Forms.frmMain.SetStatus("Experiment finished.");
-				oItems = null;
 
 				return "";
 			}
@@ -570,10 +530,8 @@ namespace ExpSuite
 						oCOM.Close();
 						MyProject.Forms.frmMain.SetStatus("Closed COM port");
 					}
-					catch (Exception ex)
+					catch (Exception)
 					{
-						ProjectData.SetProjectError(ex);
-						ProjectData.ClearProjectError();
 					}
 				}
 			}
@@ -610,7 +568,7 @@ namespace ExpSuite
                 // SeparateCommand splits the command, and only the "MIDI" base command is handled
                 // here.
                 OSC.SeparateCommand(ref szCmd, ref szBaseCmd);
-                if (Operators.CompareString(szBaseCmd, "MIDI", false) == 0) {
+                if (szBaseCmd == "MIDI") {
                     // A MIDI message must carry exactly 3 arguments. Anything else is reported to
                     // the user and ignored.
                     if (varArgs.Length != 3) {
@@ -637,29 +595,26 @@ namespace ExpSuite
 			string sError = null;
 
 			clsItemList oItems = FWintern.ItemList;
-			checked
+			// Stops at the first missing file, so the error message names only that one file.
+			for (f = 0; f <= oItems.ItemCount - 1; f++)
 			{
-				// Stops at the first missing file, so the error message names only that one file.
-				for (f = 0; f <= oItems.ItemCount - 1; f++)
+				oItems.ItemIndex = f;
+				sPath = FWintern.DataDirectory.get_Path(0) + "\\" + Strings.Replace(Strings.Trim(oItems.get_Item(f, "Directory")) + "\\" + Strings.Trim(oItems.get_Item(f, "Stimulus")), "\\\\", "\\");
+				if (Strings.Len(FileSystem.Dir(sPath, FileAttribute.Normal)) <= 0)
 				{
-					oItems.ItemIndex = f;
-					sPath = FWintern.DataDirectory.get_Path(0) + "\\" + Strings.Replace(Strings.Trim(oItems.get_Item(f, "Directory")) + "\\" + Strings.Trim(oItems.get_Item(f, "Stimulus")), "\\\\", "\\");
-					if (Strings.Len(FileSystem.Dir(sPath, FileAttribute.Normal)) <= 0)
-					{
-						sError = "File: " + sPath + " does not exist!";
-						break;
-					}
-
-					Application.DoEvents();
-					if (FWintern.gblnCancel)
-					{
-						sError = "Checking for existing stimuli canceled";
-						break;
-					}
-
-					// The progress is a percentage of items checked, so 3 of 4 items gives 75.
-					MyProject.Forms.frmMain.SetProgressbar(((float)(f + 1) / (float)oItems.ItemCount) * 100);
+					sError = "File: " + sPath + " does not exist!";
+					break;
 				}
+
+				Application.DoEvents();
+				if (FWintern.gblnCancel)
+				{
+					sError = "Checking for existing stimuli canceled";
+					break;
+				}
+
+				// The progress is a percentage of items checked, so 3 of 4 items gives 75.
+				MyProject.Forms.frmMain.SetProgressbar(((float)(f + 1) / oItems.ItemCount) * 100);
 			}
 
 			if (Strings.Len(sError) != 0)
@@ -669,7 +624,6 @@ namespace ExpSuite
 			}
 
 			MyProject.Forms.frmMain.SetStatus("All stimuli existing in corresponding subdirectory.");
-			oItems = null;
 		}
 
 		////////////////////////////
@@ -688,45 +642,41 @@ namespace ExpSuite
 			clsItemList oItems = FWintern.ItemList;
 			MyProject.Forms.frmMain.SetProgressbar(0);
 
-			checked
+			for (f = 0; f <= oItems.ItemCount - 1; f++)
 			{
-				for (f = 0; f <= oItems.ItemCount - 1; f++)
+				// There is no break before the first item. Later items wait glInterStimBreak
+				// first, and a true result from WaitHP ends the loop silently.
+				if (f != 0)
 				{
-					// There is no break before the first item. Later items wait glInterStimBreak
-					// first, and a true result from WaitHP ends the loop silently.
-					if (f != 0)
-					{
-						FWintern.WaitHP(ref lWaitTimer, 0);
-						if (FWintern.WaitHP(ref lWaitTimer, INISettings.glInterStimBreak)) return;
-					}
+					FWintern.WaitHP(ref lWaitTimer, 0);
+					if (FWintern.WaitHP(ref lWaitTimer, INISettings.glInterStimBreak)) return;
+				}
 
-					if (FWintern.gblnCancel)
-					{
-						MyProject.Forms.frmMain.SetStatus("Stimulation canceled");
-						return;
-					}
+				if (FWintern.gblnCancel)
+				{
+					MyProject.Forms.frmMain.SetStatus("Stimulation canceled");
+					return;
+				}
 
-					oItems.ItemIndex = f;
+				oItems.ItemIndex = f;
 
-					// Each item is played through the same path as a single selection, so it is
-					// muted before and after every file.
-					sError = OnStimulateSelected(ref f, ref lTO, ref szLeft, ref szRight);
-					if (Strings.Len(sError) > 0)
-					{
-						Interaction.MsgBox(sError, MsgBoxStyle.Critical, "Stimulate All");
-						return;
-					}
+				// Each item is played through the same path as a single selection, so it is
+				// muted before and after every file.
+				sError = OnStimulateSelected(ref f, ref lTO, ref szLeft, ref szRight);
+				if (Strings.Len(sError) > 0)
+				{
+					Interaction.MsgBox(sError, MsgBoxStyle.Critical, "Stimulate All");
+					return;
+				}
 
-					MyProject.Forms.frmMain.SetProgressbar(((float)(f + 1) / (float)oItems.ItemCount) * 100);
-					Application.DoEvents();
-					if (FWintern.gblnCancel)
-					{
-						MyProject.Forms.frmMain.SetStatus("Stimulation canceled");
-						return;
-					}
+				MyProject.Forms.frmMain.SetProgressbar(((float)(f + 1) / oItems.ItemCount) * 100);
+				Application.DoEvents();
+				if (FWintern.gblnCancel)
+				{
+					MyProject.Forms.frmMain.SetStatus("Stimulation canceled");
+					return;
 				}
 			}
-			oItems = null;
 			MyProject.Forms.frmMain.SetStatus("All items stimulated.");
 		}
 	}

@@ -34,7 +34,6 @@ namespace ExpSuite
 			oForm.lblSPLOffset.Visible = false;
 			oForm.txtSPLOffsetL.Visible = false;
 			oForm.txtSPLOffsetR.Visible = false;
-			oForm = null;
 		}
 
 		private static int mlExpType = 0;
