@@ -70,7 +70,7 @@ Module Create
     ''' file only when all of them match. A new parameter must be added here too, or different
     ''' stimuli will share one file.
     ''' </summary>
-    Public Function StimFileName(ByVal lEar As String, ByVal lEl As Integer, ByVal lITD As Double, ByVal lCPP As Integer, ByVal lSIPIDelay As Double, _
+    Public Function StimFileName(ByVal szEar As String, ByVal lEl As Integer, ByVal lITD As Double, ByVal lCPP As Integer, ByVal lSIPIDelay As Double, _
                                  ByVal lMD As Double, ByVal lSIPIPhase As Double, ByVal lAMPeriod As Integer, ByVal lSIPIPeriod As Integer, ByVal lAmp As Integer, ByVal blnAM As Integer) As String
         Select Case glExpType
             Case gexpITD_Mono_AM_SIPI, gexpITD_Bi_AM_SIPI
@@ -79,13 +79,13 @@ Module Create
                 StimFileName = "Dur" & TStr(gStimDur) & "On" & TStr(gOnRampDur) & "Off" & TStr(gOffRampDur) & "Buff" & TStr(gStimBuffer) & _
                                "ITD" & TStr(Round(lITD)) & "CPP" & TStr(lCPP) & "SIPIDel" & TStr(Round(lSIPIDelay, 2)) & "MD" & TStr(Round(lMD, 2)) & _
                                "SIPIPh" & TStr(Round(lSIPIPhase, 2)) & "AMPer" & TStr(lAMPeriod) & "SIPIPer" & TStr(lSIPIPeriod) & "El" & TStr(lEl) & _
-                               "Amp" & TStr(lAmp) & "Rnd" & TStr(blnAM) & "_" & lEar
+                               "Amp" & TStr(lAmp) & "Rnd" & TStr(blnAM) & "_" & szEar
             Case gexpRhythm
                 ' Rhythm files always use ramps of 0 and a buffer of twice the duration. This
                 ' matches the fixed fades and 2 * gStimDur that Stimulus uses for this type.
                 StimFileName = "Dur" & TStr(gStimDur) & "On0Off0Buff" & TStr(2 * gStimDur) & "ITD" & TStr(Round(lITD)) & "CPP" & TStr(lCPP) & "SIPIDel" & TStr(Round(lSIPIDelay, 2)) & _
                                "MD" & TStr(Round(lMD, 2)) & "SIPIPh" & TStr(Round(lSIPIPhase, 2)) & "AMPer" & TStr(lAMPeriod) & "SIPIPer" & TStr(lSIPIPeriod) & "El" & TStr(lEl) & _
-                               "Amp" & TStr(lAmp) & "Rnd" & TStr(blnAM) & "_" & lEar
+                               "Amp" & TStr(lAmp) & "Rnd" & TStr(blnAM) & "_" & szEar
             Case Else
                 StimFileName = ""
         End Select
@@ -113,15 +113,15 @@ Module Create
             lEl1 = CInt(Val(.Item(lRow, "El L")))
             lEl2 = CInt(Val(.Item(lRow, "El R")))
             lCPP = CInt(Val(.Item(lRow, "CPP")))
-            lSIPIDelay = CDbl(Val(.Item(lRow, "SIPI Delay")))
-            lModDepth = CDbl(Val(.Item(lRow, "Modulation Depth")))
-            lSIPIPhase = CDbl(Val(.Item(lRow, "SIPI Phase")))
+            lSIPIDelay = Val(.Item(lRow, "SIPI Delay"))
+            lModDepth = Val(.Item(lRow, "Modulation Depth"))
+            lSIPIPhase = Val(.Item(lRow, "SIPI Phase"))
             lAMPeriod = CInt(Val(.Item(lRow, "AM Period")))
             lSIPIFactor = CInt(Val(.Item(lRow, "SIPI Factor")))
             ' ITD and Order are read only for types after the mono one. For the mono type both
             ' stay 0.
             If (glExpType > gexpITD_Mono_AM_SIPI) Then
-                lITD = CDbl(Val(.Item(lRow, "ITD")))
+                lITD = Val(.Item(lRow, "ITD"))
                 lOrder = CInt(Val(.Item(lRow, "Order")))
             End If
         End With
@@ -134,7 +134,7 @@ Module Create
         End If
 
         ' SIPI Period is stored in the item list as the SIPI Factor times the AM Period.
-        lSIPIPeriod = CInt(lSIPIFactor * lAMPeriod)
+        lSIPIPeriod = lSIPIFactor * lAMPeriod
         ItemList.Item(lRow, "SIPI Period") = TStr(lSIPIPeriod)
         ' LR is tested first, so a row where CPP equals AM Period is LR even when its SIPI Delay
         ' is 0.
@@ -265,7 +265,7 @@ SSExit:
     ''' lEar 0 builds the left ear and 1 the right. Any other value returns an error without
     ''' touching either ear's settings.
     ''' </summary>
-    Public Function Stimulus(ByVal szFileName As String, ByVal lEar As Integer, ByVal lEl As Integer, ByVal lStimType As String, ByVal lITD As Integer, ByVal lCPP As Integer, _
+    Public Function Stimulus(ByVal szFileName As String, ByVal lEar As Integer, ByVal lEl As Integer, ByVal szStimType As String, ByVal lITD As Integer, ByVal lCPP As Integer, _
                              ByVal lSIPIDelay As Double, ByVal lMD As Double, ByVal lSIPIPhase As Double, ByVal lAMPeriod As Integer, ByVal lSIPIFactor As Integer, _
                              ByVal blnAM As Integer, ByVal lAmp As Integer) As String
         Dim szReturn As String
@@ -347,12 +347,12 @@ SSExit:
             Case gexpITD_Mono_AM_SIPI, gexpITD_Bi_AM_SIPI
                 ' The AM period is passed divided by 1000 and rounded to two decimals. For
                 ' example, 1234 becomes 1.23.
-                szReturn = MatlabStimulus("DualTiming_Stim", "DualTimingLoudness", 0, lStimType, gStimBuffer, 0, lMD, lSIPIFactor, lSIPIDelay, lSIPIPhase, 0, lITD, Round(lAMPeriod / 1000, 2), 0, 0, 0, blnAM)
+                szReturn = MatlabStimulus("DualTiming_Stim", "DualTimingLoudness", 0, szStimType, gStimBuffer, 0, lMD, lSIPIFactor, lSIPIDelay, lSIPIPhase, 0, lITD, Round(lAMPeriod / 1000, 2), 0, 0, 0, blnAM)
             Case gexpRhythm
                 szAmPArray = "[" & TStr(lAmp) & ";0;0;0;0;0;0;0]" 'vector expected
                 szFmPArray = "[" & TStr(blnAM) & ";0;0;0;0;0;0;0]" 'vector expected
                 ' The value 1 - lEar gives 1 for the left ear and 0 for the right.
-                szReturn = MatlabStimulus("RhySeg_Stim", lStimType, lSIPIFactor, lSIPIDelay, lSIPIPhase, lEar, 2 * gStimDur, 1, 1, lMD, lEl, lITD, 1 - lEar, _
+                szReturn = MatlabStimulus("RhySeg_Stim", szStimType, lSIPIFactor, lSIPIDelay, lSIPIPhase, lEar, 2 * gStimDur, 1, 1, lMD, lEl, lITD, 1 - lEar, _
                                              Round(lAMPeriod / 1000, 2), Round(lAMPeriod / 1000, 2), szAmPArray, "[0;0;0;0;0;0;0;0]", szFmPArray)
         End Select
 
