@@ -470,9 +470,9 @@ Module Events
         Select Case lType
 
             Case 0
-                alTmp(0) = 40
+                alTmp(0) = Keys.Down
 
-                frmExp.SetResponseKeys((alTmp), 38, 38)
+                frmExp.SetResponseKeys((alTmp), Keys.Up, Keys.Up)
 
         End Select
 
@@ -1048,7 +1048,7 @@ ERROR_HANDLER:
                         System.Windows.Forms.Application.DoEvents()
                         ' Any of next, cancel, off or pause ends this wait. Only cancel and a
                         ' global cancel are handled separately below.
-                        lButton = -1
+                        lButton = frmExp.MButton.Iblank
                         Do
                             System.Windows.Forms.Application.DoEvents()
                             frmExp.GetResponse(lButton)
@@ -1178,7 +1178,7 @@ ERROR_HANDLER:
 
                         ' This also clears the previous trial's LightGreen selections.
                         Exp8EnableAllButtons(bMask1, bMask2, bMask3, bMask4)
-                        lButton = -1
+                        lButton = frmExp.MButton.Iblank
                         If gblnCancel Then GoTo USER_CANCELED
                         'Wait for any responses
                         frmExp.EnableResponse(True)
@@ -1358,7 +1358,7 @@ ERROR_HANDLER:
                         frmExp._cmdResponse_8.Visible = True
                         frmExp._cmdResponse_8.Enabled = True
                         System.Windows.Forms.Application.DoEvents()
-                        lButton = -1
+                        lButton = frmExp.MButton.Iblank
                         Do
                             System.Windows.Forms.Application.DoEvents()
                             frmExp.GetResponse(lButton)
@@ -1478,7 +1478,7 @@ ERROR_HANDLER:
                         End If
 
                         Exp8EnableAllButtons(bMask1, bMask2, bMask3, bMask4)
-                        lButton = -1
+                        lButton = frmExp.MButton.Iblank
                         If gblnCancel Then GoTo USER_CANCELED
                         'Wait for any responses
                         frmExp.EnableResponse(True)
