@@ -1087,20 +1087,20 @@ ERROR_HANDLER:
                         'Output the item's stimulus
                         Select Case INISettings.gStimOutput
                             Case STIM.GENMODE.genAcoustical
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genAcousticalUnity
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genAcousticalBeRTA
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
 
                             Case STIM.GENMODE.genElectricalRIB
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genElectricalNIC
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genElectricalRIB2
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genVocoder
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
 
                         End Select
                         If gblnCancel Then GoTo USER_CANCELED
@@ -1394,20 +1394,20 @@ ERROR_HANDLER:
                         'Output the item's stimulus
                         Select Case INISettings.gStimOutput
                             Case STIM.GENMODE.genAcoustical
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genAcousticalUnity
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genAcousticalBeRTA
-                                szError = (PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
 
                             Case STIM.GENMODE.genElectricalRIB
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genElectricalNIC
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genElectricalRIB2
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
                             Case STIM.GENMODE.genVocoder
-                                szError = (CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)).ToString
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
 
                         End Select
 
@@ -2407,7 +2407,7 @@ ERROR_OCCURED:
         'Cochlear Mode Playback
         If bRestartCImode = True Then
 
-            szRes = (RestartCImode())
+            szRes = RestartCImode()
 
             ' Any result containing "error", in any case, is treated as failure. Other non-empty
             ' text is shown only as status.
