@@ -572,19 +572,15 @@ Module Events
             ' conditions × 1 strategy × 1 repetition = 400 items.
             .ItemCount = (UBound(INISettings.gvarExp(0).varValue) + 1) * (UBound(INISettings.gvarExp(1).varValue) + 1) * (UBound(INISettings.gvarExp(2).varValue) + 1) * (UBound(INISettings.gvarExp(3).varValue) + 1) * (UBound(INISettings.gvarExp(4).varValue) + 1) * (UBound(INISettings.gvarExp(5).varValue) + 1) * lsrhtf * (UBound(INISettings.gvarExp(8).varValue) + 1) * lsICount * lsRepetition
 
-            Dim masker As Integer = UBound(INISettings.gvarExp(1).varValue) 'array from to
-            Dim locn As Integer = UBound(INISettings.gvarExp(1).varValue) + 1 'array length
-			Dim lCount As Integer = .ItemCount
 			Dim lIndex As Integer = 0
 
-            Dim rnd As New Random()
             ' Fisher–Yates shuffle of the response conditions. Next(i + 1) yields 0 to i
             ' inclusive, so each order is equally likely.
             Dim arr As Array = CopyArray(INISettings.gvarExp(8).varValue)
-            Dim rnd2 As New Random()
+            Dim rnd As New Random()
             For i As Integer = arr.Length - 1 To 1 Step -1
                 ' Pick random element to swap.
-                Dim j As Integer = rnd2.Next(i + 1) ' 0 <= j <= i
+                Dim j As Integer = rnd.Next(i + 1) ' 0 <= j <= i
                 ' Swap.
                 Dim tmp As Object = arr.GetValue(i)
                 arr.SetValue(arr.GetValue(j), i)
@@ -981,7 +977,6 @@ ERROR_HANDLER:
 
 
                         'Create the target and masker stimuli
-                        Dim _BDummy As Boolean
 
                         ' crnd counts re-randomizations. The first attempt plus up to 10 retries
                         ' makes at most 11 attempts, and each retry appends "retry #n" to the
@@ -994,7 +989,6 @@ ERROR_HANDLER:
                         Dim aszTarget() As String
                         Dim szTarget As String
 
-                        _BDummy = True
                         crnd = 0
                         Do
                             'Create the Item
@@ -1302,14 +1296,12 @@ ERROR_HANDLER:
                         WaitHP(lTimer, 0)
 
                         'Create the target and masker stimuli
-                        Dim _BDummy As Boolean
 
                         Dim szOut0 As String = Nothing
                         Dim szOut1 As String = Nothing
                         Dim szOut2 As String = Nothing
                         Dim dSPL As Double
                         Dim szTarget As String
-                        _BDummy = True
                         Dim crnd As Integer
                         crnd = 0
                         Do
@@ -2091,13 +2083,11 @@ ERROR_HANDLER:
 
         Dim szOut0 As String
         Dim szOut1 As String = Nothing
-        Dim szOut2 As String
         Dim dScale As Double
 
         szError = Nothing
         szOut0 = Nothing
         szOut1 = Nothing
-        szOut2 = Nothing
 
         'Create all stimuli
         With ItemList
@@ -2278,12 +2268,8 @@ ERROR_HANDLER:
 	Function PlayStimulus(ByRef lRow As Integer, ByRef szOutputfn0 As String, ByRef szOutputfn1 As String, ByRef szOutputfn2 As String, ByRef sAmp As Double, ByRef lTO As Integer) As String
 		'Output stimulus file
         Dim lTimer As Long
-        Dim az(,) As Double
         Dim szError As String
-		Dim szRes As String
 		Dim iDur As Integer
-
-        ReDim az(0, 0)
 
         'Get duration of the stimulus file
         lTO = GetStimulusDuration(WorkDir & "\" & szOutputfn0, 0)
@@ -2399,10 +2385,7 @@ ERROR_OCCURED:
 
         Dim szError As String
         Dim szRes As String
-        Dim az(,) As Double
         Dim szStrategy As String = Nothing
-
-        ReDim az(0, 0)
 
         'Cochlear Mode Playback
         If bRestartCImode = True Then
