@@ -504,7 +504,7 @@ Module Events
         'filter out impossible combinations when creating the ItemList.
 		
 		Dim szError As String
-        Dim lsrhtf As Integer = 1
+        Dim lsHRTF As Integer = 1
 		Dim lsRepetition As Integer = 1
         Dim lsICount As Integer = 1
 
@@ -533,7 +533,7 @@ Module Events
                     szError = "Please define all Variables in Settings."
                     GoTo ERROR_HANDLER
                 End If
-                lsrhtf = INISettings.gvarExp(7).varValue.Length
+                lsHRTF = INISettings.gvarExp(7).varValue.Length
             Case 3
         End Select
 
@@ -570,7 +570,7 @@ Module Events
             ' written past ItemCount. With the defaults: 1 target level × 1 target azimuth × 5
             ' masker IDs × 2 M1 levels × 2 M1 azimuths × 2 M2 levels × 1 HRTF set × 5 response
             ' conditions × 1 strategy × 1 repetition = 400 items.
-            .ItemCount = (UBound(INISettings.gvarExp(0).varValue) + 1) * (UBound(INISettings.gvarExp(1).varValue) + 1) * (UBound(INISettings.gvarExp(2).varValue) + 1) * (UBound(INISettings.gvarExp(3).varValue) + 1) * (UBound(INISettings.gvarExp(4).varValue) + 1) * (UBound(INISettings.gvarExp(5).varValue) + 1) * lsrhtf * (UBound(INISettings.gvarExp(8).varValue) + 1) * lsICount * lsRepetition
+            .ItemCount = (UBound(INISettings.gvarExp(0).varValue) + 1) * (UBound(INISettings.gvarExp(1).varValue) + 1) * (UBound(INISettings.gvarExp(2).varValue) + 1) * (UBound(INISettings.gvarExp(3).varValue) + 1) * (UBound(INISettings.gvarExp(4).varValue) + 1) * (UBound(INISettings.gvarExp(5).varValue) + 1) * lsHRTF * (UBound(INISettings.gvarExp(8).varValue) + 1) * lsICount * lsRepetition
 
 			Dim lIndex As Integer = 0
 
@@ -597,7 +597,7 @@ Module Events
                             For i As Integer = 0 To UBound(INISettings.gvarExp(3).varValue)
                                 For n As Integer = 0 To UBound(INISettings.gvarExp(4).varValue)
                                     For m As Integer = 0 To UBound(INISettings.gvarExp(5).varValue)
-                                        For r As Integer = 0 To lsrhtf - 1
+                                        For r As Integer = 0 To lsHRTF - 1
                                             For o As Integer = 0 To lsICount - 1
                                                 For p As Integer = 0 To lsRepetition - 1
 
@@ -884,14 +884,14 @@ ERROR_HANDLER:
 		'menu. It should initialize any parameters, setups, reset and repeat counters,
 		'then call ExecTrial to run each individual trial in the experiment.
 		Dim szError As String
-		Dim lPreStimDelay As Integer
+		Dim lTO As Integer
         Dim lTimer As Long
         Dim lButton As Integer
 		
 		' Passed ByRef as the timeout. PlayStimulus replaces it with the measured stimulus
 		' duration, so after the first acoustic trial it holds that duration instead of 3000.
 		' CIModePlayStimulus leaves it unchanged.
-		lPreStimDelay = 3000
+		lTO = 3000
 		
 		'make sure button column width fits
 		With ItemList
@@ -1081,20 +1081,20 @@ ERROR_HANDLER:
                         'Output the item's stimulus
                         Select Case INISettings.gStimOutput
                             Case STIM.GENMODE.genAcoustical
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genAcousticalUnity
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genAcousticalBeRTA
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
 
                             Case STIM.GENMODE.genElectricalRIB
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genElectricalNIC
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genElectricalRIB2
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genVocoder
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
 
                         End Select
                         If gblnCancel Then GoTo USER_CANCELED
@@ -1386,20 +1386,20 @@ ERROR_HANDLER:
                         'Output the item's stimulus
                         Select Case INISettings.gStimOutput
                             Case STIM.GENMODE.genAcoustical
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genAcousticalUnity
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genAcousticalBeRTA
-                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = PlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
 
                             Case STIM.GENMODE.genElectricalRIB
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genElectricalNIC
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genElectricalRIB2
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
                             Case STIM.GENMODE.genVocoder
-                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lPreStimDelay)
+                                szError = CIModePlayStimulus(.ItemIndex, szOut0, szOut1, szOut2, dSPL, lTO)
 
                         End Select
 
@@ -2158,7 +2158,7 @@ ERROR_HANDLER:
     ''' </summary>
     Public Sub OnStimulateAll()
         Dim lRowIndex As Integer
-        Dim lStopKey As Integer
+        Dim lTO As Integer
         Dim lTimer As Long
         Dim szError As String
         Dim szOut0 As String
@@ -2183,10 +2183,10 @@ ERROR_HANDLER:
                 End If
 
                 .ItemIndex = lRowIndex
-                ' lStopKey starts at 0 and is passed ByRef as the timeout. From the second row on,
+                ' lTO starts at 0 and is passed ByRef as the timeout. From the second row on,
                 ' it carries the value the previous row left: the stimulus duration for acoustic
                 ' output, or the computed timeout otherwise.
-                szError = OnStimulateSelected(lRowIndex, lStopKey, szOut0, szOut1)
+                szError = OnStimulateSelected(lRowIndex, lTO, szOut0, szOut1)
 
                 'Check if stimulation function has returned an error
                 If Len(szError) > 0 Then GoTo ERROR_HANDLER
@@ -2269,7 +2269,7 @@ ERROR_HANDLER:
 		'Output stimulus file
         Dim lTimer As Long
         Dim szError As String
-		Dim iDur As Integer
+		Dim lChannel As Integer
 
         'Get duration of the stimulus file
         lTO = GetStimulusDuration(WorkDir & "\" & szOutputfn0, 0)
@@ -2279,8 +2279,8 @@ ERROR_HANDLER:
 		End If
 		
 		' Every player channel is set to silence before the two files are loaded.
-		For iDur = 0 To INIOptions.glPlayerChannels - 1
-            Output.Send("/DAC/SetStream/" & TStr(iDur), "set", "silence")
+		For lChannel = 0 To INIOptions.glPlayerChannels - 1
+            Output.Send("/DAC/SetStream/" & TStr(lChannel), "set", "silence")
         Next 
 		
 		'sends signal that gets played
