@@ -25,7 +25,7 @@ Module Result
     Private Function Levels(ByVal lRow As Integer, ByVal szCol As String) As Double()
         Dim szCell As String = Trim(ItemList.Item(lRow, szCol))
         If Len(szCell) = 0 Then Return New Double() {}
-        Return Split(szCell, " ").Select(Function(szX) CDbl(Val(szX))).ToArray()
+        Return Split(szCell, " ").Select(Function(szX) Val(szX)).ToArray()
     End Function
 
     ''' <summary>
