@@ -1122,18 +1122,18 @@ Err:
                             Call frmExp.EnableResponse(False)
 
                             '2) Wait for subject response (check for cancel (esc) pressed)
-                            varResponse = -1
-                            ' Leaves on code 256, 257 or 258 or on cancel. Code 258 is handled
+                            varResponse = frmExp.MButton.Iblank
+                            ' Leaves on Istart, Inext or Icancel or on cancel. Icancel is handled
                             ' exactly like a cancel.
                             Do
                                 Call Application.DoEvents()
                                 frmExp.GetResponse(varResponse)
-                            Loop Until varResponse = 256 Or varResponse = 258 Or varResponse = 257 Or gblnCancel
+                            Loop Until varResponse = frmExp.MButton.Istart Or varResponse = frmExp.MButton.Icancel Or varResponse = frmExp.MButton.Inext Or gblnCancel
                             frmExp.DisableResponse()
 
                             If gblnCancel Then
                                 GoTo Canceled
-                            ElseIf varResponse = 258 Then
+                            ElseIf varResponse = frmExp.MButton.Icancel Then
                                 GoTo Canceled
                             Else
                                 'Response obtained
@@ -1208,7 +1208,7 @@ Err:
                             s_Diff = -1
                             gblnWaitAfterBreak = True
                         Else
-                            frmExp.ShowStimScreen(256, 0)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
                             frmExp.DisableResponse()
 
                             Call WaitHP(lTime, 0)
@@ -1288,7 +1288,7 @@ Err:
                                     GoTo Canceled
                                 End If
                                 'Show full stimulus screen
-                                frmExp.ShowStimScreen(256, 0)
+                                frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
 
                                 frmMain.SetOutputStatus(0, 3)
                                 frmMain.SetOutputStatus(1, 3)
@@ -1307,20 +1307,20 @@ Err:
                                 frmMain.SetStatus("Waiting for subject response...")
                                 Call frmExp.EnableResponse(False)
 
-                                varResponse = -1
+                                varResponse = frmExp.MButton.Iblank
                                 ' And binds tighter than Or, so the loop ends on a valid index
-                                ' (0 to AFC-1), on 258, or on cancel. Start-screen codes 256
-                                ' and 257 are ignored here.
+                                ' (0 to AFC-1), on Icancel, or on cancel. Start-screen codes Istart
+                                ' and Inext are ignored here.
                                 Do
                                     Call Application.DoEvents()
                                     frmExp.GetResponse(varResponse)
                                 Loop Until varResponse >= 0 And _
                                 varResponse < glExpAFC(INISettings.glExpType) _
-                                Or varResponse = 258 Or gblnCancel
+                                Or varResponse = frmExp.MButton.Icancel Or gblnCancel
 
                                 Call frmExp.DisableResponse()
 
-                                If gblnCancel Or varResponse = 258 Then
+                                If gblnCancel Or varResponse = frmExp.MButton.Icancel Then
                                     GoTo Canceled
                                 Else
                                     .AppendToItem(ItemList.ItemIndex, "RESPONSE", , " ", TStr(varResponse + 1))
@@ -1448,20 +1448,20 @@ Err:
                         Dim ord_spock As Integer = If(rndGen.Next(0, 2) = 0, -1, 1)
 
                         frmMain.SetStatus("Waiting for subject...")
-                        varResponse = -1
+                        varResponse = frmExp.MButton.Iblank
                         frmExp.EnableResponse(False)
                         Do
                             '2) Wait for subject response (check for cancel (esc) pressed)
                             Call Application.DoEvents()
                             frmExp.GetResponse(varResponse)
-                        Loop Until varResponse = 256 Or varResponse = 258 Or varResponse = 257 Or gblnCancel
+                        Loop Until varResponse = frmExp.MButton.Istart Or varResponse = frmExp.MButton.Icancel Or varResponse = frmExp.MButton.Inext Or gblnCancel
 
                         gblnWaitAfterBreak = False
                         frmExp.DisableResponse()
 
                         If gblnCancel Then
                             GoTo Canceled
-                        ElseIf varResponse = 258 Then
+                        ElseIf varResponse = frmExp.MButton.Icancel Then
                             GoTo Canceled
                         End If
 
@@ -1511,7 +1511,7 @@ Err:
                             ITD_jnd_initial = -1
                             gblnWaitAfterBreak = True
                         Else
-                            frmExp.ShowStimScreen(256, 0)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
                             frmExp.DisableResponse()
 
                             Call WaitHP(lTime, 0)
@@ -1587,7 +1587,7 @@ Err:
                                 End If
 
                                 'Show full stimulus screen
-                                frmExp.ShowStimScreen(256, 0)
+                                frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
 
                                 frmMain.SetOutputStatus(0, 3)
                                 frmMain.SetOutputStatus(1, 3)
@@ -1606,17 +1606,17 @@ Err:
                                 frmMain.SetStatus("Waiting for subject response...")
                                 frmExp.EnableResponse(False)
 
-                                varResponse = -1
+                                varResponse = frmExp.MButton.Iblank
                                 Do
                                     Call Application.DoEvents()
                                     frmExp.GetResponse(varResponse)
                                 Loop Until varResponse >= 0 And _
                                 varResponse < glExpAFC(INISettings.glExpType) _
-                                Or varResponse = 258 Or gblnCancel
+                                Or varResponse = frmExp.MButton.Icancel Or gblnCancel
 
                                 Call frmExp.DisableResponse()
 
-                                If gblnCancel Or varResponse = 258 Then
+                                If gblnCancel Or varResponse = frmExp.MButton.Icancel Then
                                     GoTo Canceled
                                 Else
 
@@ -1752,16 +1752,16 @@ Err:
                             Call frmExp.EnableResponse(False)
 
                             '2) Wait for subject response (check for cancel (esc) pressed)
-                            varResponse = -1
+                            varResponse = frmExp.MButton.Iblank
                             Do
                                 Call Application.DoEvents()
                                 frmExp.GetResponse(varResponse)
-                            Loop Until varResponse = 256 Or varResponse = 258 Or varResponse = 257 Or gblnCancel
+                            Loop Until varResponse = frmExp.MButton.Istart Or varResponse = frmExp.MButton.Icancel Or varResponse = frmExp.MButton.Inext Or gblnCancel
                             frmExp.DisableResponse()
 
                             If gblnCancel Then
                                 GoTo Canceled
-                            ElseIf varResponse = 258 Then
+                            ElseIf varResponse = frmExp.MButton.Icancel Then
                                 GoTo Canceled
                             Else
                                 'Response obtained
@@ -1828,7 +1828,7 @@ Err:
                             LevDiff = -999999
                             gblnWaitAfterBreak = True
                         Else
-                            frmExp.ShowStimScreen(256, 0)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
                             frmExp.DisableResponse()
 
                             Call WaitHP(lTime, 0)
@@ -1907,7 +1907,7 @@ Err:
                                 End If
 
                                 'Show full stimulus screen
-                                frmExp.ShowStimScreen(256, 0)
+                                frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
 
                                 frmMain.SetOutputStatus(0, 3)
                                 frmMain.SetOutputStatus(1, 3)
@@ -1926,17 +1926,17 @@ Err:
                                 frmMain.SetStatus("Waiting for subject response...")
                                 frmExp.EnableResponse(False)
 
-                                varResponse = -1
+                                varResponse = frmExp.MButton.Iblank
                                 Do
                                     Call Application.DoEvents()
                                     frmExp.GetResponse(varResponse)
                                 Loop Until varResponse >= 0 And _
                                 varResponse < glExpAFC(INISettings.glExpType) _
-                                Or varResponse = 258 Or gblnCancel
+                                Or varResponse = frmExp.MButton.Icancel Or gblnCancel
 
                                 Call frmExp.DisableResponse()
 
-                                If gblnCancel Or varResponse = 258 Then
+                                If gblnCancel Or varResponse = frmExp.MButton.Icancel Then
                                     GoTo Canceled
                                 Else
 
