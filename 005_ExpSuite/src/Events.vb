@@ -422,13 +422,13 @@ Friend Module Events
         ReDim vecButtonKeys(glExpAFC(lType) - 1)
         Select Case lType
             Case 0, 2 'yes-no-task
-                vecButtonKeys(0) = 104 'Ziffernblock 8 (nach oben)
-                vecButtonKeys(1) = 98 'Ziffernblock 2 (nach unten)
-                frmExp.SetResponseKeys(vecButtonKeys, 32, 32)
+                vecButtonKeys(0) = Keys.NumPad8 'Ziffernblock 8 (nach oben)
+                vecButtonKeys(1) = Keys.NumPad2 'Ziffernblock 2 (nach unten)
+                frmExp.SetResponseKeys(vecButtonKeys, Keys.Space, Keys.Space)
             Case 1 'ITD Task
-                vecButtonKeys(0) = 37 'linke Richtungstaste
-                vecButtonKeys(1) = 39 'rechte Richtungstaste
-                frmExp.SetResponseKeys(vecButtonKeys, 32, 32)
+                vecButtonKeys(0) = Keys.Left 'linke Richtungstaste
+                vecButtonKeys(1) = Keys.Right 'rechte Richtungstaste
+                frmExp.SetResponseKeys(vecButtonKeys, Keys.Space, Keys.Space)
         End Select
 
         '(User) Setup visu captions in frmExp
