@@ -46,15 +46,15 @@ Friend Module Events
             ' also needs the same rename at every .Item or .AppendToItem call that uses it.
             .AddCol("Index", clsItemList.ItemListFlags.ifIndex, "", 0, 0)
 
-            .AddCol("Center", CType(1539, clsItemList.ItemListFlags), "Hz", 30, 12000)
-            .AddCol("Q", CType(1539, clsItemList.ItemListFlags), "", 1, 300)
-            .AddCol("MPhaseJitter", CType(1555, clsItemList.ItemListFlags), "0/1/2", 0, 2)
-            .AddCol("LevT", CType(1539, clsItemList.ItemListFlags), "dB FS", -100, 0)
-            .AddCol("T_dur", CType(1539, clsItemList.ItemListFlags), "s", 0.01, 5)
-            .AddCol("rampT", CType(1539, clsItemList.ItemListFlags), "ms", 0, 500)
-            .AddCol("F0Roving", CType(1539, clsItemList.ItemListFlags), "0/1", 0, 1)
-            .AddCol("TOnly", CType(1539, clsItemList.ItemListFlags), "0/1", 0, 1)
-            .AddCol("T_diff_Start", CType(1539, clsItemList.ItemListFlags), "Weber fraction", 0.001, 1)
+            .AddCol("Center", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "Hz", 30, 12000)
+            .AddCol("Q", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "", 1, 300)
+            .AddCol("MPhaseJitter", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "0/1/2", 0, 2)
+            .AddCol("LevT", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "dB FS", -100, 0)
+            .AddCol("T_dur", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "s", 0.01, 5)
+            .AddCol("rampT", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "ms", 0, 500)
+            .AddCol("F0Roving", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "0/1", 0, 1)
+            .AddCol("TOnly", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "0/1", 0, 1)
+            .AddCol("T_diff_Start", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifMinLimit Or clsItemList.ItemListFlags.ifMaxLimit, "Weber fraction", 0.001, 1)
 
             ' Thr and Std are cleared when an item starts fresh and are filled once an item
             ' reaches the reversal count (Result.CalcGeoMeanStd).
@@ -63,23 +63,23 @@ Friend Module Events
             ' Response, Correct, T_diff and ReversalVec hold space-separated histories, one
             ' entry appended per trial or reversal. A resumed item rebuilds its state from the
             ' last T_diff entry and from the number of ReversalVec entries.
-            .AddCol("Response", CType(4115, clsItemList.ItemListFlags), "", 0, 1)
-            .AddCol("Correct", CType(4115, clsItemList.ItemListFlags), "", 1, 2)
+            .AddCol("Response", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 1)
+            .AddCol("Correct", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 1, 2)
 
-            .AddCol("T_diff", CType(4099, clsItemList.ItemListFlags), "Weber fraction", 0, 0)
-            .AddCol("F0_vec1", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
-            .AddCol("F0_vec2", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
-            .AddCol("T_vec1", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
-            .AddCol("T_vec2", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
-            .AddCol("ReversalVec", CType(4099, clsItemList.ItemListFlags), "", 0, 0)
+            .AddCol("T_diff", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "Weber fraction", 0, 0)
+            .AddCol("F0_vec1", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
+            .AddCol("F0_vec2", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
+            .AddCol("T_vec1", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
+            .AddCol("T_vec2", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
+            .AddCol("ReversalVec", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
 
             .AddCol("TPhase", clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
             .AddCol("T_Start_ITD", clsItemList.ItemListFlags.ifNumeric, "us", 0, 0)
-            .AddCol("T_ITD", CType(4099, clsItemList.ItemListFlags), "us", 0, 0)
-            .AddCol("MoveDir", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
+            .AddCol("T_ITD", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "us", 0, 0)
+            .AddCol("MoveDir", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
             .AddCol("LevDiff_Start", clsItemList.ItemListFlags.ifNumeric, "dB", 0, 0)
-            .AddCol("LevDiff", CType(4099, clsItemList.ItemListFlags), "dB", 0, 0)
-            .AddCol("OrdLev", CType(4115, clsItemList.ItemListFlags), "", 0, 0)
+            .AddCol("LevDiff", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifVectorized, "dB", 0, 0)
+            .AddCol("OrdLev", clsItemList.ItemListFlags.ifNumeric Or clsItemList.ItemListFlags.ifDouble Or clsItemList.ItemListFlags.ifInteger Or clsItemList.ItemListFlags.ifVectorized, "", 0, 0)
             .AddCol("Description", clsItemList.ItemListFlags.ifString, "", 0, 0)
 
         End With
@@ -94,7 +94,7 @@ Friend Module Events
         With INISettings.gconstExp(0)
             .szName = "Trials"
             .szDescription = "Maximum trial number of adaptive procedure, not including familiarization trials."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 10
             .dMax = 100
             .varDefault = "80"
@@ -106,7 +106,7 @@ Friend Module Events
             .szName = "CP"
             .szDescription = "Convergence point of adaptive procedure."
             .szUnit = "%"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 50
             .dMax = 100
             .varDefault = "75"
@@ -118,7 +118,7 @@ Friend Module Events
             .szName = "StepUp"
             .szDescription = "Stepsize of upward change in adapt. proc. (factor: e.g. 2)."
             .szUnit = "Factor"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 1
             .dMax = 10
             .varDefault = "4"
@@ -128,7 +128,7 @@ Friend Module Events
             ' have been counted.
             .szName = "MaxReversals"
             .szDescription = "Number of reversals of adaptive procedure."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 2
             .dMax = 20
             .varDefault = "8"
@@ -136,13 +136,13 @@ Friend Module Events
         With INISettings.gconstExp(4)
             .szName = "ReversalsCounted"
             .szDescription = "Number of last x reversals used for THR calculation. Value must not be higher than than MaxReversals."
-            .Flags = CType(19, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger
             .varDefault = "6"
         End With
         With INISettings.gconstExp(5)
             .szName = "TPhaseJitter"
             .szDescription = "Uniform T phase jitter: if 0: sine phase: if 2: random value within 2pi range."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 2
             .varDefault = "0"
@@ -150,7 +150,7 @@ Friend Module Events
         With INISettings.gconstExp(6)
             .szName = "MFreqRovRange"
             .szDescription = "Uniform freq. roving of individual M components: if 0: no roving; if 1: 100% roving."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 1
             .varDefault = "0"
@@ -159,7 +159,7 @@ Friend Module Events
             .szName = "LevM"
             .szDescription = "Masker level."
             .szUnit = "dB FS"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = -100
             .dMax = 0
             .varDefault = "-35"
@@ -168,7 +168,7 @@ Friend Module Events
             .szName = "M_dur"
             .szDescription = "Masker duration."
             .szUnit = "s"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0.1
             .dMax = 5
             .varDefault = "1"
@@ -177,7 +177,7 @@ Friend Module Events
             .szName = "rampM"
             .szDescription = "Ramp duration of masker."
             .szUnit = "ms"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 500
             .varDefault = "100"
@@ -185,7 +185,7 @@ Friend Module Events
         With INISettings.gconstExp(10)
             .szName = "Bursts"
             .szDescription = "Number of tone bursts per interval."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 1
             .dMax = 10
             .varDefault = "1"
@@ -194,7 +194,7 @@ Friend Module Events
             .szName = "gap"
             .szDescription = "Gap duration between bursts."
             .szUnit = "ms"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 1000
             .varDefault = "0"
@@ -203,7 +203,7 @@ Friend Module Events
             .szName = "hearmode"
             .szDescription = "Hearing mode of M (diotic or binaural). Define as boolean value."
             .szUnit = "0;1"
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 1
             .varDefault = "1"
@@ -214,7 +214,7 @@ Friend Module Events
             .szName = "ITDval"
             .szDescription = "ITD of masker."
             .szUnit = "us"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 1000
             .varDefault = "0"
@@ -222,7 +222,7 @@ Friend Module Events
         With INISettings.gconstExp(14)
             .szName = "FreRangeFac"
             .szDescription = "BP filter: Factor determining filter bandwidth of M."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 0.8
             .varDefault = "0.5"
@@ -230,7 +230,7 @@ Friend Module Events
         With INISettings.gconstExp(15)
             .szName = "FreqBoundFac"
             .szDescription = "BP-Filter: factor determining frequency ratio of band edges and minimaum of spectral edge."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 10
             .varDefault = "4"
@@ -239,7 +239,7 @@ Friend Module Events
             .szName = "SpecSlope"
             .szDescription = "Filter Slope of masker harmonic complex."
             .szUnit = "dB/oct"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 400
             .varDefault = "48"
@@ -248,7 +248,7 @@ Friend Module Events
             .szName = "CritSpac"
             .szDescription = "Minimal spacing between T and M components."
             .szUnit = "Hz"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 1
             .dMax = 100
             .varDefault = "3"
@@ -257,7 +257,7 @@ Friend Module Events
             .szName = "BackLevOffset"
             .szDescription = "Level Offset between background noise T."
             .szUnit = "dB"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = -20
             .dMax = 80
             .varDefault = "50"
@@ -268,7 +268,7 @@ Friend Module Events
             ' plus "Trials" answers, e.g. 2 + 80 = 82.
             .szName = "Familiarization Trials"
             .szDescription = "Number of trials to get familiar for each item. These trials will not influence the adaptive staircase, and are ignored for the results. Set to 0 to disable this feature. Trials are not included to constant 'Trials'."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .dMin = 0
             .dMax = 10
             .varDefault = "2"
@@ -284,7 +284,7 @@ Friend Module Events
             .szName = "Center"
             .szDescription = "Target CF."
             .szUnit = "Hz"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "300"
             .dMin = 30
             .dMax = 12000
@@ -292,7 +292,7 @@ Friend Module Events
         With INISettings.gvarExp(1)
             .szName = "Q"
             .szDescription = "Q-factor, determining spectral density of M re center frequency; higher value, higher density (Q=1: separ. equals CF; Q=10: separ. equals CF/10)."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "5"
             .dMin = 1
             .dMax = 300
@@ -300,7 +300,7 @@ Friend Module Events
         With INISettings.gvarExp(2)
             .szName = "MPhaseJitter"
             .szDescription = "Jitter if masker components: 0: no jitter; 2: full-period jitter."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "0"
             .dMin = 0
             .dMax = 2
@@ -309,7 +309,7 @@ Friend Module Events
             .szName = "LevT"
             .szDescription = "Target level."
             .szUnit = "dB FS"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "-35"
             .dMin = -100
             .dMax = 0
@@ -318,7 +318,7 @@ Friend Module Events
             .szName = "T_dur"
             .szDescription = "Target duration."
             .szUnit = "s"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "0.4"
             .dMin = 0.01
             .dMax = 5
@@ -327,7 +327,7 @@ Friend Module Events
             .szName = "rampT"
             .szDescription = "Ramp duration of target."
             .szUnit = "ms"
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "100"
             .dMin = 0
             .dMax = 500
@@ -335,7 +335,7 @@ Friend Module Events
         With INISettings.gvarExp(6)
             .szName = "F0Roving"
             .szDescription = "if 1, F0 is randomly selected from pool of F0s (function MaskerSelection); if 0: no roving."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "0;1"
             .dMin = 0
             .dMax = 1
@@ -343,7 +343,7 @@ Friend Module Events
         With INISettings.gvarExp(7)
             .szName = "TOnly"
             .szDescription = "Present target only (without masker)."
-            .Flags = CType(1555, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfInteger Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szDefault = "0"
             .szUnit = "0/1"
             .dMin = 0
@@ -352,7 +352,7 @@ Friend Module Events
         With INISettings.gvarExp(8)
             .szName = "T_diff_Start"
             .szDescription = "Frequency difference at start."
-            .Flags = CType(1539, VariableFlags)
+            .Flags = VariableFlags.vfRequired Or VariableFlags.vfNumeric Or VariableFlags.vfMinLimit Or VariableFlags.vfMaxLimit
             .szUnit = "Weber fraction"
             .szDefault = "0.06"
             .dMin = 0.001
