@@ -1029,13 +1029,13 @@ Err:
 
             Dim gMaxTrialNr As Integer = CInt(Val(INISettings.gconstExp(0).varValue))
             Dim gVariablesFam As Integer = CInt(Val(INISettings.gconstExp(19).varValue))
-            Dim ThrPoint As Double = CDbl(Val(INISettings.gconstExp(1).varValue))
+            Dim ThrPoint As Double = Val(INISettings.gconstExp(1).varValue)
             ' Worked example: CP 75 gives k = 0.75 / 0.25 = 3.
             Dim k As Double = ThrPoint / 100 / (1 - ThrPoint / 100)
             ' The reversal count that ends an item comes from constant 3.
             Dim ReversalsCounted As Integer = CInt(Val(INISettings.gconstExp(3).varValue))
             Dim ReversalCount = 0
-            Dim stepSizeW As Double = CDbl(Val(INISettings.gconstExp(2).varValue))
+            Dim stepSizeW As Double = Val(INISettings.gconstExp(2).varValue)
             ' With StepUp 4 and k = 3, stepSizeFac = 4^(1/3) ≈ 1.587. One wrong answer (×4) is
             ' balanced by three correct ones (÷1.587 each), which places the track at the CP
             ' percentage correct. These values are read once per call, so changed constants
@@ -1079,7 +1079,7 @@ Err:
                             .Item(ItemList.ItemIndex, "Std") = ""
 
                             'Fresh value for row T_diff
-                            s_Diff = CDbl(Val(.Item(ItemList.ItemIndex, "T_diff_Start")))
+                            s_Diff = Val(.Item(ItemList.ItemIndex, "T_diff_Start"))
                             ReversalCount = 0
                         ' An item left in Processing, for example by a cancel, resumes from
                         ' the last T_diff entry. Its reversal count is the number of
@@ -1087,7 +1087,7 @@ Err:
                         ' exactly when the count is incremented.
                         ElseIf .ItemStatus(.ItemIndex) = clsItemList.Status.Processing And s_Diff = -1 Then
                             vecTemp2 = Split(.Item(ItemList.ItemIndex, "T_diff"), " ", , CompareMethod.Binary)
-                            s_Diff = CDbl(Val(vecTemp2(UBound(vecTemp2))))
+                            s_Diff = Val(vecTemp2(UBound(vecTemp2)))
                             If Trim(.Item(ItemList.ItemIndex, "ReversalVec")) = "" Then
                                 ReversalCount = 0
                             Else
@@ -1204,7 +1204,7 @@ Err:
                             .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                            ReversalCount = CInt(0)
+                            ReversalCount = 0
                             s_Diff = -1
                             gblnWaitAfterBreak = True
                         Else
@@ -1228,7 +1228,7 @@ Err:
                                 .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                                ReversalCount = CInt(0)
+                                ReversalCount = 0
                                 s_Diff = -1
                                 gblnWaitAfterBreak = True
 
@@ -1404,7 +1404,7 @@ Err:
                                         If Trim(vecTemp(UBound(vecTemp))) = "1" Then
                                             s_Diff = s_Diff / stepSizeFac
                                         ElseIf Trim(vecTemp(UBound(vecTemp))) = "0" Then
-                                            s_Diff = s_Diff * CDbl(stepSizeW)
+                                            s_Diff = s_Diff * stepSizeW
                                         End If
                                     End If
                                 End If
@@ -1425,12 +1425,12 @@ Err:
                             .Item(ItemList.ItemIndex, "Std") = ""
 
                             'Fresh Value for Row T_ITD
-                            ITD_jnd_initial = CDbl(Val(.Item(ItemList.ItemIndex, "T_Start_ITD")))
+                            ITD_jnd_initial = Val(.Item(ItemList.ItemIndex, "T_Start_ITD"))
                             ReversalCount = 0
                         ' Same resume rule as for pitch, read from the T_ITD history.
                         ElseIf .ItemStatus(.ItemIndex) = clsItemList.Status.Processing And ITD_jnd_initial = -1 Then
                             vecTemp2 = Split(.Item(ItemList.ItemIndex, "T_ITD"), " ", , CompareMethod.Binary)
-                            ITD_jnd_initial = CDbl(Val(vecTemp2(UBound(vecTemp2))))
+                            ITD_jnd_initial = Val(vecTemp2(UBound(vecTemp2)))
                             If Trim(.Item(ItemList.ItemIndex, "ReversalVec")) = "" Then
                                 ReversalCount = 0
                             Else
@@ -1507,7 +1507,7 @@ Err:
                             .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                            ReversalCount = CInt(0)
+                            ReversalCount = 0
                             ITD_jnd_initial = -1
                             gblnWaitAfterBreak = True
                         Else
@@ -1529,7 +1529,7 @@ Err:
                                 .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                                ReversalCount = CInt(0)
+                                ReversalCount = 0
                                 ITD_jnd_initial = -1
                                 gblnWaitAfterBreak = True
                             Else
@@ -1687,7 +1687,7 @@ Err:
                                             ' Same multiplicative steps as for pitch.
                                             ITD_jnd_initial = ITD_jnd_initial / stepSizeFac
                                         ElseIf Trim(vecTemp(UBound(vecTemp))) = "0" Then
-                                            ITD_jnd_initial = ITD_jnd_initial * CDbl(stepSizeW)
+                                            ITD_jnd_initial = ITD_jnd_initial * stepSizeW
                                         End If
                                     End If
                                 End If
@@ -1710,13 +1710,13 @@ Err:
                             .Item(ItemList.ItemIndex, "LevDiff") = ""
 
                             'Fresh Value for Row LevDiff
-                            LevDiff = CDbl(Val(.Item(ItemList.ItemIndex, "LevDiff_Start")))
+                            LevDiff = Val(.Item(ItemList.ItemIndex, "LevDiff_Start"))
                             ReversalCount = 0
                         ' Same resume rule, read from the LevDiff history. A -999999 sentinel
                         ' means the value is not loaded.
                         ElseIf .ItemStatus(.ItemIndex) = clsItemList.Status.Processing And LevDiff = -999999 Then
                             vecTemp2 = Split(.Item(ItemList.ItemIndex, "LevDiff"), " ", , CompareMethod.Binary)
-                            LevDiff = CDbl(Val(vecTemp2(UBound(vecTemp2))))
+                            LevDiff = Val(vecTemp2(UBound(vecTemp2)))
                             If Trim(.Item(ItemList.ItemIndex, "ReversalVec")) = "" Then
                                 ReversalCount = 0
                             Else
@@ -1824,7 +1824,7 @@ Err:
                             .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                            ReversalCount = CInt(0)
+                            ReversalCount = 0
                             LevDiff = -999999
                             gblnWaitAfterBreak = True
                         Else
@@ -1849,7 +1849,7 @@ Err:
                                 .ItemStatus(ItemList.ItemIndex, szError) = clsItemList.Status.FinishedError
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                                ReversalCount = CInt(0)
+                                ReversalCount = 0
                                 LevDiff = -999999
                                 gblnWaitAfterBreak = True
                             Else
@@ -1983,7 +1983,7 @@ Err:
                                         End If
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                     ElseIf UBound(vecTemp) < gVariablesFam Then
-                                        frmMain.SetStatus("LevDiff: " & TStr(Math.Round((Val(LevDiff)), 1)) & "dB")
+                                        frmMain.SetStatus("LevDiff: " & TStr(Math.Round(LevDiff, 1)) & "dB")
                                     ElseIf UBound(vecTemp) >= (gVariablesFam + gMaxTrialNr - 1) Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
                                         .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(gMaxTrialNr) & ").")
@@ -2021,7 +2021,7 @@ Err:
                                         ElseIf Trim(vecTemp(UBound(vecTemp))) = "0" Then
                                             LevDiff = LevDiff + stepSizeW * stepSFactor
                                         End If
-                                        frmMain.SetStatus("LevDiff: " & TStr(Math.Round((Val(LevDiff)), 1)) & "dB")
+                                        frmMain.SetStatus("LevDiff: " & TStr(Math.Round(LevDiff, 1)) & "dB")
                                     End If
                                 End If
                             End If
