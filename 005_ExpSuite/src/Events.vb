@@ -712,8 +712,7 @@ Err:
 
         ' Seeding from a fresh Guid hash keeps generators created in quick succession from
         ' sharing the same time-based default seed.
-        Dim newGuid = System.Guid.NewGuid
-        rndGen = New Random(newGuid.GetHashCode)
+        rndGen = New Random(System.Guid.NewGuid.GetHashCode)
 
         With ItemList
 
