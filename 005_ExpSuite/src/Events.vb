@@ -1026,13 +1026,13 @@ Err:
         '       get variables (& cast their values from string to double/integer)
         With ItemList
 
-            Dim gMaxTrialNr As Integer = CInt(Val(INISettings.gconstExp(0).varValue))
-            Dim gVariablesFam As Integer = CInt(Val(INISettings.gconstExp(19).varValue))
+            Dim lMaxTrialNr As Integer = CInt(Val(INISettings.gconstExp(0).varValue))
+            Dim lFamTrials As Integer = CInt(Val(INISettings.gconstExp(19).varValue))
             Dim ThrPoint As Double = Val(INISettings.gconstExp(1).varValue)
             ' Worked example: CP 75 gives k = 0.75 / 0.25 = 3.
             Dim k As Double = ThrPoint / 100 / (1 - ThrPoint / 100)
             ' The reversal count that ends an item comes from constant 3.
-            Dim ReversalsCounted As Integer = CInt(Val(INISettings.gconstExp(3).varValue))
+            Dim lMaxReversals As Integer = CInt(Val(INISettings.gconstExp(3).varValue))
             Dim ReversalCount = 0
             Dim stepSizeW As Double = Val(INISettings.gconstExp(2).varValue)
             ' With StepUp 4 and k = 3, stepSizeFac = 4^(1/3) ≈ 1.587. One wrong answer (×4) is
@@ -1349,7 +1349,7 @@ Err:
                                     ' after familiarization. With F = 2 that is the 4th
                                     ' answer. UBound >= 1 covers F = 0.
                                     If UBound(vecTemp) >= 1 AndAlso _
-                                    UBound(vecTemp) > gVariablesFam _
+                                    UBound(vecTemp) > lFamTrials _
                                     Then
                                         If vecTemp(UBound(vecTemp)) <> vecTemp(UBound(vecTemp) - 1) Then
                                             ReversalCount = ReversalCount + 1
@@ -1368,7 +1368,7 @@ Err:
                                         gblnWaitAfterBreak = True
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                         s_Diff = -1
-                                    ElseIf ReversalCount >= ReversalsCounted Then
+                                    ElseIf ReversalCount >= lMaxReversals Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedOK
                                         Call Result.CalcGeoMeanStd(ItemList.ItemIndex)
                                         .SetOptimalColWidth()
@@ -1381,15 +1381,15 @@ Err:
                                         End If
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
 
-                                    ElseIf UBound(vecTemp) < gVariablesFam Then
+                                    ElseIf UBound(vecTemp) < lFamTrials Then
                                         ' Answers 1 to F keep the value. With F = 2, the 3rd
                                         ' answer is the first to move it.
                                         s_Diff = s_Diff 'In easy trials, step size for next interval will be the same
-                                    ElseIf UBound(vecTemp) >= (gVariablesFam + gMaxTrialNr - 1) Then
+                                    ElseIf UBound(vecTemp) >= (lFamTrials + lMaxTrialNr - 1) Then
                                         ' Ends the item after F + Trials answers. That last
                                         ' answer does not step the value.
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
-                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(gMaxTrialNr) & ").")
+                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(lMaxTrialNr) & ").")
                                         .SetOptimalColWidth()
                                         '   Re-set reversal counter to zero for the next item
                                         ReversalCount = 0
@@ -1640,7 +1640,7 @@ Err:
                                     vecTemp = Split(.Item(ItemList.ItemIndex, "CORRECT"), " ", , CompareMethod.Binary)
 
                                     If UBound(vecTemp) >= 1 AndAlso _
-                                    UBound(vecTemp) > gVariablesFam _
+                                    UBound(vecTemp) > lFamTrials _
                                     Then
                                         If vecTemp(UBound(vecTemp)) <> vecTemp(UBound(vecTemp) - 1) Then
                                             ReversalCount = ReversalCount + 1
@@ -1658,7 +1658,7 @@ Err:
                                         gblnWaitAfterBreak = True
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                         ITD_jnd_initial = -1
-                                    ElseIf ReversalCount >= ReversalsCounted Then
+                                    ElseIf ReversalCount >= lMaxReversals Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedOK
                                         Call Result.CalcGeoMeanStd(ItemList.ItemIndex)
                                         .SetOptimalColWidth()
@@ -1671,11 +1671,11 @@ Err:
                                         End If
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
 
-                                    ElseIf UBound(vecTemp) < gVariablesFam Then
+                                    ElseIf UBound(vecTemp) < lFamTrials Then
                                         ITD_jnd_initial = ITD_jnd_initial 'In easy trials, step size for next interval will be the same
-                                    ElseIf UBound(vecTemp) >= (gVariablesFam + gMaxTrialNr - 1) Then
+                                    ElseIf UBound(vecTemp) >= (lFamTrials + lMaxTrialNr - 1) Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
-                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(gMaxTrialNr) & ").")
+                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(lMaxTrialNr) & ").")
                                         .SetOptimalColWidth()
                                         ReversalCount = 0
                                         ITD_jnd_initial = -1
@@ -1959,7 +1959,7 @@ Err:
                                     vecTemp = Split(.Item(ItemList.ItemIndex, "CORRECT"), " ", , CompareMethod.Binary)
 
                                     If UBound(vecTemp) >= 1 AndAlso _
-                                    UBound(vecTemp) > gVariablesFam _
+                                    UBound(vecTemp) > lFamTrials _
                                     Then
                                         If vecTemp(UBound(vecTemp)) <> vecTemp(UBound(vecTemp) - 1) Then
                                             ReversalCount = ReversalCount + 1
@@ -1969,7 +1969,7 @@ Err:
 
                                     ' The level type has no upper ceiling. It ends only on the
                                     ' reversal count or the trial limit.
-                                    If ReversalCount >= ReversalsCounted Then
+                                    If ReversalCount >= lMaxReversals Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedOK
                                         Call Result.CalcGeoMeanStd(ItemList.ItemIndex)
                                         .SetOptimalColWidth()
@@ -1981,11 +1981,11 @@ Err:
                                             GoTo Canceled
                                         End If
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                                    ElseIf UBound(vecTemp) < gVariablesFam Then
+                                    ElseIf UBound(vecTemp) < lFamTrials Then
                                         frmMain.SetStatus("LevDiff: " & TStr(Math.Round(LevDiff, 1)) & "dB")
-                                    ElseIf UBound(vecTemp) >= (gVariablesFam + gMaxTrialNr - 1) Then
+                                    ElseIf UBound(vecTemp) >= (lFamTrials + lMaxTrialNr - 1) Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
-                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(gMaxTrialNr) & ").")
+                                        .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(lMaxTrialNr) & ").")
                                         .SetOptimalColWidth()
                                         '   Re-set reversal counter to zero for the next item
                                         ReversalCount = 0
