@@ -994,13 +994,13 @@ Err:
         szError = ""
         Dim vecTemp() As String
         Dim vecTemp2() As String
-        ' -999999 and -1 (for s_Diff and ITD_jnd_initial) mean "not loaded for the current
+        ' -999999 and -1 (for s_Diff and ITD_jnd) mean "not loaded for the current
         ' item". Each place that finishes an item sets them back, so the next item starts from
         ' its start value or its stored history.
         Dim LevDiff As Double = -999999
         Dim s_Diff As Double = -1
 
-        Dim tau As Integer
+        Dim lSignalDuration As Integer
         frmExp.SetRequestText(gszExpRequestText(INISettings.glExpType), System.Drawing.Color.Black)
         frmExp.ShowBlankScreen(INISettings.gblnExpOnTop)
         frmExp.DisableResponse()
@@ -1040,7 +1040,7 @@ Err:
             ' percentage correct. These values are read once per call, so changed constants
             ' take effect on the next start.
             Dim stepSizeFac As Double = stepSizeW ^ (1 / k)
-            Dim ITD_jnd_initial As Double = -1
+            Dim ITD_jnd As Double = -1
 
             '       Setup MemoBox in frmMain form: Status
             frmMain.SetStatus("Experiment started.")
@@ -1233,8 +1233,8 @@ Err:
 
                             Else
                                 '8) Get duration of created stimulus
-                                tau = 0
-                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", tau)
+                                lSignalDuration = 0
+                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", lSignalDuration)
 
                                 'Load stimulus into playback buffers
                                 szError = Output.LoadStimulationFile(szStimNameLeft, szStimNameRight, 0, 0)
@@ -1424,12 +1424,12 @@ Err:
                             .Item(ItemList.ItemIndex, "Std") = ""
 
                             'Fresh Value for Row T_ITD
-                            ITD_jnd_initial = Val(.Item(ItemList.ItemIndex, "T_Start_ITD"))
+                            ITD_jnd = Val(.Item(ItemList.ItemIndex, "T_Start_ITD"))
                             ReversalCount = 0
                         ' Same resume rule as for pitch, read from the T_ITD history.
-                        ElseIf .ItemStatus(.ItemIndex) = clsItemList.Status.Processing And ITD_jnd_initial = -1 Then
+                        ElseIf .ItemStatus(.ItemIndex) = clsItemList.Status.Processing And ITD_jnd = -1 Then
                             vecTemp2 = Split(.Item(ItemList.ItemIndex, "T_ITD"), " ", , CompareMethod.Binary)
-                            ITD_jnd_initial = Val(vecTemp2(UBound(vecTemp2)))
+                            ITD_jnd = Val(vecTemp2(UBound(vecTemp2)))
                             If Trim(.Item(ItemList.ItemIndex, "ReversalVec")) = "" Then
                                 ReversalCount = 0
                             Else
@@ -1444,7 +1444,7 @@ Err:
                         Dim rndGen = New Random(System.Guid.NewGuid.GetHashCode)
                         ' Direction -1 or +1, compared with the answer after it is mapped to
                         ' the same range.
-                        Dim ord_spock As Integer = If(rndGen.Next(0, 2) = 0, -1, 1)
+                        Dim ord_dir As Integer = If(rndGen.Next(0, 2) = 0, -1, 1)
 
                         frmMain.SetStatus("Waiting for subject...")
                         varResponse = frmExp.MButton.Iblank
@@ -1492,7 +1492,7 @@ Err:
                         If Trim(.Item(ItemList.ItemIndex, "T_Start_ITD")) = "" Then
                             szError = szError & "T_Start_ITD must not be empty. "
                         End If
-                        If ITD_jnd_initial <= 0 Then
+                        If ITD_jnd <= 0 Then
                             szError = szError & "T_itd must be a positive numeric value. "
                         End If
 
@@ -1507,7 +1507,7 @@ Err:
                             szError = Nothing
                             frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                             ReversalCount = 0
-                            ITD_jnd_initial = -1
+                            ITD_jnd = -1
                             gblnWaitAfterBreak = True
                         Else
                             frmExp.ShowStimScreen(frmExp.MButton.Istart, 0)
@@ -1515,11 +1515,11 @@ Err:
 
                             Call WaitHP(lTime, 0)
 
-                            .AppendToItem(ItemList.ItemIndex, "T_ITD", , " ", TStr(Math.Round(ITD_jnd_initial)))
-                            .AppendToItem(ItemList.ItemIndex, "MoveDir", , " ", TStr(ord_spock))
+                            .AppendToItem(ItemList.ItemIndex, "T_ITD", , " ", TStr(Math.Round(ITD_jnd)))
+                            .AppendToItem(ItemList.ItemIndex, "MoveDir", , " ", TStr(ord_dir))
 
                             '6) Prepare stimulus
-                            szError = CreateStimulus(ItemList.ItemIndex, ord_spock, szStimNameLeft, szStimNameRight, -1)
+                            szError = CreateStimulus(ItemList.ItemIndex, ord_dir, szStimNameLeft, szStimNameRight, -1)
 
                             If gblnCancel Then
                                 GoTo Canceled
@@ -1529,12 +1529,12 @@ Err:
                                 szError = Nothing
                                 frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                 ReversalCount = 0
-                                ITD_jnd_initial = -1
+                                ITD_jnd = -1
                                 gblnWaitAfterBreak = True
                             Else
                                 '8) Get duration of created stimulus
-                                tau = 0
-                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", tau)
+                                lSignalDuration = 0
+                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", lSignalDuration)
 
                                 '11) Load stimulus into playback buffers
                                 szError = Output.LoadStimulationFile(szStimNameLeft, szStimNameRight, 0, 0)
@@ -1561,7 +1561,7 @@ Err:
                                 End If
 
                                 '13) Start stimulation
-                                frmMain.SetStatus("Starting stimulation. Ord: " & TStr(ord_spock))
+                                frmMain.SetStatus("Starting stimulation. Ord: " & TStr(ord_dir))
                                 szError = Output.StartStimulation(False)
                                 If Len(szError) <> 0 Then
                                     GoTo Err
@@ -1620,12 +1620,12 @@ Err:
                                 Else
 
                                     ' Maps index 0 to -1 and index 1 to +1, the same range as
-                                    ' ord_spock.
+                                    ' ord_dir.
                                     varResponse = varResponse * 2 - 1
 
                                     .AppendToItem(ItemList.ItemIndex, "RESPONSE", , " ", TStr(varResponse))
 
-                                    If varResponse = ord_spock Then
+                                    If varResponse = ord_dir Then
                                         frmMain.SetStatus("Correct.")
                                         .AppendToItem(ItemList.ItemIndex, "Correct", , " ", "1")
                                         frmExp.ShowNextScreen("Richtig!", System.Drawing.Color.DarkGreen, False)
@@ -1644,26 +1644,26 @@ Err:
                                     Then
                                         If vecTemp(UBound(vecTemp)) <> vecTemp(UBound(vecTemp) - 1) Then
                                             ReversalCount = ReversalCount + 1
-                                            .AppendToItem(ItemList.ItemIndex, "ReversalVec", , " ", TStr(Math.Round(ITD_jnd_initial)))
+                                            .AppendToItem(ItemList.ItemIndex, "ReversalVec", , " ", TStr(Math.Round(ITD_jnd)))
                                         End If
                                     End If
 
                                     ' The ceiling is the top of constant 13's range (1000 us).
                                     ' The comparison is strict, so a value equal to the ceiling
                                     ' continues.
-                                    If ITD_jnd_initial > INISettings.gconstExp(13).dMax Then
+                                    If ITD_jnd > INISettings.gconstExp(13).dMax Then
                                         frmMain.SetStatus("T_ITD exceeds value of " & TStr(INISettings.gconstExp(13).dMax) & ".")
                                         .AppendToItem(ItemList.ItemIndex, "Description", , " ", "T_ITD exceeds value of " & TStr(INISettings.gconstExp(13).dMax) & ".")
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
                                         gblnWaitAfterBreak = True
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
-                                        ITD_jnd_initial = -1
+                                        ITD_jnd = -1
                                     ElseIf ReversalCount >= lMaxReversals Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedOK
                                         Call Result.CalcGeoMeanStd(ItemList.ItemIndex)
                                         .SetOptimalColWidth()
                                         ReversalCount = 0
-                                        ITD_jnd_initial = -1
+                                        ITD_jnd = -1
                                         gblnWaitAfterBreak = True
 
                                         If WaitHP(lTime, INISettings.glInterStimBreak) Then
@@ -1672,21 +1672,21 @@ Err:
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
 
                                     ElseIf UBound(vecTemp) < lFamTrials Then
-                                        ITD_jnd_initial = ITD_jnd_initial 'In easy trials, step size for next interval will be the same
+                                        ITD_jnd = ITD_jnd 'In easy trials, step size for next interval will be the same
                                     ElseIf UBound(vecTemp) >= (lFamTrials + lMaxTrialNr - 1) Then
                                         .ItemStatus(ItemList.ItemIndex) = clsItemList.Status.FinishedError
                                         .AppendToItem(ItemList.ItemIndex, "Description", , " ", "Maximum number of trials reached (" & TStr(lMaxTrialNr) & ").")
                                         .SetOptimalColWidth()
                                         ReversalCount = 0
-                                        ITD_jnd_initial = -1
+                                        ITD_jnd = -1
                                         gblnWaitAfterBreak = True
                                         frmExp.ShowNextScreen("Nächster Ton...", System.Drawing.Color.Black, False)
                                     Else
                                         If Trim(vecTemp(UBound(vecTemp))) = "1" Then
                                             ' Same multiplicative steps as for pitch.
-                                            ITD_jnd_initial = ITD_jnd_initial / stepSizeFac
+                                            ITD_jnd = ITD_jnd / stepSizeFac
                                         ElseIf Trim(vecTemp(UBound(vecTemp))) = "0" Then
-                                            ITD_jnd_initial = ITD_jnd_initial * stepSizeW
+                                            ITD_jnd = ITD_jnd * stepSizeW
                                         End If
                                     End If
                                 End If
@@ -1853,8 +1853,8 @@ Err:
                                 gblnWaitAfterBreak = True
                             Else
                                 '8) Get duration of created stimulus
-                                tau = 0
-                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", tau)
+                                lSignalDuration = 0
+                                lTOAssign = Output.GetStimulusDuration(STIM.WorkDir & "\" & szStimNameLeft & ".wav", lSignalDuration)
 
                                 'Load stimulus into playback buffers
                                 szError = Output.LoadStimulationFile(szStimNameLeft, szStimNameRight, 0, 0)
