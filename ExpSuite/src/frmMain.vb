@@ -264,7 +264,7 @@ Public Class frmMain
         For Each szEntry As String In Split(szList, ";")
             If Len(Trim(szEntry)) = 0 Then Continue For
             Dim szMember As String = New String(szEntry.Where(Function(c) Char.IsLetterOrDigit(c)).ToArray())
-            mnuResults.DropDownItems.Add(szEntry, Nothing, Sub() RunCommand(Sub() ShowError(CallExp("Result", szMember))))
+            mnuResults.DropDownItems.Add(szEntry.Replace("&", "&&"), Nothing, Sub() RunCommand(Sub() ShowError(CallExp("Result", szMember))))
         Next
     End Sub
 
