@@ -441,15 +441,15 @@ Friend Module Events
         '* response numbers for HUI control
         '----------------------------------------------------------------------------------------------------------------------
         ReDim ls2(glExpAFC(lType) - 1)
-        ' Windows virtual-key codes: 37 and 39 are the Left and Right arrows for ITD types, 38 and
-        ' 40 the Up and Down arrows for F0 types, in the same order as the response names.
+        ' The Left and Right arrows for ITD types, the Up and Down arrows for F0 types, in the same
+        ' order as the response names.
         Select Case lType
             Case 0, 2
-                ls2(0) = 37 : ls2(1) = 39
+                ls2(0) = Keys.Left : ls2(1) = Keys.Right
                 frmExp.SetResponseKeys(ls2)
 
             Case 1, 3
-                ls2(0) = 38 : ls2(1) = 40
+                ls2(0) = Keys.Up : ls2(1) = Keys.Down
                 frmExp.SetResponseKeys(ls2)
 
         End Select
@@ -1045,15 +1045,15 @@ STOP_STIM:
 
                     'wait for response ... until respone or ENTER is hit ... then exit
                     Do
-                        ' Each trial waits with responses disabled for key 256, 257 or 258. Key
-                        ' 258 ends the run the same way a cancel does.
+                        ' Each trial waits with responses disabled for Start, Next or Cancel. The
+                        ' Cancel key ends the run the same way gblnCancel does.
                         frmExp.EnableResponse(False)
-                        lKey = -1
+                        lKey = frmExp.MButton.Iblank
 
                         Do
                             Application.DoEvents()
                             frmExp.GetResponse(lKey)
-                        Loop While lKey <> 256 And lKey <> 258 And lKey <> 257 And Not gblnCancel
+                        Loop While lKey <> frmExp.MButton.Istart And lKey <> frmExp.MButton.Icancel And lKey <> frmExp.MButton.Inext And Not gblnCancel
 
 
                         frmExp.DisableResponse()
@@ -1063,7 +1063,7 @@ STOP_STIM:
 
                         If gblnCancel Then GoTo TMR_EXPERIMENT
 
-                        If lKey = 258 Then GoTo TMR_EXPERIMENT
+                        If lKey = frmExp.MButton.Icancel Then GoTo TMR_EXPERIMENT
                         If lLastButtonClickedInitialized Then Exit Do
                         ' This check runs only before the first accepted start. While
                         ' IsModeEnabled returns 1, an error sound plays, the start screen asks for
@@ -1079,7 +1079,7 @@ STOP_STIM:
                     lLastButtonClickedInitialized = True
 
                     'ITEM Loop
-                    frmExp.ShowStimScreen(256)
+                    frmExp.ShowStimScreen(frmExp.MButton.Istart)
 
                     Application.DoEvents()
 
@@ -1238,8 +1238,8 @@ STOP_STIM:
                             If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
-                            frmExp.ShowStimScreen(-1)
-                            frmExp.ShowStimScreen(256)
+                            frmExp.ShowStimScreen(frmExp.MButton.Iblank)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart)
 
 
                             'wait ... first display on screen
@@ -1314,8 +1314,8 @@ STOP_STIM:
                             If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
-                            frmExp.ShowStimScreen(-1)
-                            frmExp.ShowStimScreen(256)
+                            frmExp.ShowStimScreen(frmExp.MButton.Iblank)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart)
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                         Case STIM.GENMODE.genElectricalRIB, STIM.GENMODE.genElectricalNIC, STIM.GENMODE.genElectricalRIB2
 
@@ -1370,8 +1370,8 @@ STOP_STIM:
                             If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
-                            frmExp.ShowStimScreen(-1)
-                            frmExp.ShowStimScreen(256)
+                            frmExp.ShowStimScreen(frmExp.MButton.Iblank)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart)
 
                             'wait ... first display on screen
                             WaitHP(sWaitTime, 0)
@@ -1440,8 +1440,8 @@ STOP_STIM:
                             If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
-                            frmExp.ShowStimScreen(-1)
-                            frmExp.ShowStimScreen(256)
+                            frmExp.ShowStimScreen(frmExp.MButton.Iblank)
+                            frmExp.ShowStimScreen(frmExp.MButton.Istart)
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                     End Select
 
@@ -1463,7 +1463,7 @@ STOP_STIM:
                     frmMain.SetOutputStatus(0, 0)
                     frmMain.SetOutputStatus(1, 0)
 
-                    lKey = -1
+                    lKey = frmExp.MButton.Iblank
 
                     If gblnCancel Then GoTo TMR_EXPERIMENT
 
@@ -1471,26 +1471,26 @@ STOP_STIM:
                     'wait until respone or ENTER is hit ... then exit
                     frmExp.EnableResponse(True)
 
-                    ' Accepts 0 or 1 as the two choices and 258 as cancel; any other key value
+                    ' Accepts 0 or 1 as the two choices and Cancel; any other key value
                     ' keeps waiting.
                     Do
                         Application.DoEvents()
 
                         'Wait for response
                         frmExp.GetResponse(lKey)
-                        If lKey <> -1 Then
+                        If lKey <> frmExp.MButton.Iblank Then
                             Application.DoEvents()
                         End If
 
-                    Loop Until lKey = 0 Or lKey = 1 Or lKey = 258 Or gblnCancel
+                    Loop Until lKey = 0 Or lKey = 1 Or lKey = frmExp.MButton.Icancel Or gblnCancel
                     '(Or gblncancel) bedeutet: oder Abbruch
 
                     Application.DoEvents()
                     frmExp.DisableResponse()
                     Application.DoEvents()
 
-                    ' Key 258 leaves without recording a response for this trial.
-                    If lKey = 258 Then GoTo TMR_EXPERIMENT
+                    ' Cancel leaves without recording a response for this trial.
+                    If lKey = frmExp.MButton.Icancel Then GoTo TMR_EXPERIMENT
                     lOrderOfPresentation = lKey
                     lOrderLeftIsCorrect = If(lKey = 0, -1, 1)
                     .AppendToItem(.ItemIndex, "RESPONSES", , , TStr(lOrderLeftIsCorrect))
@@ -1574,7 +1574,7 @@ STOP_STIM:
                 frmMain.SetStatus("Experiment finished.")
             End If
         End With
-' Cancel and key 258 return "", the same as normal completion.
+' A cancel and the Cancel key return "", the same as normal completion.
 TMR_EXPERIMENT:
         OnStartExperiment = ""
         Exit Function
