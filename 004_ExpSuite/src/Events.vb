@@ -479,7 +479,6 @@ Friend Module Events
         Dim i, ii, iii, j, k, l, m, n As Integer
         Dim lCount, lCount2, vLetzter As Integer
         Dim szMessage As String = Nothing
-        Dim lErr As Integer
 
         lCount = 0
 
@@ -563,14 +562,12 @@ Friend Module Events
                 .SetOptimalColWidth()
             End With
 
-            lErr = 0
             ' 0 signals success to the caller; the error path below returns 1.
-            OnCreateItemList = lErr
+            OnCreateItemList = 0
             Exit Function
         End If
         MsgBox(szMessage, MsgBoxStyle.Critical, "Create Item List")
-        lErr = 1
-        OnCreateItemList = lErr
+        OnCreateItemList = 1
     End Function
 
     ''' <summary>
@@ -739,7 +736,7 @@ STOP_STIM:
                 Dim lCount, lCount2 As Integer
                 For lCount = 0 To (.ItemCount - 2)
                     For lCount2 = (lCount + 1) To .ItemCount - 1
-                        If (.Item(lCount, "INDEX")) = (.Item(lCount2, "INDEX")) Then
+                        If .Item(lCount, "INDEX") = .Item(lCount2, "INDEX") Then
                             lDupIndices &= vbCrLf & "  - Rows numbers: " & TStr(lCount + 1) & " and " & TStr(lCount2 + 1) & "   (Index = '" & .Item(lCount, "INDEX") & "')"
                         End If
                     Next
@@ -814,8 +811,7 @@ STOP_STIM:
                 frmExp.DisableResponse()
 
                 'set progress bar
-                Dim blanker As String = ""
-                frmExp.SetProgress(0.0#, blanker)
+                frmExp.SetProgress(0.0#, "")
                 frmMain.SetProgressbar(0.0#)
                 Do
 
@@ -860,7 +856,7 @@ STOP_STIM:
                                 '*******************************************************************************************************
                                 ' Delta ITD is either set to Start Value or calculated from previous ITD
                                 '*******************************************************************************************************
-                                If Len((.Item(.ItemIndex, "Delta ITD"))) = 0 Or Len((.Item(.ItemIndex, "RESPONSES"))) = 0 Then
+                                If Len(.Item(.ItemIndex, "Delta ITD")) = 0 Or Len(.Item(.ItemIndex, "RESPONSES")) = 0 Then
                                     '*****************************************************************************************************
                                     'in first case: write start values for the adaptive parameter type into the item list
                                     'in second case: participant's answer was not considered to be a response (e.g. no distinction between - and +)
@@ -880,16 +876,16 @@ STOP_STIM:
                                     ' space-separated values, and the last token is the value
                                     ' presented on the previous trial. Val gives 0 for a
                                     ' non-numeric token, and 0 stays 0 under both steps.
-                                    k = CDbl(Val(ls(UBound(ls) - 0)))
+                                    k = Val(ls(UBound(ls)))
 
                                     'Letzte Antwort ausgeben
                                     ls = Split(.Item(.ItemIndex, "CORRECT"), " ")
                                     ' CORRECT holds 1 or 0 per trial in the same order. Val of an
                                     ' empty token is 0, which takes the wrong-answer step.
-                                    lResp = CInt(Val(ls(UBound(ls) - 0)))
+                                    lResp = CInt(Val(ls(UBound(ls))))
 
-                                    varK = CDbl(Val(gconstExp(6).varValue))
-                                    varlKandN = CDbl(Val(gconstExp(7).varValue))
+                                    varK = Val(gconstExp(6).varValue)
+                                    varlKandN = Val(gconstExp(7).varValue)
 
                                     Select Case lResp
                                             'if no, it gets harder
@@ -924,7 +920,7 @@ STOP_STIM:
                                 '*******************************************************************************************************
                                 ' Delta F0 is either set to Start Value or calculated from previous F0
                                 '*******************************************************************************************************
-                                If Len((.Item(.ItemIndex, "Delta F0"))) = 0 Or Len((.Item(.ItemIndex, "RESPONSES"))) = 0 Then
+                                If Len(.Item(.ItemIndex, "Delta F0")) = 0 Or Len(.Item(.ItemIndex, "RESPONSES")) = 0 Then
                                     '*****************************************************************************************************
                                     'in first case: write start values for the adaptive parameter type into the item list
                                     'in second case: participant's answer was not considered to be a response (e.g. no distinction between - and +)
@@ -940,14 +936,14 @@ STOP_STIM:
 
                                     'Shift von der letzten Antwort erfahren der im ItemListe steht
                                     ls = Split(.Item(.ItemIndex, "Delta F0"), " ")
-                                    k = CDbl(Val(ls(UBound(ls) - 0)))
+                                    k = Val(ls(UBound(ls)))
 
                                     'Letzte Antwort ausgeben
                                     ls = Split(.Item(.ItemIndex, "CORRECT"), " ")
-                                    lResp = CInt(Val(ls(UBound(ls) - 0)))
+                                    lResp = CInt(Val(ls(UBound(ls))))
 
-                                    varK = CDbl(Val(gconstExp(6).varValue))
-                                    varlKandN = CDbl(Val(gconstExp(7).varValue))
+                                    varK = Val(gconstExp(6).varValue)
+                                    varlKandN = Val(gconstExp(7).varValue)
 
                                     Select Case lResp
                                             'if no, it gets harder
