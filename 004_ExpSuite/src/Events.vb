@@ -380,11 +380,9 @@ Friend Module Events
     Sub OnExpShow(ByRef lType As Integer, ByRef rectPos As RECT, Optional ByRef lFlags As frmExp.EXPFLAGS = 0)
         ' Sets up and shows the response form for experiment type lType: captions, button names,
         ' mouse and key mappings, request text and position.
-        Dim lCh As Integer
         Dim szMessage As String
         Dim ls() As String
         Dim ls2() As Integer
-        Dim i As Integer
 
         '----------------------------------------------------------------------------------------------------------------------
         '* initialize experimental form
@@ -581,9 +579,6 @@ Friend Module Events
         Dim lLeft As String = Nothing
         Dim lRight As String = Nothing
         Dim sAmp As Double
-        Dim lDeltaITD As Double
-        Dim lTMR As String
-        Dim lTemp As String
 
         '----------------------------------------------------------------------------------------------------------------------
         'Show Messagebox in case that two items have the same item index
@@ -629,7 +624,6 @@ Friend Module Events
                         'Order of presentation: necessary for adaptive procedure
                         '------------------------------------------------------------------------------------------------------------------------------------------------
                         If .Item(.ItemIndex, "Order") = "" Then
-                            Dim lShift As String
                             Dim lTicks As Integer
                             Dim lRNG As System.Random
                             Dim lInitialOrder As Integer
@@ -658,7 +652,6 @@ Friend Module Events
                         'Order of presentation: necessary for adaptive procedure
                         '------------------------------------------------------------------------------------------------------------------------------------------------
                         If .Item(.ItemIndex, "Order") = "" Then
-                            Dim lShift As String
                             Dim lTicks As Integer
                             Dim lRNG As System.Random
                             Dim lInitialOrder As Integer
@@ -756,7 +749,6 @@ STOP_STIM:
         Dim lAnotherLoop As Boolean
         Dim lRet As String = Nothing
         Dim lKey As Integer
-        Dim i As Integer               'Counter for For loops
         Dim lCtr As Integer
         Dim lOrderLeftIsCorrect As Integer
         Dim ls() As String
@@ -989,7 +981,6 @@ STOP_STIM:
                         ' so Order grows in step with RESPONSES and CORRECT. Constant-stimulus
                         ' types use the single value fixed when the list was built.
                         Case 2, 3
-                            Dim lShift As String
                             Dim lTicks As Integer
                             Dim lRNG As System.Random
 
@@ -2007,9 +1998,6 @@ STOP_EXPERIMENT:
     End Sub
 
     Sub OnConnect()
-        Dim lRet As String
-        Dim lPlugVer As String
-
         ' Both sides, bRestartSofa and bReloadStim are flagged on every connect, whatever the
         ' output mode.
         gblnConnectLeft = True
@@ -2040,7 +2028,6 @@ STOP_EXPERIMENT:
     End Sub
 
     Sub OnOutputResponse(ByRef szCmd As String, ByRef varArgs() As Object)
-        Dim lValue As Integer
         Dim lValue1 As Integer
         Dim lValue2 As Integer
         Dim szDevice As String = Nothing
@@ -2146,11 +2133,9 @@ STOP_CREATEALL:
     Sub OnStimulateAll()
         Dim sWaitTime As Long
         Dim lRow As Integer
-        Dim lErr As String
         Dim szSource As String = Nothing
         Dim szTarget As String = Nothing
         Dim lSource As String
-        Dim lTarget As String
         Dim lTO As Integer
 
         frmMain.SetProgressbar(0.0#)
@@ -2260,11 +2245,9 @@ BREAK_STIMALL:
     ''' </summary>
     Function PlayStimulus(ByRef lRow As Integer, ByRef szOutputfnL1 As String, ByRef szOutputfnR1 As String, ByRef szOutputfnL2 As String, ByRef szOutputfnR2 As String, ByRef sAmp As Double, ByRef lTO As Integer, ByVal lOrder As Integer) As String
 
-        Dim lRecTime As Integer
         Dim sWaitTime As Long
         Dim lCount As Integer
         Dim lRet As String = Nothing
-        Dim lParam As String
         Dim lDummy(,) As Double
 
         '----------------------------------------------------------------------------------------------------------------------
@@ -2545,7 +2528,6 @@ STOP_SESSION:
     ''' </summary>
     Function CIModePlayStimulus(ByRef lRow As Integer, ByRef szOutputfnL1 As String, ByRef szOutputfnR1 As String, ByRef szOutputfnL2 As String, ByRef szOutputfnR2 As String, ByRef sAmp As Double, ByRef lTO As Integer) As String
 
-        Dim lSource, lTarget As String
         Dim lCount As Integer
         Dim lRet As String = Nothing
         Dim lCH As String = Nothing
