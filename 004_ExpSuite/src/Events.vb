@@ -574,10 +574,10 @@ Friend Module Events
     ''' </summary>
     Function OnStimulateSelected(ByRef lRow As Integer, ByRef lTO As Integer, ByRef szLeft As String, ByRef szRight As String) As String
         Dim lErr As String = Nothing
-        Dim lSource As String = Nothing
-        Dim lTarget As String = Nothing
-        Dim lLeft As String = Nothing
-        Dim lRight As String = Nothing
+        Dim szL1 As String = Nothing
+        Dim szR1 As String = Nothing
+        Dim szL2 As String = Nothing
+        Dim szR2 As String = Nothing
         Dim sAmp As Double
 
         '----------------------------------------------------------------------------------------------------------------------
@@ -675,7 +675,7 @@ Friend Module Events
 
             If Len(lErr) = 0 Then
                 ' Create Stimulus Files
-                lErr = CreateStimulus(lRow, lSource, lTarget, lLeft, lRight, sAmp, lErr)
+                lErr = CreateStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, lErr)
                 ' CreateStimulus can set gblnCancel, so the flag is checked before its return
                 ' value.
                 If gblnCancel Then GoTo STOP_STIM
@@ -685,7 +685,7 @@ Friend Module Events
                     System.Windows.Forms.Application.DoEvents()
                     ' The Order cell's last entry (adaptive items add one per trial) goes through
                     ' Val. Only −1 and 1 are played; any other value comes back as "invalid order".
-                    lErr = PlayStimulus(lRow, lSource, lTarget, lLeft, lRight, sAmp, lTO, CInt(Val(.LastEntry(.ItemIndex, "ORDER")))).ToString
+                    lErr = PlayStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, lTO, CInt(Val(.LastEntry(.ItemIndex, "ORDER")))).ToString
 
                     System.Windows.Forms.Application.DoEvents()
                     If gblnCancel Then
@@ -755,10 +755,10 @@ STOP_STIM:
         Dim lResp As Integer
         Dim k As Double
         Dim lOrder As Integer
-        Dim lSource As String
-        Dim lTarget As String
-        Dim lLeft As String
-        Dim lRight As String
+        Dim szL1 As String
+        Dim szR1 As String
+        Dim szL2 As String
+        Dim szR2 As String
         Dim sAmp As Double
         Dim sWaitTime As Long
         Dim lWeiter As Integer
@@ -966,10 +966,10 @@ STOP_STIM:
                     WaitHP(sWaitTime, 0)
 
                     'Initialize loop variables and clean screen
-                    lSource = Nothing
-                    lTarget = Nothing
-                    lLeft = Nothing
-                    lRight = Nothing
+                    szL1 = Nothing
+                    szR1 = Nothing
+                    szL2 = Nothing
+                    szR2 = Nothing
                     lAnotherLoop = True
                     lCtr = 0
 
@@ -1003,7 +1003,7 @@ STOP_STIM:
                     End Select
 
                     'Create Stimulus Files
-                    lRet = CreateStimulus(.ItemIndex, lSource, lTarget, lLeft, lRight, sAmp, lRet)
+                    lRet = CreateStimulus(.ItemIndex, szL1, szR1, szL2, szR2, sAmp, lRet)
                     If gblnCancel Then GoTo TMR_EXPERIMENT
 
                     ' A stimulus build error does not stop the run. The item is marked
@@ -1077,7 +1077,7 @@ STOP_STIM:
                         Case STIM.GENMODE.genAcoustical, STIM.GENMODE.genVocoder, STIM.GENMODE.genAcousticalUnity, STIM.GENMODE.genAcousticalBeRTA
 
 
-                            lTO = Output.GetStimulusDuration(STIM.WorkDir & "\" & lSource)
+                            lTO = Output.GetStimulusDuration(STIM.WorkDir & "\" & szL1)
 
 
                         Case STIM.GENMODE.genElectricalRIB, STIM.GENMODE.genElectricalNIC, STIM.GENMODE.genElectricalRIB2
@@ -1136,18 +1136,18 @@ STOP_STIM:
 
                             'load soundfile
                             If lOrder = 1 Then
-                                ' Order +1 plays the Source/Target pair in the first interval and
-                                ' the Left/Right pair in the second, and −1 swaps them. Any other
+                                ' Order +1 plays pair 1 (szL1, szR1) in the first interval and
+                                ' pair 2 (szL2, szR2) in the second, and −1 swaps them. Any other
                                 ' value, e.g. 0 from an empty Order cell, stops the run with
                                 ' "invalid order".
-                                lRet = Output.LoadStimulationFile(lSource, lTarget)
+                                lRet = Output.LoadStimulationFile(szL1, szR1)
 
-                                frmMain.SetStatus("Loading stimuli: " & lSource & "  //  " & lTarget)
+                                frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
 
                             ElseIf lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(lLeft, lRight)
+                                lRet = Output.LoadStimulationFile(szL2, szR2)
 
-                                frmMain.SetStatus("Loading stimuli: " & lLeft & "  //  " & lRight)
+                                frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
 
                             Else
                                 lRet = "invalid order"
@@ -1252,11 +1252,11 @@ STOP_STIM:
                             If lOrder = -1 Then
                                 ' The second interval plays the pair that was not used in the
                                 ' first, so this test mirrors the one before the first interval.
-                                lRet = Output.LoadStimulationFile(lSource, lTarget)
-                                frmMain.SetStatus("Loading stimuli: " & lSource & "  //  " & lTarget)
+                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
                             ElseIf lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(lLeft, lRight)
-                                frmMain.SetStatus("Loading stimuli: " & lLeft & "  //  " & lRight)
+                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
                             Else
                                 lRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
@@ -1307,13 +1307,13 @@ STOP_STIM:
                         Case STIM.GENMODE.genElectricalRIB, STIM.GENMODE.genElectricalNIC, STIM.GENMODE.genElectricalRIB2
 
                             If lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(lSource, lTarget)
+                                lRet = Output.LoadStimulationFile(szL1, szR1)
 
-                                frmMain.SetStatus("Loading stimuli: " & lSource & "  //  " & lTarget)
+                                frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
 
                             ElseIf lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(lLeft, lRight)
-                                frmMain.SetStatus("Loading stimuli: " & lLeft & "  //  " & lRight)
+                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
 
                             Else
                                 lRet = "invalid order"
@@ -1381,11 +1381,11 @@ STOP_STIM:
                             'Second Stimulation
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                             If lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(lSource, lTarget)
-                                frmMain.SetStatus("Loading stimuli: " & lSource & "  //  " & lTarget)
+                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
                             ElseIf lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(lLeft, lRight)
-                                frmMain.SetStatus("Loading stimuli: " & lLeft & "  //  " & lRight)
+                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
                             Else
                                 lRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
@@ -2049,10 +2049,10 @@ STOP_EXPERIMENT:
         Dim sAmpRes As Double
         Dim lErr As String
         Dim lCount As Integer
-        Dim szSource As String = Nothing
-        Dim szTarget As String = Nothing
-        Dim szLeft As String = Nothing
-        Dim szRight As String = Nothing
+        Dim szL1 As String = Nothing
+        Dim szR1 As String = Nothing
+        Dim szL2 As String = Nothing
+        Dim szR2 As String = Nothing
         Dim lselitem1 As Integer
         Dim lselitem2 As Integer
 
@@ -2097,7 +2097,7 @@ STOP_EXPERIMENT:
                 End If
                 ' CreateStimulus receives lErr and can set gblnCancel, so the cancel flag is
                 ' checked before the error.
-                lErr = CreateStimulus(lCount, szSource, szTarget, szLeft, szRight, sAmpRes, lErr)
+                lErr = CreateStimulus(lCount, szL1, szR1, szL2, szR2, sAmpRes, lErr)
                 If gblnCancel Then
                     frmMain.SetStatus("Creating stimuli canceled")
                     GoTo TMR_CREATEALL
@@ -2135,7 +2135,7 @@ STOP_CREATEALL:
         Dim lRow As Integer
         Dim szSource As String = Nothing
         Dim szTarget As String = Nothing
-        Dim lSource As String
+        Dim szErr As String
         Dim lTO As Integer
 
         frmMain.SetProgressbar(0.0#)
@@ -2156,11 +2156,11 @@ STOP_CREATEALL:
                 .ItemIndex = lRow
                 ' szSource and szTarget are passed as OnStimulateSelected's szLeft and szRight.
                 ' lTO is updated for each item.
-                lSource = OnStimulateSelected(lRow, lTO, szSource, szTarget)
+                szErr = OnStimulateSelected(lRow, lTO, szSource, szTarget)
 
                 ' A non-empty return is an error. A cancel returns "" and is caught by the
                 ' gblnCancel check below.
-                If Len(lSource) > 0 Then GoTo BREAK_STIMALL
+                If Len(szErr) > 0 Then GoTo BREAK_STIMALL
 
                 frmMain.SetProgressbar((CSng(lRow + 1) / .ItemCount) * 100.0F)
                 System.Windows.Forms.Application.DoEvents()
@@ -2179,7 +2179,7 @@ TMR_STIMALL:
         Exit Sub
 
 BREAK_STIMALL:
-        MsgBox(lSource, MsgBoxStyle.Critical, "Stimulate All")
+        MsgBox(szErr, MsgBoxStyle.Critical, "Stimulate All")
 
     End Sub
 
