@@ -573,7 +573,7 @@ Friend Module Events
     ''' cancel, and the error text otherwise. lTO receives the duration used for waiting.
     ''' </summary>
     Function OnStimulateSelected(ByRef lRow As Integer, ByRef lTO As Integer, ByRef szLeft As String, ByRef szRight As String) As String
-        Dim lErr As String = Nothing
+        Dim szErr As String = Nothing
         Dim szL1 As String = Nothing
         Dim szR1 As String = Nothing
         Dim szL2 As String = Nothing
@@ -584,17 +584,17 @@ Friend Module Events
         'Show Messagebox in case that two items have the same item index
         '----------------------------------------------------------------------------------------------------------------------
 
-        lErr = CheckIndices()
+        szErr = CheckIndices()
 
         ' Duplicate indices only warn the user. Choosing Cancel sets gblnCancel, so a caller
         ' looping over items stops as well.
-        If lErr <> "" Then
-            If MsgBox("Warning: The following indices appear multiple times in the item list and these recordings can be overwritten!" & vbCrLf & lErr & vbCrLf & vbCrLf & "Do you want to continue anyway?", MsgBoxStyle.Critical Or MsgBoxStyle.OkCancel, "Duplicate indices found") = MsgBoxResult.Cancel Then
+        If szErr <> "" Then
+            If MsgBox("Warning: The following indices appear multiple times in the item list and these recordings can be overwritten!" & vbCrLf & szErr & vbCrLf & vbCrLf & "Do you want to continue anyway?", MsgBoxStyle.Critical Or MsgBoxStyle.OkCancel, "Duplicate indices found") = MsgBoxResult.Cancel Then
                 gblnCancel = True
                 OnStimulateSelected = ""
                 Exit Function
             End If
-            lErr = ""
+            szErr = ""
         End If
 
         '----------------------------------------------------------------------------------------------------------------------
@@ -673,19 +673,19 @@ Friend Module Events
             End If
 
 
-            If Len(lErr) = 0 Then
+            If Len(szErr) = 0 Then
                 ' Create Stimulus Files
-                lErr = CreateStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, lErr)
+                szErr = CreateStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, szErr)
                 ' CreateStimulus can set gblnCancel, so the flag is checked before its return
                 ' value.
                 If gblnCancel Then GoTo STOP_STIM
 
-                If Len(lErr) = 0 Then
+                If Len(szErr) = 0 Then
 
                     System.Windows.Forms.Application.DoEvents()
                     ' The Order cell's last entry (adaptive items add one per trial) goes through
                     ' Val. Only −1 and 1 are played; any other value comes back as "invalid order".
-                    lErr = PlayStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, lTO, CInt(Val(.LastEntry(.ItemIndex, "ORDER")))).ToString
+                    szErr = PlayStimulus(lRow, szL1, szR1, szL2, szR2, sAmp, lTO, CInt(Val(.LastEntry(.ItemIndex, "ORDER")))).ToString
 
                     System.Windows.Forms.Application.DoEvents()
                     If gblnCancel Then
@@ -696,9 +696,9 @@ Friend Module Events
             End If
         End With
 
-        If Len(lErr) Then
+        If Len(szErr) Then
             frmMain.SetStatus("Error when stimulating item")
-            OnStimulateSelected = "Error when stimulating item:" & vbCrLf & lErr
+            OnStimulateSelected = "Error when stimulating item:" & vbCrLf & szErr
             Exit Function
         End If
 
@@ -710,7 +710,7 @@ TMR_STIM:
 ' message.
 STOP_STIM:
         frmMain.SetStatus("Stimulation of selected item(s) canceled")
-        lErr = ""
+        szErr = ""
         GoTo TMR_STIM
     End Function
 
@@ -720,7 +720,7 @@ STOP_STIM:
     ''' yields three pairs. The comparison is pairwise, so 1000 rows take 499,500 comparisons.
     ''' </summary>
     Function CheckIndices() As String
-        Dim lDupIndices As String = ""
+        Dim szDupIndices As String = ""
 
         With ItemList
             If .ItemCount < 2 Then
@@ -730,12 +730,12 @@ STOP_STIM:
                 For lCount = 0 To (.ItemCount - 2)
                     For lCount2 = (lCount + 1) To .ItemCount - 1
                         If .Item(lCount, "INDEX") = .Item(lCount2, "INDEX") Then
-                            lDupIndices &= vbCrLf & "  - Rows numbers: " & TStr(lCount + 1) & " and " & TStr(lCount2 + 1) & "   (Index = '" & .Item(lCount, "INDEX") & "')"
+                            szDupIndices &= vbCrLf & "  - Rows numbers: " & TStr(lCount + 1) & " and " & TStr(lCount2 + 1) & "   (Index = '" & .Item(lCount, "INDEX") & "')"
                         End If
                     Next
                 Next
             End If
-            CheckIndices = lDupIndices
+            CheckIndices = szDupIndices
 
 
         End With
@@ -747,7 +747,7 @@ STOP_STIM:
         Dim lLastButtonClickedInitialized As Boolean
         Dim lTO As Integer = 3000
         Dim lAnotherLoop As Boolean
-        Dim lRet As String = Nothing
+        Dim szRet As String = Nothing
         Dim lKey As Integer
         Dim lCtr As Integer
         Dim lOrderLeftIsCorrect As Integer
@@ -775,15 +775,15 @@ STOP_STIM:
         'Show Messagebox in case that two items have the same item index
         '----------------------------------------------------------------------------------------------------------------------
 
-        lRet = CheckIndices()
+        szRet = CheckIndices()
 
-        If lRet <> "" Then
-            If MsgBox("Warning: The following indices appear multiple times in the item list and these recordings can be overwritten!" & vbCrLf & lRet & vbCrLf & vbCrLf & "Do you want to continue anyway?", MsgBoxStyle.Critical Or MsgBoxStyle.OkCancel, "Duplicate indices found") = MsgBoxResult.Cancel Then
+        If szRet <> "" Then
+            If MsgBox("Warning: The following indices appear multiple times in the item list and these recordings can be overwritten!" & vbCrLf & szRet & vbCrLf & vbCrLf & "Do you want to continue anyway?", MsgBoxStyle.Critical Or MsgBoxStyle.OkCancel, "Duplicate indices found") = MsgBoxResult.Cancel Then
                 gblnCancel = True
                 OnStartExperiment = ""
                 Exit Function
             End If
-            lRet = ""
+            szRet = ""
         End If
 
         '----------------------------------------------------------------------------------------------------------------------
@@ -792,8 +792,8 @@ STOP_STIM:
         With ItemList
             .SetOptimalColWidth()
 
-            If Len(lRet) Then
-                lRet = "The following errors occured:" & vbCrLf & lRet
+            If Len(szRet) Then
+                szRet = "The following errors occured:" & vbCrLf & szRet
                 GoTo STOP_EXPERIMENT
             Else
 
@@ -974,7 +974,7 @@ STOP_STIM:
                     lCtr = 0
 
                     Dim lLastButtonClicked As Integer = -1
-                    If Len(lRet) Then GoTo STOP_EXPERIMENT
+                    If Len(szRet) Then GoTo STOP_EXPERIMENT
                     'The selection file will randomly decide whether ITD Negative or Positive becomes Order 1. Key: + = RIGHT, - = LEFT  (Just follow the internal Guideline)
                     Select Case INISettings.glExpType
                         ' Adaptive types draw a new ±1 order every trial and append it to Order,
@@ -1003,21 +1003,21 @@ STOP_STIM:
                     End Select
 
                     'Create Stimulus Files
-                    lRet = CreateStimulus(.ItemIndex, szL1, szR1, szL2, szR2, sAmp, lRet)
+                    szRet = CreateStimulus(.ItemIndex, szL1, szR1, szL2, szR2, sAmp, szRet)
                     If gblnCancel Then GoTo TMR_EXPERIMENT
 
                     ' A stimulus build error does not stop the run. The item is marked
                     ' FinishedError with the message in Description, and Continue Do jumps to the
                     ' loop test, which moves on to the next item.
-                    If Len(lRet) Then
-                        lRet = lRet.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
-                        .AppendToItem(.ItemIndex, "Description", , , lRet)
-                        frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & ": " & lRet)
+                    If Len(szRet) Then
+                        szRet = szRet.Replace(vbCrLf, " - ").Replace(vbLf, " - ")
+                        .AppendToItem(.ItemIndex, "Description", , , szRet)
+                        frmMain.SetStatus("Item " & TStr(.ItemIndex + 1) & ": " & szRet)
                         'Item Status -> Finished with Error
-                        .ItemStatus(.ItemIndex, lRet) = clsItemList.Status.FinishedError
-                        ' Clearing lRet keeps the later Len(lRet) checks from ending the whole run
+                        .ItemStatus(.ItemIndex, szRet) = clsItemList.Status.FinishedError
+                        ' Clearing szRet keeps the later Len(szRet) checks from ending the whole run
                         ' because of this item.
-                        lRet = Nothing
+                        szRet = Nothing
                         frmExp.ShowNextScreen("Weiter...")
                         Continue Do
                     End If
@@ -1109,7 +1109,7 @@ STOP_STIM:
                     '------------------------------------------------------------------------------------------------------------------------------------------------
                     'Check Errors
                     '------------------------------------------------------------------------------------------------------------------------------------------------
-                    If Len(lRet) Then GoTo STOP_EXPERIMENT
+                    If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                     'wait ... first display on screen
                     WaitHP(sWaitTime, 0)
@@ -1140,21 +1140,21 @@ STOP_STIM:
                                 ' pair 2 (szL2, szR2) in the second, and −1 swaps them. Any other
                                 ' value, e.g. 0 from an empty Order cell, stops the run with
                                 ' "invalid order".
-                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                szRet = Output.LoadStimulationFile(szL1, szR1)
 
                                 frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
 
                             ElseIf lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                szRet = Output.LoadStimulationFile(szL2, szR2)
 
                                 frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
 
                             Else
-                                lRet = "invalid order"
+                                szRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
                             End If
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1169,12 +1169,12 @@ STOP_STIM:
                                 ' The Try also catches frequency arrays that have no element 0,
                                 ' and gives the same message.
                                 If IsNothing(gFreqParL(0).sSPLOffset) Or IsNothing(gFreqParR(0).sSPLOffset) Then
-                                    lRet = "Please define SPL Offsets in Settings -> Signal tab."
+                                    szRet = "Please define SPL Offsets in Settings -> Signal tab."
                                     GoTo STOP_EXPERIMENT
                                 End If
                             Catch
 
-                                lRet = "Please define SPL Offsets in Settings -> Signal tab."
+                                szRet = "Please define SPL Offsets in Settings -> Signal tab."
                                 GoTo STOP_EXPERIMENT
 
                             End Try
@@ -1197,10 +1197,10 @@ STOP_STIM:
 
                             'start stimulation
                             If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
-                            lRet = Output.StartStimulation()
+                            szRet = Output.StartStimulation()
                             Application.DoEvents()
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             frmMain.SetStatus("Stimulation in progress - Please wait...")
 
@@ -1210,7 +1210,7 @@ STOP_STIM:
                             End If
 
                             'wait until stimulation ready
-                            lRet = Output.WaitForReady(lTO * 3)
+                            szRet = Output.WaitForReady(lTO * 3)
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1218,7 +1218,7 @@ STOP_STIM:
                             End If
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
                             WaitHP(sWaitTime, 0)
@@ -1237,7 +1237,7 @@ STOP_STIM:
                             frmExp.ShowStimScreen(0)
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
                             WaitHP(sWaitTime, 0)
@@ -1252,18 +1252,18 @@ STOP_STIM:
                             If lOrder = -1 Then
                                 ' The second interval plays the pair that was not used in the
                                 ' first, so this test mirrors the one before the first interval.
-                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                szRet = Output.LoadStimulationFile(szL1, szR1)
                                 frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
                             ElseIf lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                szRet = Output.LoadStimulationFile(szL2, szR2)
                                 frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
                             Else
-                                lRet = "invalid order"
+                                szRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
                             End If
 
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
                                 GoTo TMR_EXPERIMENT
@@ -1271,10 +1271,10 @@ STOP_STIM:
 
                             'start stimulation
                             If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
-                            lRet = Output.StartStimulation()
+                            szRet = Output.StartStimulation()
                             Application.DoEvents()
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             frmMain.SetStatus("Stimulation in progress - Please wait...")
                             If gblnCancel Then
@@ -1284,7 +1284,7 @@ STOP_STIM:
 
 
                             'wait until stimulation ready
-                            lRet = Output.WaitForReady(lTO * 3)
+                            szRet = Output.WaitForReady(lTO * 3)
                             ' Both volumes drop to 0 after the second acoustic interval. The
                             ' electric branch leaves the volume untouched.
                             Output.Send("/DAC/SetVol/*", 0)
@@ -1294,7 +1294,7 @@ STOP_STIM:
                             End If
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... second display on screen
                             WaitHP(sWaitTime, 0)
@@ -1307,20 +1307,20 @@ STOP_STIM:
                         Case STIM.GENMODE.genElectricalRIB, STIM.GENMODE.genElectricalNIC, STIM.GENMODE.genElectricalRIB2
 
                             If lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                szRet = Output.LoadStimulationFile(szL1, szR1)
 
                                 frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
 
                             ElseIf lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                szRet = Output.LoadStimulationFile(szL2, szR2)
                                 frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
 
                             Else
-                                lRet = "invalid order"
+                                szRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
                             End If
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1329,10 +1329,10 @@ STOP_STIM:
 
                             'start stimulation
                             If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
-                            lRet = Output.StartStimulation()
+                            szRet = Output.StartStimulation()
                             Application.DoEvents()
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             frmMain.SetStatus("Stimulation in progress - Please wait...")
                             If gblnCancel Then
@@ -1342,7 +1342,7 @@ STOP_STIM:
 
 
                             'wait until stimulation ready
-                            lRet = Output.WaitForReady(lTO * 3)
+                            szRet = Output.WaitForReady(lTO * 3)
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1350,7 +1350,7 @@ STOP_STIM:
                             End If
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
                             WaitHP(sWaitTime, 0)
@@ -1368,7 +1368,7 @@ STOP_STIM:
                             frmExp.ShowStimScreen(0)
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
                             WaitHP(sWaitTime, 0)
@@ -1381,17 +1381,17 @@ STOP_STIM:
                             'Second Stimulation
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                             If lOrder = -1 Then
-                                lRet = Output.LoadStimulationFile(szL1, szR1)
+                                szRet = Output.LoadStimulationFile(szL1, szR1)
                                 frmMain.SetStatus("Loading stimuli: " & szL1 & "  //  " & szR1)
                             ElseIf lOrder = 1 Then
-                                lRet = Output.LoadStimulationFile(szL2, szR2)
+                                szRet = Output.LoadStimulationFile(szL2, szR2)
                                 frmMain.SetStatus("Loading stimuli: " & szL2 & "  //  " & szR2)
                             Else
-                                lRet = "invalid order"
+                                szRet = "invalid order"
                                 GoTo STOP_EXPERIMENT
                             End If
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1400,10 +1400,10 @@ STOP_STIM:
 
                             'start stimulation
                             If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
-                            lRet = Output.StartStimulation()
+                            szRet = Output.StartStimulation()
                             Application.DoEvents()
 
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             frmMain.SetStatus("Stimulation in progress - Please wait...")
 
@@ -1412,7 +1412,7 @@ STOP_STIM:
                                 GoTo TMR_EXPERIMENT
                             End If
 
-                            lRet = Output.WaitForReady(lTO * 3)
+                            szRet = Output.WaitForReady(lTO * 3)
 
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
@@ -1420,7 +1420,7 @@ STOP_STIM:
                             End If
 
                             'check errors
-                            If Len(lRet) Then GoTo STOP_EXPERIMENT
+                            If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... second display on screen
                             WaitHP(sWaitTime, 0)
@@ -1432,7 +1432,7 @@ STOP_STIM:
                             '------------------------------------------------------------------------------------------------------------------------------------------------
                     End Select
 
-                    If Len(lRet) Then GoTo STOP_EXPERIMENT
+                    If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                     frmMain.SetStatus("Finished playing.")
 
@@ -1443,7 +1443,7 @@ STOP_STIM:
                         GoTo TMR_EXPERIMENT
                     End If
 
-                    If Len(lRet) Then GoTo STOP_EXPERIMENT
+                    If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                     If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
 
@@ -1552,7 +1552,7 @@ STOP_STIM:
                         GoTo TMR_EXPERIMENT
                     End If
 
-                    If Len(lRet) Then GoTo STOP_EXPERIMENT
+                    If Len(szRet) Then GoTo STOP_EXPERIMENT
                 Loop While Not .NextItem
 
                 ' Reached once NextItem returns True; the trial loop repeats while it returns
@@ -1566,9 +1566,9 @@ TMR_EXPERIMENT:
         OnStartExperiment = ""
         Exit Function
 
-' Errors return the last lRet with an "Experiment Error: " prefix.
+' Errors return the last szRet with an "Experiment Error: " prefix.
 STOP_EXPERIMENT:
-        OnStartExperiment = "Experiment Error: " & lRet
+        OnStartExperiment = "Experiment Error: " & szRet
     End Function
 
     ''' <summary>
@@ -2047,7 +2047,7 @@ STOP_EXPERIMENT:
 
     Sub OnCreateAllStimuli()
         Dim sAmpRes As Double
-        Dim lErr As String
+        Dim szErr As String
         Dim lCount As Integer
         Dim szL1 As String = Nothing
         Dim szR1 As String = Nothing
@@ -2056,7 +2056,7 @@ STOP_EXPERIMENT:
         Dim lselitem1 As Integer
         Dim lselitem2 As Integer
 
-        lErr = Nothing
+        szErr = Nothing
 
         '----------------------------------------------------------------------------------------------------------------------
         'Create Stimulus Files
@@ -2093,17 +2093,17 @@ STOP_EXPERIMENT:
                             .Item(.ItemIndex, "DELTA F0") = .Item(.ItemIndex, "START VALUE DELTA F0")
                     End Select
 
-                    If Len(lErr) Then GoTo STOP_CREATEALL
+                    If Len(szErr) Then GoTo STOP_CREATEALL
                 End If
-                ' CreateStimulus receives lErr and can set gblnCancel, so the cancel flag is
+                ' CreateStimulus receives szErr and can set gblnCancel, so the cancel flag is
                 ' checked before the error.
-                lErr = CreateStimulus(lCount, szL1, szR1, szL2, szR2, sAmpRes, lErr)
+                szErr = CreateStimulus(lCount, szL1, szR1, szL2, szR2, sAmpRes, szErr)
                 If gblnCancel Then
                     frmMain.SetStatus("Creating stimuli canceled")
                     GoTo TMR_CREATEALL
                 End If
 
-                If Len(lErr) Then GoTo BREAK_CREATEALL
+                If Len(szErr) Then GoTo BREAK_CREATEALL
 
                 'Statusleiste
 
@@ -2120,12 +2120,12 @@ TMR_CREATEALL:
 
 BREAK_CREATEALL:
         frmMain.SetStatus("Error when creating all stimuli")
-        MsgBox("Error when creating all Stimuli " & vbCrLf & vbCrLf & lErr, MsgBoxStyle.Critical, "Create All Stimuli ")
+        MsgBox("Error when creating all Stimuli " & vbCrLf & vbCrLf & szErr, MsgBoxStyle.Critical, "Create All Stimuli ")
         GoTo TMR_CREATEALL
 
 STOP_CREATEALL:
         frmMain.SetStatus("Error when creating all stimuli")
-        MsgBox("Error when creating all Stimuli " & vbCrLf & vbCrLf & lErr, MsgBoxStyle.Critical, "Create All Stimuli ")
+        MsgBox("Error when creating all Stimuli " & vbCrLf & vbCrLf & szErr, MsgBoxStyle.Critical, "Create All Stimuli ")
         GoTo TMR_CREATEALL
 
     End Sub
@@ -2228,13 +2228,13 @@ BREAK_STIMALL:
     '*
     '==================================================================================================================
     Private Function CheckParameters() As String
-        Dim lErr As String = ""
+        Dim szErr As String = ""
 
 
         ' Reports an error only when both frequency lists are unset; one side is enough to pass.
-        If IsNothing(Config.gFreqL) And IsNothing(Config.gFreqR) Then lErr = "No frequencies defined in variables!"
+        If IsNothing(Config.gFreqL) And IsNothing(Config.gFreqR) Then szErr = "No frequencies defined in variables!"
 
-        Return lErr
+        Return szErr
 
     End Function
 
@@ -2247,7 +2247,7 @@ BREAK_STIMALL:
 
         Dim sWaitTime As Long
         Dim lCount As Integer
-        Dim lRet As String = Nothing
+        Dim szRet As String = Nothing
         Dim lDummy(,) As Double
 
         '----------------------------------------------------------------------------------------------------------------------
@@ -2285,17 +2285,17 @@ BREAK_STIMALL:
 
                 'load soundfile
                 If lOrder = 1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
+                    szRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL1 + "  //  " + szOutputfnR1)
                 ElseIf lOrder = -1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
+                    szRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL2 + "  //  " + szOutputfnR2)
                 Else
-                    lRet = "invalid order"
+                    szRet = "invalid order"
                     GoTo STOP_SESSION
                 End If
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
@@ -2308,12 +2308,12 @@ BREAK_STIMALL:
 
                 Try
                     If IsNothing(gFreqParL(0).sSPLOffset) Or IsNothing(gFreqParR(0).sSPLOffset) Then
-                        lRet = "Please define SPL Offsets in Settings -> Signal tab."
+                        szRet = "Please define SPL Offsets in Settings -> Signal tab."
                         GoTo STOP_SESSION
                     End If
                 Catch
 
-                    lRet = "Please define SPL Offsets in Settings -> Signal tab."
+                    szRet = "Please define SPL Offsets in Settings -> Signal tab."
                     GoTo STOP_SESSION
 
                 End Try
@@ -2331,10 +2331,10 @@ BREAK_STIMALL:
                     mbNotFirstItemAfterConnect = True
                 End If
 
-                lRet = Output.StartStimulation()
+                szRet = Output.StartStimulation()
                 System.Windows.Forms.Application.DoEvents()
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 frmMain.SetStatus("Stimulation in progress - Please wait...")
 
@@ -2344,7 +2344,7 @@ BREAK_STIMALL:
                 End If
 
                 'wait until stimulation ready
-                lRet = Output.WaitForReady(lTO * 3)
+                szRet = Output.WaitForReady(lTO * 3)
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
@@ -2352,7 +2352,7 @@ BREAK_STIMALL:
                 End If
 
                 'check errors
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 'wait ... first display on screen
                 WaitHP(sWaitTime, 0)
@@ -2364,27 +2364,27 @@ BREAK_STIMALL:
                 'Second Stimulation
                 '------------------------------------------------------------------------------------------------------------------------------------------------
                 If lOrder = -1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
+                    szRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL1 + "  //  " + szOutputfnR1)
                 ElseIf lOrder = 1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
+                    szRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL2 + "  //  " + szOutputfnR2)
                 Else
-                    lRet = "invalid order"
+                    szRet = "invalid order"
                     GoTo STOP_SESSION
                 End If
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
                     GoTo TMR_SESSION
                 End If
 
-                lRet = Output.StartStimulation()
+                szRet = Output.StartStimulation()
                 System.Windows.Forms.Application.DoEvents()
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 frmMain.SetStatus("Stimulation in progress - Please wait...")
                 If gblnCancel Then
@@ -2394,7 +2394,7 @@ BREAK_STIMALL:
 
 
                 'wait until stimulation ready
-                lRet = Output.WaitForReady(lTO * 3)
+                szRet = Output.WaitForReady(lTO * 3)
                 ' Both volumes are set to 0 only after the second acoustic interval.
                 Output.Send("/DAC/SetVol/*", 0)
                 If gblnCancel Then
@@ -2403,25 +2403,25 @@ BREAK_STIMALL:
                 End If
 
                 'check errors
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
             ' Same interval order as the acoustic branch, without silence or volume commands.
             Case STIM.GENMODE.genElectricalRIB, STIM.GENMODE.genElectricalNIC, STIM.GENMODE.genElectricalRIB2, STIM.GENMODE.genVocoder
 
                 If lOrder = 1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
+                    szRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL1 + "  //  " + szOutputfnR1)
 
                 ElseIf lOrder = -1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
+                    szRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL2 + "  //  " + szOutputfnR2)
 
                 Else
-                    lRet = "invalid order"
+                    szRet = "invalid order"
                     GoTo STOP_SESSION
                 End If
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
@@ -2429,10 +2429,10 @@ BREAK_STIMALL:
                 End If
 
                 'start stimulation
-                lRet = Output.StartStimulation()
+                szRet = Output.StartStimulation()
                 System.Windows.Forms.Application.DoEvents()
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 frmMain.SetStatus("Stimulation in progress - Please wait...")
 
@@ -2442,7 +2442,7 @@ BREAK_STIMALL:
                 End If
 
                 'wait until stimulation ready
-                lRet = Output.WaitForReady(lTO * 3)
+                szRet = Output.WaitForReady(lTO * 3)
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
@@ -2450,7 +2450,7 @@ BREAK_STIMALL:
                 End If
 
                 'check errors
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 'wait ... first display on screen
                 WaitHP(sWaitTime, 0)
@@ -2460,27 +2460,27 @@ BREAK_STIMALL:
                 'Second Stimulation
                 '------------------------------------------------------------------------------------------------------------------------------------------------
                 If lOrder = -1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
+                    szRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL1 + "  //  " + szOutputfnR1)
                 ElseIf lOrder = 1 Then
-                    lRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
+                    szRet = Output.LoadStimulationFile(szOutputfnL2, szOutputfnR2)
                     frmMain.SetStatus("Loading stimuli: " + szOutputfnL2 + "  //  " + szOutputfnR2)
                 Else
-                    lRet = "invalid order"
+                    szRet = "invalid order"
                     GoTo STOP_SESSION
                 End If
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
                     GoTo TMR_SESSION
                 End If
 
-                lRet = Output.StartStimulation()
+                szRet = Output.StartStimulation()
                 System.Windows.Forms.Application.DoEvents()
 
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
                 frmMain.SetStatus("Stimulation in progress - Please wait...")
                 If gblnCancel Then
@@ -2490,7 +2490,7 @@ BREAK_STIMALL:
 
 
                 'wait until stimulation ready
-                lRet = Output.WaitForReady(lTO * 3)
+                szRet = Output.WaitForReady(lTO * 3)
 
                 If gblnCancel Then
                     frmMain.SetStatus("Stimulation canceled")
@@ -2498,7 +2498,7 @@ BREAK_STIMALL:
                 End If
 
                 'check errors
-                If Len(lRet) Then GoTo STOP_SESSION
+                If Len(szRet) Then GoTo STOP_SESSION
 
         End Select
 
@@ -2519,7 +2519,7 @@ TMR_SESSION:
 
 STOP_SESSION:
 
-        PlayStimulus = lRet
+        PlayStimulus = szRet
     End Function
 
     ''' <summary>
@@ -2529,8 +2529,8 @@ STOP_SESSION:
     Function CIModePlayStimulus(ByRef lRow As Integer, ByRef szOutputfnL1 As String, ByRef szOutputfnR1 As String, ByRef szOutputfnL2 As String, ByRef szOutputfnR2 As String, ByRef sAmp As Double, ByRef lTO As Integer) As String
 
         Dim lCount As Integer
-        Dim lRet As String = Nothing
-        Dim lCH As String = Nothing
+        Dim szRet As String = Nothing
+        Dim szCH As String = Nothing
         Dim lChannel As Integer
         Dim lDummy(,) As Double
 
@@ -2547,46 +2547,46 @@ STOP_SESSION:
 
         If (lTO = -1) Then GoTo STOP_SESSION
 
-        lCH = Trim(ItemList.Item(lRow, "HRTF SET"))
+        szCH = Trim(ItemList.Item(lRow, "HRTF SET"))
 
         lChannel = 0
         ' A code starting with "?" reroutes the pair. Without a comma, "?L" copies left to both
         ' sides and "?R" copies right to both sides. Without "?" the pair plays unchanged.
-        If InStr(1, lCH, "?") > 0 Then
+        If InStr(1, szCH, "?") > 0 Then
             'Adapt to play inverted stimuli via Chorus
 
-            If InStr(1, lCH, ",") > 0 Then
+            If InStr(1, szCH, ",") > 0 Then
 
                 ' With ",n" appended, e.g. "?R,3", n becomes 3 and the code becomes "?R". The
                 ' chosen file moves to the left slot and the right slot is emptied. n must be at
                 ' least 1.
-                lChannel = CInt(Mid(lCH, InStr(1, lCH, ",") + 1))
-                lCH = Mid(lCH, 1, InStr(1, lCH, ",") - 1)
+                lChannel = CInt(Mid(szCH, InStr(1, szCH, ",") + 1))
+                szCH = Mid(szCH, 1, InStr(1, szCH, ",") - 1)
                 If lChannel < 1 Then
-                    lRet = "Invalid play channel"
+                    szRet = "Invalid play channel"
                     GoTo STOP_SESSION
                 End If
 
-                Select Case lCH
+                Select Case szCH
                     Case "?L"
                         szOutputfnR1 = ""
                     Case "?R"
                         szOutputfnL1 = szOutputfnR1
                         szOutputfnR1 = ""
                     Case Else
-                        lRet = lCH & " command not defined for single channel presentation. Syntax: [?L, ?R, ?M],channel"
+                        szRet = szCH & " command not defined for single channel presentation. Syntax: [?L, ?R, ?M],channel"
                         GoTo STOP_SESSION
                 End Select
 
             Else
 
-                Select Case lCH
+                Select Case szCH
                     Case "?L"
                         szOutputfnR1 = szOutputfnL1
                     Case "?R"
                         szOutputfnL1 = szOutputfnR1
                     Case Else
-                        lRet = lCH & " command not defined for headphones presentation. Syntax: [?L, ?R, ?LR, ?M]"
+                        szRet = szCH & " command not defined for headphones presentation. Syntax: [?L, ?R, ?LR, ?M]"
                         GoTo STOP_SESSION
                 End Select
 
@@ -2598,10 +2598,10 @@ STOP_SESSION:
         Next
 
         'load soundfile
-        lRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
+        szRet = Output.LoadStimulationFile(szOutputfnL1, szOutputfnR1)
 
         'start stimulation
-        If Len(lRet) Then GoTo STOP_SESSION
+        If Len(szRet) Then GoTo STOP_SESSION
 
         If gblnCancel Then
             frmMain.SetStatus("Stimulation canceled")
@@ -2613,19 +2613,19 @@ STOP_SESSION:
         '------------------------------------------------------------------------------------------------------------------------------------------------
         Try
             If IsNothing(gFreqParL(0).sSPLOffset) Or IsNothing(gFreqParR(0).sSPLOffset) Then
-                lRet = "Please define SPL Offsets in Settings -> Signal tab."
+                szRet = "Please define SPL Offsets in Settings -> Signal tab."
                 GoTo STOP_SESSION
             End If
         Catch
-            lRet = "Please define SPL Offsets in Settings -> Signal tab."
+            szRet = "Please define SPL Offsets in Settings -> Signal tab."
             GoTo STOP_SESSION
         End Try
 
 
-        lRet = Output.StartStimulation()
+        szRet = Output.StartStimulation()
         System.Windows.Forms.Application.DoEvents()
 
-        If Len(lRet) Then GoTo STOP_SESSION
+        If Len(szRet) Then GoTo STOP_SESSION
 
         frmMain.SetStatus("Stimulation in progress - Please wait...")
 
@@ -2635,7 +2635,7 @@ STOP_SESSION:
         End If
 
         'wait until stimulation ready
-        lRet = Output.WaitForReady(lTO * 3)
+        szRet = Output.WaitForReady(lTO * 3)
 
         If gblnCancel Then
             frmMain.SetStatus("Stimulation canceled")
@@ -2643,7 +2643,7 @@ STOP_SESSION:
         End If
 
         'check errors
-        If Len(lRet) Then
+        If Len(szRet) Then
             GoTo STOP_SESSION
         End If
 
@@ -2656,7 +2656,7 @@ TMR_SESSION:
         Exit Function
 
 STOP_SESSION:
-        CIModePlayStimulus = "Experiment Error: " & lRet
+        CIModePlayStimulus = "Experiment Error: " & szRet
     End Function
 
     ''' <summary>
