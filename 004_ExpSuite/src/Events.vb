@@ -760,7 +760,7 @@ STOP_STIM:
         Dim szL2 As String
         Dim szR2 As String
         Dim sAmp As Double
-        Dim sWaitTime As Long
+        Dim lTimer As Long
         Dim lWeiter As Integer
         'AdaptivePProcedure
         Dim varK As Double          'Konvergenzpunkt
@@ -963,7 +963,7 @@ STOP_STIM:
 
                         End Select
                     End If
-                    WaitHP(sWaitTime, 0)
+                    WaitHP(lTimer, 0)
 
                     'Initialize loop variables and clean screen
                     szL1 = Nothing
@@ -1091,12 +1091,12 @@ STOP_STIM:
 
                     ' Every timed WaitHP in this module is preceded by a call with 0. A True
                     ' return from a timed wait ends the run through the cancel path.
-                    WaitHP(sWaitTime, 0)
+                    WaitHP(lTimer, 0)
 
                     '------------------------------------------------------------------------------------------------------------------------------------------------
                     'wait ... necessary if parameters are reloaded in first item
                     '------------------------------------------------------------------------------------------------------------------------------------------------
-                    If WaitHP(sWaitTime, glPreStimBreak) Then GoTo TMR_EXPERIMENT
+                    If WaitHP(lTimer, glPreStimBreak) Then GoTo TMR_EXPERIMENT
 
                     ' Captions "1" and "2" label the two intervals on screen, and " " blanks the
                     ' caption between them.
@@ -1112,7 +1112,7 @@ STOP_STIM:
                     If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                     'wait ... first display on screen
-                    WaitHP(sWaitTime, 0)
+                    WaitHP(lTimer, 0)
                     If gblnCancel Then
                         frmMain.SetStatus("Stimulation canceled")
                         GoTo TMR_EXPERIMENT
@@ -1190,13 +1190,13 @@ STOP_STIM:
                             ' flag is module-wide, is shared with PlayStimulus, and OnConnect
                             ' clears it.
                             If Not mbNotFirstItemAfterConnect Then
-                                WaitHP(sWaitTime, 0)
-                                If WaitHP(sWaitTime, 100) Then GoTo TMR_EXPERIMENT
+                                WaitHP(lTimer, 0)
+                                If WaitHP(lTimer, 100) Then GoTo TMR_EXPERIMENT
                                 mbNotFirstItemAfterConnect = True
                             End If
 
                             'start stimulation
-                            If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
+                            If WaitHP(lTimer, glPreStimVisu) Then GoTo TMR_EXPERIMENT
                             szRet = Output.StartStimulation()
                             Application.DoEvents()
 
@@ -1221,8 +1221,8 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(frmExp.MButton.Iblank)
@@ -1230,8 +1230,8 @@ STOP_STIM:
 
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glInterStimBreak) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glInterStimBreak) Then GoTo TMR_EXPERIMENT
                             ls = {"2"}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(0)
@@ -1240,7 +1240,7 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
+                            WaitHP(lTimer, 0)
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
                                 GoTo TMR_EXPERIMENT
@@ -1270,7 +1270,7 @@ STOP_STIM:
                             End If
 
                             'start stimulation
-                            If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
+                            If WaitHP(lTimer, glPreStimVisu) Then GoTo TMR_EXPERIMENT
                             szRet = Output.StartStimulation()
                             Application.DoEvents()
 
@@ -1297,8 +1297,8 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... second display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(frmExp.MButton.Iblank)
@@ -1328,7 +1328,7 @@ STOP_STIM:
                             End If
 
                             'start stimulation
-                            If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
+                            If WaitHP(lTimer, glPreStimVisu) Then GoTo TMR_EXPERIMENT
                             szRet = Output.StartStimulation()
                             Application.DoEvents()
 
@@ -1353,16 +1353,16 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(frmExp.MButton.Iblank)
                             frmExp.ShowStimScreen(frmExp.MButton.Istart)
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glInterStimBreak) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glInterStimBreak) Then GoTo TMR_EXPERIMENT
                             ls = {"2"}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(0)
@@ -1371,7 +1371,7 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... first display on screen
-                            WaitHP(sWaitTime, 0)
+                            WaitHP(lTimer, 0)
                             If gblnCancel Then
                                 frmMain.SetStatus("Stimulation canceled")
                                 GoTo TMR_EXPERIMENT
@@ -1399,7 +1399,7 @@ STOP_STIM:
                             End If
 
                             'start stimulation
-                            If WaitHP(sWaitTime, glPreStimVisu) Then GoTo TMR_EXPERIMENT
+                            If WaitHP(lTimer, glPreStimVisu) Then GoTo TMR_EXPERIMENT
                             szRet = Output.StartStimulation()
                             Application.DoEvents()
 
@@ -1423,8 +1423,8 @@ STOP_STIM:
                             If Len(szRet) Then GoTo STOP_EXPERIMENT
 
                             'wait ... second display on screen
-                            WaitHP(sWaitTime, 0)
-                            If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
+                            WaitHP(lTimer, 0)
+                            If WaitHP(lTimer, glPostStimVisu) Then GoTo TMR_EXPERIMENT
                             ls = {" "}
                             frmExp.SetVisuCaption(ls)
                             frmExp.ShowStimScreen(frmExp.MButton.Iblank)
@@ -1445,7 +1445,7 @@ STOP_STIM:
 
                     If Len(szRet) Then GoTo STOP_EXPERIMENT
 
-                    If WaitHP(sWaitTime, glPostStimVisu) Then GoTo TMR_EXPERIMENT
+                    If WaitHP(lTimer, glPostStimVisu) Then GoTo TMR_EXPERIMENT
 
                     frmMain.SetOutputStatus(0, 0)
                     frmMain.SetOutputStatus(1, 0)
@@ -2131,7 +2131,7 @@ STOP_CREATEALL:
     End Sub
 
     Sub OnStimulateAll()
-        Dim sWaitTime As Long
+        Dim lTimer As Long
         Dim lRow As Integer
         Dim szSource As String = Nothing
         Dim szTarget As String = Nothing
@@ -2144,8 +2144,8 @@ STOP_CREATEALL:
                 ' The inter-stimulus break applies only between items, not before the first one.
                 If lRow Then
                     'wait ... first display on screen
-                    WaitHP(sWaitTime, 0)
-                    If WaitHP(sWaitTime, glInterStimBreak) Then GoTo TMR_STIMALL
+                    WaitHP(lTimer, 0)
+                    If WaitHP(lTimer, glInterStimBreak) Then GoTo TMR_STIMALL
                 End If
 
                 If gblnCancel Then
@@ -2245,7 +2245,7 @@ BREAK_STIMALL:
     ''' </summary>
     Function PlayStimulus(ByRef lRow As Integer, ByRef szOutputfnL1 As String, ByRef szOutputfnR1 As String, ByRef szOutputfnL2 As String, ByRef szOutputfnR2 As String, ByRef sAmp As Double, ByRef lTO As Integer, ByVal lOrder As Integer) As String
 
-        Dim sWaitTime As Long
+        Dim lTimer As Long
         Dim lCount As Integer
         Dim szRet As String = Nothing
         Dim lDummy(,) As Double
@@ -2325,9 +2325,9 @@ BREAK_STIMALL:
                 'start stimulation
                 If Not mbNotFirstItemAfterConnect Then
                     'wait ... first display on screen
-                    WaitHP(sWaitTime, 0)
+                    WaitHP(lTimer, 0)
                     ' Same one-time 100 wait and shared flag as in OnStartExperiment.
-                    If WaitHP(sWaitTime, 100) Then GoTo TMR_SESSION
+                    If WaitHP(lTimer, 100) Then GoTo TMR_SESSION
                     mbNotFirstItemAfterConnect = True
                 End If
 
@@ -2355,10 +2355,10 @@ BREAK_STIMALL:
                 If Len(szRet) Then GoTo STOP_SESSION
 
                 'wait ... first display on screen
-                WaitHP(sWaitTime, 0)
+                WaitHP(lTimer, 0)
                 ' A True return leaves the Select, so the second interval is not played and the
                 ' function returns "".
-                If WaitHP(sWaitTime, INISettings.glInterStimBreak) Then Exit Select
+                If WaitHP(lTimer, INISettings.glInterStimBreak) Then Exit Select
 
                 '------------------------------------------------------------------------------------------------------------------------------------------------
                 'Second Stimulation
@@ -2453,8 +2453,8 @@ BREAK_STIMALL:
                 If Len(szRet) Then GoTo STOP_SESSION
 
                 'wait ... first display on screen
-                WaitHP(sWaitTime, 0)
-                If WaitHP(sWaitTime, INISettings.glInterStimBreak) Then Exit Select
+                WaitHP(lTimer, 0)
+                If WaitHP(lTimer, INISettings.glInterStimBreak) Then Exit Select
 
                 '------------------------------------------------------------------------------------------------------------------------------------------------
                 'Second Stimulation
