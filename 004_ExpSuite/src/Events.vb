@@ -753,7 +753,7 @@ STOP_STIM:
         Dim lOrderLeftIsCorrect As Integer
         Dim ls() As String
         Dim lResp As Integer
-        Dim k As Double
+        Dim dLastDelta As Double
         Dim lOrder As Integer
         Dim szL1 As String
         Dim szR1 As String
@@ -763,9 +763,9 @@ STOP_STIM:
         Dim lTimer As Long
         Dim lWeiter As Integer
         'AdaptivePProcedure
-        Dim varK As Double          'Konvergenzpunkt
-        Dim varlKandN As Double     'Schrittfaktor
-        Dim lNewDeltaITD As Double
+        Dim dCP As Double           'Konvergenzpunkt
+        Dim dStepUp As Double       'Schrittfaktor
+        Dim dNewDelta As Double
         Dim lOrderOfPresentation As Integer
 
         lFirstTime = True
@@ -858,8 +858,8 @@ STOP_STIM:
                                 Else
                                     '------------------------------------------------------------------------------------------------------------------------------------------------
                                     'Neuen Wert aus der letzten Antwort berechnen:
-                                    '    varK = Konvergenzpunkt
-                                    '    varlKandN = Schrittfaktor
+                                    '    dCP = Konvergenzpunkt
+                                    '    dStepUp = Schrittfaktor
                                     '------------------------------------------------------------------------------------------------------------------------------------------------
 
                                     'Shift von der letzten Antwort erfahren der im ItemListe steht
@@ -868,7 +868,7 @@ STOP_STIM:
                                     ' space-separated values, and the last token is the value
                                     ' presented on the previous trial. Val gives 0 for a
                                     ' non-numeric token, and 0 stays 0 under both steps.
-                                    k = Val(ls(UBound(ls)))
+                                    dLastDelta = Val(ls(UBound(ls)))
 
                                     'Letzte Antwort ausgeben
                                     ls = Split(.Item(.ItemIndex, "CORRECT"), " ")
@@ -876,8 +876,8 @@ STOP_STIM:
                                     ' empty token is 0, which takes the wrong-answer step.
                                     lResp = CInt(Val(ls(UBound(ls))))
 
-                                    varK = Val(gconstExp(6).varValue)
-                                    varlKandN = Val(gconstExp(7).varValue)
+                                    dCP = Val(gconstExp(6).varValue)
+                                    dStepUp = Val(gconstExp(7).varValue)
 
                                     Select Case lResp
                                             'if no, it gets harder
@@ -886,7 +886,7 @@ STOP_STIM:
                                             ' so 500 becomes 1000 with StepUp 2. The result is
                                             ' rounded to four decimals before it is appended, and
                                             ' the next trial reads it back from the column.
-                                            lNewDeltaITD = System.Math.Round(k * varlKandN, 4)
+                                            dNewDelta = System.Math.Round(dLastDelta * dStepUp, 4)
 
                                             'if yes, it gets easier
                                         Case 1
@@ -896,16 +896,16 @@ STOP_STIM:
                                             ' is 1/3, so with StepUp 2 a value of 500 becomes 500
                                             ' / 1.26 ≈ 396.85. The track settles where CP·(1/3)
                                             ' equals (1 − CP), which is 75 % correct.
-                                            lNewDeltaITD = System.Math.Round(k / varlKandN ^ (1 / (varK / (1 - varK))), 4)
+                                            dNewDelta = System.Math.Round(dLastDelta / dStepUp ^ (1 / (dCP / (1 - dCP))), 4)
 
                                         Case Else
                                             ' Any CORRECT token other than 0 or 1 repeats the last
                                             ' value unchanged.
-                                            lNewDeltaITD = System.Math.Round(k, 4)
+                                            dNewDelta = System.Math.Round(dLastDelta, 4)
                                     End Select
 
-                                    .AppendToItem(.ItemIndex, "Delta ITD", , , TStr(lNewDeltaITD))
-                                    frmMain.SetStatus("Delta ITD: " & TStr(lNewDeltaITD))
+                                    .AppendToItem(.ItemIndex, "Delta ITD", , , TStr(dNewDelta))
+                                    frmMain.SetStatus("Delta ITD: " & TStr(dNewDelta))
                                 End If
 
                             Case 3
@@ -922,42 +922,42 @@ STOP_STIM:
                                 Else
                                     '------------------------------------------------------------------------------------------------------------------------------------------------
                                     'Neuen Wert aus der letzten Antwort berechnen:
-                                    '    varK = Konvergenzpunkt
-                                    '    varlKandN = Schrittfaktor
+                                    '    dCP = Konvergenzpunkt
+                                    '    dStepUp = Schrittfaktor
                                     '------------------------------------------------------------------------------------------------------------------------------------------------
 
                                     'Shift von der letzten Antwort erfahren der im ItemListe steht
                                     ls = Split(.Item(.ItemIndex, "Delta F0"), " ")
-                                    k = Val(ls(UBound(ls)))
+                                    dLastDelta = Val(ls(UBound(ls)))
 
                                     'Letzte Antwort ausgeben
                                     ls = Split(.Item(.ItemIndex, "CORRECT"), " ")
                                     lResp = CInt(Val(ls(UBound(ls))))
 
-                                    varK = Val(gconstExp(6).varValue)
-                                    varlKandN = Val(gconstExp(7).varValue)
+                                    dCP = Val(gconstExp(6).varValue)
+                                    dStepUp = Val(gconstExp(7).varValue)
 
                                     Select Case lResp
                                             'if no, it gets harder
                                         Case 0
                                             ' The F0 track uses the same rule and writes
-                                            ' lNewDeltaITD, which the reversal step below reads
+                                            ' dNewDelta, which the reversal step below reads
                                             ' for both adaptive types.
-                                            lNewDeltaITD = System.Math.Round(k * varlKandN, 4)
+                                            dNewDelta = System.Math.Round(dLastDelta * dStepUp, 4)
 
                                             'if yes, it gets easier
                                         Case 1
                                             ' Same exponent as the ITD branch: CP 0.75 and StepUp
                                             ' 2 divide by about 1.26 after a correct answer.
-                                            lNewDeltaITD = System.Math.Round(k / varlKandN ^ (1 / (varK / (1 - varK))), 4)
+                                            dNewDelta = System.Math.Round(dLastDelta / dStepUp ^ (1 / (dCP / (1 - dCP))), 4)
 
                                         Case Else
-                                            lNewDeltaITD = System.Math.Round(k, 4)
+                                            dNewDelta = System.Math.Round(dLastDelta, 4)
 
                                     End Select
 
-                                    .AppendToItem(.ItemIndex, "Delta F0", , , TStr(lNewDeltaITD))
-                                    frmMain.SetStatus("Delta F0: " & TStr(lNewDeltaITD))
+                                    .AppendToItem(.ItemIndex, "Delta F0", , , TStr(dNewDelta))
+                                    frmMain.SetStatus("Delta F0: " & TStr(dNewDelta))
 
                                 End If
 
@@ -1505,10 +1505,10 @@ STOP_STIM:
                             If UBound(ls) >= 1 Then
                                 If ls(UBound(ls)) <> ls(UBound(ls) - 1) Then
                                     ' A reversal is logged when the last two CORRECT entries
-                                    ' differ, e.g. "1 1 0". The logged value is lNewDeltaITD, the
+                                    ' differ, e.g. "1 1 0". The logged value is dNewDelta, the
                                     ' value computed at the top of this trial. On an item's first
                                     ' trial CORRECT has one entry, so nothing is logged.
-                                    .AppendToItem(.ItemIndex, "REVERSALVEC", , , TStr(lNewDeltaITD))
+                                    .AppendToItem(.ItemIndex, "REVERSALVEC", , , TStr(dNewDelta))
                                 End If
                             End If
                     End Select
