@@ -746,10 +746,8 @@ STOP_STIM:
         Dim lFirstTime As Boolean
         Dim lLastButtonClickedInitialized As Boolean
         Dim lTO As Integer = 3000
-        Dim lAnotherLoop As Boolean
         Dim szRet As String = Nothing
         Dim lKey As Integer
-        Dim lCtr As Integer
         Dim lOrderLeftIsCorrect As Integer
         Dim ls() As String
         Dim lResp As Integer
@@ -766,7 +764,6 @@ STOP_STIM:
         Dim dCP As Double           'Konvergenzpunkt
         Dim dStepUp As Double       'Schrittfaktor
         Dim dNewDelta As Double
-        Dim lOrderOfPresentation As Integer
 
         lFirstTime = True
         lLastButtonClickedInitialized = False
@@ -970,10 +967,7 @@ STOP_STIM:
                     szR1 = Nothing
                     szL2 = Nothing
                     szR2 = Nothing
-                    lAnotherLoop = True
-                    lCtr = 0
 
-                    Dim lLastButtonClicked As Integer = -1
                     If Len(szRet) Then GoTo STOP_EXPERIMENT
                     'The selection file will randomly decide whether ITD Negative or Positive becomes Order 1. Key: + = RIGHT, - = LEFT  (Just follow the internal Guideline)
                     Select Case INISettings.glExpType
@@ -1478,7 +1472,6 @@ STOP_STIM:
 
                     ' Cancel leaves without recording a response for this trial.
                     If lKey = frmExp.MButton.Icancel Then GoTo TMR_EXPERIMENT
-                    lOrderOfPresentation = lKey
                     lOrderLeftIsCorrect = If(lKey = 0, -1, 1)
                     .AppendToItem(.ItemIndex, "RESPONSES", , , TStr(lOrderLeftIsCorrect))
 
@@ -2248,12 +2241,6 @@ BREAK_STIMALL:
         Dim lTimer As Long
         Dim lCount As Integer
         Dim szRet As String = Nothing
-        Dim lDummy(,) As Double
-
-        '----------------------------------------------------------------------------------------------------------------------
-        'Define DUMMY
-        '----------------------------------------------------------------------------------------------------------------------
-        ReDim lDummy(0, 0)
 
         '----------------------------------------------------------------------------------------------------------------------
         'load duration of first stimulation file
@@ -2532,12 +2519,6 @@ STOP_SESSION:
         Dim szRet As String = Nothing
         Dim szCH As String = Nothing
         Dim lChannel As Integer
-        Dim lDummy(,) As Double
-
-        '----------------------------------------------------------------------------------------------------------------------
-        'Define DUMMY
-        '----------------------------------------------------------------------------------------------------------------------
-        ReDim lDummy(0, 0)
 
         '----------------------------------------------------------------------------------------------------------------------
         'load duration of first stimulation file
