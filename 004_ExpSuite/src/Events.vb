@@ -475,7 +475,7 @@ Friend Module Events
     ''' </summary>
     Function OnCreateItemList() As Integer
         Dim i, ii, iii, j, k, l, m, n As Integer
-        Dim lCount, lCount2, vLetzter As Integer
+        Dim lCount, lOrderIdxMax, lOrderIdx As Integer
         Dim szMessage As String = Nothing
 
         lCount = 0
@@ -498,7 +498,7 @@ Friend Module Events
                         ' strategies, single filter values, 2 masker numbers, masking 0;1 and 3
                         ' deltas give 2·1·1·1·1·2·2·3·2 = 48 rows.
                         .ItemCount = (gvarExp(0).varValue.Length) * (gvarExp(1).varValue.Length) * (gvarExp(2).varValue.Length) * (gvarExp(3).varValue.Length) * (gvarExp(4).varValue.Length) * (gvarExp(5).varValue.Length) * (gvarExp(6).varValue.Length) * (gvarExp(7).varValue.Length) * 2
-                        lCount2 = 1
+                        lOrderIdxMax = 1
                     Case 2, 3   'Adaptive procedure
                         ' One row per combination; the order is not built into the list for
                         ' adaptive types.
@@ -515,12 +515,12 @@ Friend Module Events
                                     For l = 0 To UBound(gvarExp(5).varValue)
                                         For m = 0 To UBound(gvarExp(6).varValue)
                                             For n = 0 To UBound(gvarExp(7).varValue)
-                                                ' vLetzter runs from 0 to lCount2. For constant
-                                                ' stimuli lCount2 is 1, which gives two rows per
+                                                ' lOrderIdx runs from 0 to lOrderIdxMax. For constant
+                                                ' stimuli lOrderIdxMax is 1, which gives two rows per
                                                 ' combination with Order −1 and +1. For adaptive
-                                                ' types lCount2 keeps its initial 0, which gives one
+                                                ' types lOrderIdxMax keeps its initial 0, which gives one
                                                 ' row whose order is drawn later.
-                                                For vLetzter = 0 To lCount2
+                                                For lOrderIdx = 0 To lOrderIdxMax
                                                     ' INDEX is 1-based and unique when the list is
                                                     ' built. CheckIndices warns when two rows later
                                                     ' share a value.
@@ -538,17 +538,17 @@ Friend Module Events
                                                         ' the start value for the adaptive types.
                                                         Case 0
                                                             .Item(lCount, "Delta ITD") = gvarExp(7).varValue(n)
-                                                            .Item(lCount, "Order") = TStr(2 * vLetzter - 1)
+                                                            .Item(lCount, "Order") = TStr(2 * lOrderIdx - 1)
                                                         Case 1
                                                             .Item(lCount, "Delta F0") = gvarExp(7).varValue(n)
-                                                            .Item(lCount, "Order") = TStr(2 * vLetzter - 1)
+                                                            .Item(lCount, "Order") = TStr(2 * lOrderIdx - 1)
                                                         Case 2
                                                             .Item(lCount, "Start Value Delta ITD") = gvarExp(7).varValue(n)
                                                         Case 3
                                                             .Item(lCount, "Start Value Delta F0") = gvarExp(7).varValue(n)
                                                     End Select
                                                     lCount += 1
-                                                Next vLetzter
+                                                Next lOrderIdx
                                             Next n
                                         Next m
                                     Next l
@@ -743,8 +743,8 @@ STOP_STIM:
     End Function
     Function OnStartExperiment(ByRef lRow As Integer) As String
         Dim lCount As Integer
-        Dim lFirstTime As Boolean
-        Dim lLastButtonClickedInitialized As Boolean
+        Dim blnFirstTime As Boolean
+        Dim blnStartAccepted As Boolean
         Dim lTO As Integer = 3000
         Dim szRet As String = Nothing
         Dim lKey As Integer
@@ -759,15 +759,15 @@ STOP_STIM:
         Dim szR2 As String
         Dim sAmp As Double
         Dim lTimer As Long
-        Dim lWeiter As Integer
+        Dim lModeEnabled As Integer
         'AdaptivePProcedure
         Dim dCP As Double           'Konvergenzpunkt
         Dim dStepUp As Double       'Schrittfaktor
         Dim dNewDelta As Double
 
-        lFirstTime = True
-        lLastButtonClickedInitialized = False
-        lWeiter = 1
+        blnFirstTime = True
+        blnStartAccepted = False
+        lModeEnabled = 1
         '----------------------------------------------------------------------------------------------------------------------
         'Show Messagebox in case that two items have the same item index
         '----------------------------------------------------------------------------------------------------------------------
@@ -991,7 +991,7 @@ STOP_STIM:
                             lOrder = If(lRNG.Next(0, 2) = 0, -1, 1)
                             .AppendToItem(.ItemIndex, "Order", , , TStr(lOrder))
                         Case Else
-                            ' Val of the Order cell, which holds the −1 or 1 written by 2·vLetzter
+                            ' Val of the Order cell, which holds the −1 or 1 written by 2·lOrderIdx
                             ' − 1 when the list was built.
                             lOrder = Val(.Item(.ItemIndex, "Order"))
                     End Select
@@ -1018,10 +1018,10 @@ STOP_STIM:
 
 
                     'show start Screen
-                    If lFirstTime Then
+                    If blnFirstTime Then
                         ' The start screen is shown once per run, before the first trial only.
                         frmExp.ShowStartScreen()
-                        lFirstTime = False
+                        blnFirstTime = False
                     End If
 
                     'wait for response ... until respone or ENTER is hit ... then exit
@@ -1045,19 +1045,19 @@ STOP_STIM:
                         If gblnCancel Then GoTo TMR_EXPERIMENT
 
                         If lKey = frmExp.MButton.Icancel Then GoTo TMR_EXPERIMENT
-                        If lLastButtonClickedInitialized Then Exit Do
+                        If blnStartAccepted Then Exit Do
                         ' This check runs only before the first accepted start. While
                         ' IsModeEnabled returns 1, an error sound plays, the start screen asks for
                         ' the gamepad mode to be turned off, and the wait repeats.
-                        lWeiter = HUI.IsModeEnabled("")
+                        lModeEnabled = HUI.IsModeEnabled("")
 
-                        If Not lWeiter = 1 Then Exit Do
+                        If Not lModeEnabled = 1 Then Exit Do
                         PlayWaveOnError()
                         frmExp.ShowStartScreen("Gamepad MODE bitte deaktivieren!" & vbCrLf & "Danach bitte erneut auf Start drücken!")
 
                     Loop
 
-                    lLastButtonClickedInitialized = True
+                    blnStartAccepted = True
 
                     'ITEM Loop
                     frmExp.ShowStimScreen(frmExp.MButton.Istart)
@@ -1571,108 +1571,108 @@ STOP_EXPERIMENT:
     ''' </summary>
     Function GetTargetWords(ByVal szTarget As String) As String
         With frmExp
-            Dim Tempstring As String
+            Dim szResp As String
 
             ' Val of a non-digit or a missing character is 0, so a short or non-numeric code picks
             ' the case-0 word rather than Case Else. For example, "x3" yields the row-0 word for 3
             ' followed by the case-0 words of rows 1 to 3.
             Select Case Val(Mid(szTarget, 2, 1))
                 Case 0
-                    Tempstring = ._cmdResponse_8a0.Text
+                    szResp = ._cmdResponse_8a0.Text
                 Case 1
-                    Tempstring = ._cmdResponse_8i0.Text
+                    szResp = ._cmdResponse_8i0.Text
                 Case 2
-                    Tempstring = ._cmdResponse_8e0.Text
+                    szResp = ._cmdResponse_8e0.Text
                 Case 3
-                    Tempstring = ._cmdResponse_8c0.Text
+                    szResp = ._cmdResponse_8c0.Text
                 Case 4
-                    Tempstring = ._cmdResponse_8h0.Text
+                    szResp = ._cmdResponse_8h0.Text
                 Case 5
-                    Tempstring = ._cmdResponse_8j0.Text
+                    szResp = ._cmdResponse_8j0.Text
                 Case 6
-                    Tempstring = ._cmdResponse_8d0.Text
+                    szResp = ._cmdResponse_8d0.Text
                 Case 7
-                    Tempstring = ._cmdResponse_8b0.Text
+                    szResp = ._cmdResponse_8b0.Text
                 Case 8
-                    Tempstring = ._cmdResponse_8g0.Text
+                    szResp = ._cmdResponse_8g0.Text
                 Case 9
-                    Tempstring = ._cmdResponse_8f0.Text
+                    szResp = ._cmdResponse_8f0.Text
                 Case Else
-                    Tempstring = ""
+                    szResp = ""
             End Select
 
             Select Case Val(Mid(szTarget, 3, 1))
                 Case 0
                     ' The digit-to-button mapping of each row is different from the others, so
                     ' each table belongs with its row.
-                    Tempstring = Tempstring & " " & ._cmdResponse_8b1.Text
+                    szResp = szResp & " " & ._cmdResponse_8b1.Text
                 Case 1
-                    Tempstring = Tempstring & " " & ._cmdResponse_8g1.Text
+                    szResp = szResp & " " & ._cmdResponse_8g1.Text
                 Case 2
-                    Tempstring = Tempstring & " " & ._cmdResponse_8e1.Text
+                    szResp = szResp & " " & ._cmdResponse_8e1.Text
                 Case 3
-                    Tempstring = Tempstring & " " & ._cmdResponse_8f1.Text
+                    szResp = szResp & " " & ._cmdResponse_8f1.Text
                 Case 4
-                    Tempstring = Tempstring & " " & ._cmdResponse_8c1.Text
+                    szResp = szResp & " " & ._cmdResponse_8c1.Text
                 Case 5
-                    Tempstring = Tempstring & " " & ._cmdResponse_8d1.Text
+                    szResp = szResp & " " & ._cmdResponse_8d1.Text
                 Case 6
-                    Tempstring = Tempstring & " " & ._cmdResponse_8a1.Text
+                    szResp = szResp & " " & ._cmdResponse_8a1.Text
                 Case 7
-                    Tempstring = Tempstring & " " & ._cmdResponse_8j1.Text
+                    szResp = szResp & " " & ._cmdResponse_8j1.Text
                 Case 8
-                    Tempstring = Tempstring & " " & ._cmdResponse_8i1.Text
+                    szResp = szResp & " " & ._cmdResponse_8i1.Text
                 Case 9
-                    Tempstring = Tempstring & " " & ._cmdResponse_8h1.Text
+                    szResp = szResp & " " & ._cmdResponse_8h1.Text
             End Select
 
             Select Case Val(Mid(szTarget, 4, 1))
                 Case 0
-                    Tempstring = Tempstring & " " & ._cmdResponse_8b2.Text
+                    szResp = szResp & " " & ._cmdResponse_8b2.Text
                 Case 1
-                    Tempstring = Tempstring & " " & ._cmdResponse_8d2.Text
+                    szResp = szResp & " " & ._cmdResponse_8d2.Text
                 Case 2
-                    Tempstring = Tempstring & " " & ._cmdResponse_8a2.Text
+                    szResp = szResp & " " & ._cmdResponse_8a2.Text
                 Case 3
-                    Tempstring = Tempstring & " " & ._cmdResponse_8e2.Text
+                    szResp = szResp & " " & ._cmdResponse_8e2.Text
                 Case 4
-                    Tempstring = Tempstring & " " & ._cmdResponse_8h2.Text
+                    szResp = szResp & " " & ._cmdResponse_8h2.Text
                 Case 5
-                    Tempstring = Tempstring & " " & ._cmdResponse_8c2.Text
+                    szResp = szResp & " " & ._cmdResponse_8c2.Text
                 Case 6
-                    Tempstring = Tempstring & " " & ._cmdResponse_8i2.Text
+                    szResp = szResp & " " & ._cmdResponse_8i2.Text
                 Case 7
-                    Tempstring = Tempstring & " " & ._cmdResponse_8g2.Text
+                    szResp = szResp & " " & ._cmdResponse_8g2.Text
                 Case 8
-                    Tempstring = Tempstring & " " & ._cmdResponse_8f2.Text
+                    szResp = szResp & " " & ._cmdResponse_8f2.Text
                 Case 9
-                    Tempstring = Tempstring & " " & ._cmdResponse_8j2.Text
+                    szResp = szResp & " " & ._cmdResponse_8j2.Text
             End Select
 
             Select Case Val(Mid(szTarget, 5, 1))
                 Case 0
-                    Tempstring = Tempstring & " " & ._cmdResponse_8c3.Text
+                    szResp = szResp & " " & ._cmdResponse_8c3.Text
                 Case 1
-                    Tempstring = Tempstring & " " & ._cmdResponse_8j3.Text
+                    szResp = szResp & " " & ._cmdResponse_8j3.Text
                 Case 2
-                    Tempstring = Tempstring & " " & ._cmdResponse_8a3.Text
+                    szResp = szResp & " " & ._cmdResponse_8a3.Text
                 Case 3
-                    Tempstring = Tempstring & " " & ._cmdResponse_8b3.Text
+                    szResp = szResp & " " & ._cmdResponse_8b3.Text
                 Case 4
-                    Tempstring = Tempstring & " " & ._cmdResponse_8d3.Text
+                    szResp = szResp & " " & ._cmdResponse_8d3.Text
                 Case 5
-                    Tempstring = Tempstring & " " & ._cmdResponse_8h3.Text
+                    szResp = szResp & " " & ._cmdResponse_8h3.Text
                 Case 6
-                    Tempstring = Tempstring & " " & ._cmdResponse_8e3.Text
+                    szResp = szResp & " " & ._cmdResponse_8e3.Text
                 Case 7
-                    Tempstring = Tempstring & " " & ._cmdResponse_8g3.Text
+                    szResp = szResp & " " & ._cmdResponse_8g3.Text
                 Case 8
-                    Tempstring = Tempstring & " " & ._cmdResponse_8i3.Text
+                    szResp = szResp & " " & ._cmdResponse_8i3.Text
                 Case 9
-                    Tempstring = Tempstring & " " & ._cmdResponse_8f3.Text
+                    szResp = szResp & " " & ._cmdResponse_8f3.Text
             End Select
 
-            Return Tempstring
+            Return szResp
         End With
     End Function
 
